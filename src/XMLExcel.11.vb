@@ -1,0 +1,180 @@
+Imports DocumentFormat.OpenXml.Packaging
+Imports DocumentFormat.OpenXml.Spreadsheet
+Imports DocumentFormat.OpenXml
+
+Partial Module XMLExcel
+  Public Const XLMaxRowNumber As UInt32 = 1048575
+  ''' <summary>
+  ''' Insert a page break at row
+  ''' </summary>
+  ''' <param name="wsPart">Part suarta</param>
+  ''' <param name="rowIndex">Numarul liniei</param>
+  Friend Sub XLInsertRowPageBreak(ByVal wsPart As WorksheetPart, ByVal rowIndex As UInt32)
+    Dim RowBreaks As RowBreaks
+    RowBreaks = wsPart.Worksheet.GetFirstChild(Of RowBreaks)()
+    Dim FC As Break = Nothing
+    If RowBreaks Is Nothing Then
+      RowBreaks = New RowBreaks
+      ' The counters start at 0 so the increments below always have a value to add to.
+      RowBreaks.ManualBreakCount = 0
+      RowBreaks.Count = 0
+      Dim P As OpenXmlElement
+      ' The schema fixes the order of worksheet children. This chain looks for the latest element
+      ' present that must come before rowBreaks. SheetData is the fallback because every worksheet
+      ' has one.
+      If wsPart.Worksheet.Elements(Of HeaderFooter).Count > 0 Then
+        P = wsPart.Worksheet.Elements(Of HeaderFooter).First
+      ElseIf wsPart.Worksheet.Elements(Of PageSetup).Count > 0 Then
+        P = wsPart.Worksheet.Elements(Of PageSetup).First
+      ElseIf wsPart.Worksheet.Elements(Of PageMargins).Count > 0 Then
+        P = wsPart.Worksheet.Elements(Of PageMargins).First
+      ElseIf wsPart.Worksheet.Elements(Of PrintOptions).Count > 0 Then
+        P = wsPart.Worksheet.Elements(Of PrintOptions).First
+      ElseIf wsPart.Worksheet.Elements(Of Hyperlinks).Count > 0 Then
+        P = wsPart.Worksheet.Elements(Of Hyperlinks).First
+      ElseIf wsPart.Worksheet.Elements(Of DataValidations).Count > 0 Then
+        P = wsPart.Worksheet.Elements(Of DataValidations).First
+      ElseIf wsPart.Worksheet.Elements(Of ConditionalFormatting).Count > 0 Then
+        P = wsPart.Worksheet.Elements(Of ConditionalFormatting).First
+      ElseIf wsPart.Worksheet.Elements(Of PhoneticProperties).Count > 0 Then
+        P = wsPart.Worksheet.Elements(Of PhoneticProperties).First
+      ElseIf wsPart.Worksheet.Elements(Of MergeCells).Count > 0 Then
+        P = wsPart.Worksheet.Elements(Of MergeCells).First
+      ElseIf wsPart.Worksheet.Elements(Of CustomSheetView).Count > 0 Then
+        P = wsPart.Worksheet.Elements(Of CustomSheetView).First
+      ElseIf wsPart.Worksheet.Elements(Of DataConsolidate).Count > 0 Then
+        P = wsPart.Worksheet.Elements(Of DataConsolidate).First
+      ElseIf wsPart.Worksheet.Elements(Of SortState).Count > 0 Then
+        P = wsPart.Worksheet.Elements(Of SortState).First
+      ElseIf wsPart.Worksheet.Elements(Of AutoFilter).Count > 0 Then
+        P = wsPart.Worksheet.Elements(Of AutoFilter).First
+      ElseIf wsPart.Worksheet.Elements(Of Scenarios).Count > 0 Then
+        P = wsPart.Worksheet.Elements(Of Scenarios).First
+      ElseIf wsPart.Worksheet.Elements(Of ProtectedRanges).Count > 0 Then
+        P = wsPart.Worksheet.Elements(Of ProtectedRanges).First
+      ElseIf wsPart.Worksheet.Elements(Of SheetProtection).Count > 0 Then
+        P = wsPart.Worksheet.Elements(Of SheetProtection).First
+      ElseIf wsPart.Worksheet.Elements(Of SheetCalculationProperties).Count > 0 Then
+        P = wsPart.Worksheet.Elements(Of SheetCalculationProperties).First
+      Else
+        P = wsPart.Worksheet.Elements(Of SheetData).First
+      End If
+      wsPart.Worksheet.InsertAfter(RowBreaks, P)
+    Else
+      ' Finds the first existing break at or past rowIndex, so the new break goes in front of it
+      ' and the breaks stay in ascending order. If there is none, FC stays Nothing and the break
+      ' is appended at the end.
+      FC = (From Bk In RowBreaks.Descendants(Of Break)() Where Bk.Id >= rowIndex).FirstOrDefault
+    End If
+    Dim B As New Break()
+    ' rowIndex must be at least 1, since 0 would underflow the unsigned subtraction. The stored Id
+    ' is one less than the row, so rowIndex 10 is saved as Id 9.
+    B.Id = rowIndex - 1UI
+    B.Max = 16383UI
+    B.ManualPageBreak = True
+    RowBreaks.InsertBefore(B, FC)
+    ' Both counters must match the number of Break children.
+    RowBreaks.ManualBreakCount.Value += 1UI
+    RowBreaks.Count.Value += 1UI
+  End Sub
+  ''' <summary>
+  ''' Insert a page break at column
+  ''' </summary>
+  ''' <param name="wsPart">Part suarta</param>
+  ''' <param name="columnIndex">Numarul coloanei</param>
+  Friend Sub XLInsertColumnPageBreak(ByVal wsPart As WorksheetPart, ByVal columnIndex As UInt32)
+    Dim ColumnBreaks As ColumnBreaks
+    ColumnBreaks = wsPart.Worksheet.GetFirstChild(Of ColumnBreaks)()
+    Dim FC As Break = Nothing
+    If ColumnBreaks Is Nothing Then
+      ColumnBreaks = New ColumnBreaks
+      ColumnBreaks.ManualBreakCount = 0
+      ColumnBreaks.Count = 0
+      Dim P As OpenXmlElement
+      ' RowBreaks is the element the schema places directly before colBreaks, so it is checked
+      ' first. The rest of the chain matches the row break search.
+      If wsPart.Worksheet.Elements(Of RowBreaks).Count > 0 Then
+        P = wsPart.Worksheet.Elements(Of RowBreaks).First
+      ElseIf wsPart.Worksheet.Elements(Of HeaderFooter).Count > 0 Then
+        P = wsPart.Worksheet.Elements(Of HeaderFooter).First
+      ElseIf wsPart.Worksheet.Elements(Of PageSetup).Count > 0 Then
+        P = wsPart.Worksheet.Elements(Of PageSetup).First
+      ElseIf wsPart.Worksheet.Elements(Of PageMargins).Count > 0 Then
+        P = wsPart.Worksheet.Elements(Of PageMargins).First
+      ElseIf wsPart.Worksheet.Elements(Of PrintOptions).Count > 0 Then
+        P = wsPart.Worksheet.Elements(Of PrintOptions).First
+      ElseIf wsPart.Worksheet.Elements(Of Hyperlinks).Count > 0 Then
+        P = wsPart.Worksheet.Elements(Of Hyperlinks).First
+      ElseIf wsPart.Worksheet.Elements(Of DataValidations).Count > 0 Then
+        P = wsPart.Worksheet.Elements(Of DataValidations).First
+      ElseIf wsPart.Worksheet.Elements(Of ConditionalFormatting).Count > 0 Then
+        P = wsPart.Worksheet.Elements(Of ConditionalFormatting).First
+      ElseIf wsPart.Worksheet.Elements(Of PhoneticProperties).Count > 0 Then
+        P = wsPart.Worksheet.Elements(Of PhoneticProperties).First
+      ElseIf wsPart.Worksheet.Elements(Of MergeCells).Count > 0 Then
+        P = wsPart.Worksheet.Elements(Of MergeCells).First
+      ElseIf wsPart.Worksheet.Elements(Of CustomSheetView).Count > 0 Then
+        P = wsPart.Worksheet.Elements(Of CustomSheetView).First
+      ElseIf wsPart.Worksheet.Elements(Of DataConsolidate).Count > 0 Then
+        P = wsPart.Worksheet.Elements(Of DataConsolidate).First
+      ElseIf wsPart.Worksheet.Elements(Of SortState).Count > 0 Then
+        P = wsPart.Worksheet.Elements(Of SortState).First
+      ElseIf wsPart.Worksheet.Elements(Of AutoFilter).Count > 0 Then
+        P = wsPart.Worksheet.Elements(Of AutoFilter).First
+      ElseIf wsPart.Worksheet.Elements(Of Scenarios).Count > 0 Then
+        P = wsPart.Worksheet.Elements(Of Scenarios).First
+      ElseIf wsPart.Worksheet.Elements(Of ProtectedRanges).Count > 0 Then
+        P = wsPart.Worksheet.Elements(Of ProtectedRanges).First
+      ElseIf wsPart.Worksheet.Elements(Of SheetProtection).Count > 0 Then
+        P = wsPart.Worksheet.Elements(Of SheetProtection).First
+      ElseIf wsPart.Worksheet.Elements(Of SheetCalculationProperties).Count > 0 Then
+        P = wsPart.Worksheet.Elements(Of SheetCalculationProperties).First
+      Else
+        P = wsPart.Worksheet.Elements(Of SheetData).First
+      End If
+      wsPart.Worksheet.InsertAfter(ColumnBreaks, P)
+    Else
+      FC = (From Bk In ColumnBreaks.Descendants(Of Break)() Where Bk.Id >= columnIndex).FirstOrDefault
+    End If
+    Dim B As New Break()
+    ' Column ids are stored as given, unlike row ids, which are stored one lower.
+    B.Id = columnIndex
+    ' The break spans every row, just as row breaks use Max 16383 to span the columns.
+    B.Max = XLMaxRowNumber
+    B.ManualPageBreak = True
+    ColumnBreaks.InsertBefore(B, FC)
+
+    ColumnBreaks.ManualBreakCount.Value += 1UI
+    ColumnBreaks.Count.Value += 1UI
+  End Sub
+  ''' <summary>
+  ''' Delete sheet metoda noua
+  ''' </summary>
+  ''' <param name="document">Fisierul document</param>
+  ''' <param name="wsPart">Part-ul workwsheet de sters</param>
+  Public Function XLDeleteSheet(ByVal document As SpreadsheetDocument, ByVal wsPart As WorksheetPart) As Boolean
+    Dim wbPart As WorkbookPart = document.WorkbookPart
+    ' Sheets are matched by the relationship id of the part. A part that this workbook does not
+    ' list returns False, and nothing is changed.
+    Dim sheetToDel As Sheet = (From sh In wbPart.Workbook.Descendants(Of Sheet)() Where sh.Id = wbPart.GetIdOfPart(wsPart)).FirstOrDefault
+    If sheetToDel Is Nothing Then
+      Return False
+    End If
+    'stergem toate formulele care au referinte la foaie
+    UpdateFormulasWhenChangeRange(wsPart, 0, 0UI, 0UI, 0UI, 0UI, 0)
+    'Stergem toate referintele din aceasta foaie (DefinedNames, Conditional formating)
+    UpdateReferencesWhenChangeRange(wsPart, 0, 0UI, 0UI, 0UI, 0UI, 0)
+    ' The Sheet entry is removed before its part, so the workbook never lists a sheet whose
+    ' relationship is gone.
+    sheetToDel.Remove()
+    'sterge partea
+    wbPart.DeletePart(wsPart)
+    Dim BV As WorkbookView = wbPart.Workbook.Descendants(Of WorkbookView)().FirstOrDefault
+    If Not BV Is Nothing Then
+      ' The active tab is reset, since its stored index could point at the deleted sheet or past
+      ' the last remaining one.
+      BV.ActiveTab = New UInt32Value
+    End If
+    Return True
+  End Function
+End Module
