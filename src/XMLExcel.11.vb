@@ -3,7 +3,6 @@ Imports DocumentFormat.OpenXml.Spreadsheet
 Imports DocumentFormat.OpenXml
 
 Partial Module XMLExcel
-  Public Const XLMaxRowNumber As UInt32 = 1048575
   ''' <summary>
   ''' Insert a page break at row
   ''' </summary>
@@ -64,7 +63,7 @@ Partial Module XMLExcel
       ' Finds the first existing break at or past rowIndex, so the new break goes in front of it
       ' and the breaks stay in ascending order. If there is none, FC stays Nothing and the break
       ' is appended at the end.
-      FC = (From Bk In RowBreaks.Descendants(Of Break)() Where Bk.Id >= rowIndex).FirstOrDefault
+      FC = (From Bk In RowBreaks.Descendants(Of Break)() Where Bk.Id.Value >= rowIndex).FirstOrDefault
     End If
     Dim B As New Break()
     ' rowIndex must be at least 1, since 0 would underflow the unsigned subtraction. The stored Id
@@ -134,7 +133,7 @@ Partial Module XMLExcel
       End If
       wsPart.Worksheet.InsertAfter(ColumnBreaks, P)
     Else
-      FC = (From Bk In ColumnBreaks.Descendants(Of Break)() Where Bk.Id >= columnIndex).FirstOrDefault
+      FC = (From Bk In ColumnBreaks.Descendants(Of Break)() Where Bk.Id.Value >= columnIndex).FirstOrDefault
     End If
     Dim B As New Break()
     ' Column ids are stored as given, unlike row ids, which are stored one lower.

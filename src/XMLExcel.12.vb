@@ -51,7 +51,7 @@ Partial Module XMLExcel
 
     Public Function XLGetCellValue(ByRef wsPart As WorksheetPart, ByVal rowIndex As Integer, ByVal columnIndex As Integer) As String
         ' A missing row or cell yields "" rather than Nothing.
-        Dim row As Row = wsPart.Worksheet.Descendants(Of Row)().Where(Function(r) r.RowIndex = rowIndex).FirstOrDefault()
+        Dim row As Row = wsPart.Worksheet.Descendants(Of Row)().Where(Function(r) r.RowIndex.Value = rowIndex).FirstOrDefault()
         Return GetCellValueInRow(wsPart, row, columnIndex)
     End Function
 
@@ -225,7 +225,7 @@ Partial Module XMLExcel
 
         ' The first cell whose reference compares at or after the target is either the target
         ' itself or the insert point. That keeps cells in order within the row.
-        refCell = row.Elements(Of Cell).Where(Function(c) c.CellReference >= CellIndexToAddress(row.RowIndex.Value, columnIndex)).FirstOrDefault()
+        refCell = row.Elements(Of Cell).Where(Function(c) c.CellReference.Value >= CellIndexToAddress(row.RowIndex.Value, columnIndex)).FirstOrDefault()
         If Not refCell Is Nothing Then
             If GetColumnIndex(refCell.CellReference) = columnIndex Then
                 newCell = refCell
@@ -264,7 +264,7 @@ Partial Module XMLExcel
 
         ' Rows are looked up by RowIndex. An exact match is reused; otherwise the new row goes
         ' before the first higher row, or at the end when there is none.
-        refRow = wsData.Elements(Of Row)().Where(Function(r) r.RowIndex >= address.RowIndex).FirstOrDefault()
+        refRow = wsData.Elements(Of Row)().Where(Function(r) r.RowIndex.Value >= address.RowIndex).FirstOrDefault()
         If Not refRow Is Nothing Then
             If refRow.RowIndex.Value = address.RowIndex Then
                 newRow = refRow
@@ -279,7 +279,7 @@ Partial Module XMLExcel
 
         ' Same ordering rule as rows: reuse the matching cell, or insert before the first cell
         ' that compares after it.
-        refCell = newRow.Elements(Of Cell).Where(Function(c) c.CellReference >= cellReference).FirstOrDefault()
+        refCell = newRow.Elements(Of Cell).Where(Function(c) c.CellReference.Value >= cellReference).FirstOrDefault()
         If Not refCell Is Nothing Then
             If GetColumnIndex(refCell.CellReference) = address.ColumnIndex Then
                 newCell = refCell

@@ -126,11 +126,11 @@ Partial Module XMLExcel
         ElseIf height > 0 And width <= 0 Then
             shapeProperties.Transform2D.Extents.Cy = PointsToEmu(height)
             shapeProperties.Transform2D.Extents.Cx =
-                (shapeProperties.Transform2D.Extents.Cy * (CSng(bmpImage.Width) / bmpImage.Height))
+                (shapeProperties.Transform2D.Extents.Cy.Value * (CSng(bmpImage.Width) / bmpImage.Height))
         ElseIf width > 0 And height <= 0 Then
             shapeProperties.Transform2D.Extents.Cx = PointsToEmu(width)
             shapeProperties.Transform2D.Extents.Cy =
-             (shapeProperties.Transform2D.Extents.Cx * (CSng(bmpImage.Height) / bmpImage.Width))
+             (shapeProperties.Transform2D.Extents.Cx.Value * (CSng(bmpImage.Height) / bmpImage.Width))
         End If
 
         Dim prstGeom As Drawing.PresetGeometry
@@ -374,7 +374,7 @@ Partial Module XMLExcel
         Dim cellFormatStyle As CellStyle
 
         cellFormatStyle = stylesPart.Stylesheet.CellStyles.Elements(Of CellStyle)() _
-          .Where(Function(cs) cs.BuiltinId <> -1 OrElse cs.Name = StringValue.FromString("Normal")).FirstOrDefault
+          .Where(Function(cs) cs.BuiltinId.Value <> -1 OrElse cs.Name = StringValue.FromString("Normal")).FirstOrDefault
 
         If cellFormatStyle IsNot Nothing Then
             Dim normalFormatId As UInt32

@@ -8,7 +8,6 @@ Partial Module XMLExcel
     ''' <summary>
     ''' Upper bound that MoveEndRowsDown checks before shifting rows.
     ''' </summary>
-    Public Const XLMaxRowNumber As UInteger = 1048575UI '2015-07-13
 
 #Region "XL Subroutine"
 
@@ -71,10 +70,10 @@ Partial Module XMLExcel
                 ' at the sheet default.
                 Dim targetColumn As Column = _
                     (From listCol In wsPart.Worksheet.Descendants(Of Column)()
-                     Where listCol.CollapsedSpecified _
-                         AndAlso listCol.CollapsedValue _
-                         AndAlso listCol.MinValue <= curColumnIndex _
-                         AndAlso listCol.MaxValue >= curColumnIndex).FirstOrDefault
+                     Where listCol.Collapsed IsNot Nothing _
+                         AndAlso listCol.Collapsed.Value _
+                         AndAlso listCol.Min.Value <= curColumnIndex _
+                         AndAlso listCol.Max.Value >= curColumnIndex).FirstOrDefault
 
                 If (targetColumn Is Nothing = False AndAlso targetColumn.Width Is Nothing = False) Then
                     columnWidth = PixelsToEmu(DigitToPixels(CType(targetColumn.Width.Value, Double), CType(digitWidth, Single)), resolution)
@@ -431,10 +430,10 @@ Partial Module XMLExcel
         For Each clmn As Column In _
             From c As Column _
             In wsPart.Worksheet.Descendants(Of Column)()
-            Where c.CollapsedSpecified _
-                AndAlso c.CollapsedValue _
-                AndAlso c.MinValue <= range.EndCell.ColumnIndex _
-                AndAlso c.MaxValue >= range.BeginCell.ColumnIndex
+            Where c.Collapsed IsNot Nothing _
+                AndAlso c.Collapsed.Value _
+                AndAlso c.Min.Value <= range.EndCell.ColumnIndex _
+                AndAlso c.Max.Value >= range.BeginCell.ColumnIndex
             cloneColumns.Add(CType(clmn.Clone(), Column))
         Next
     End Sub

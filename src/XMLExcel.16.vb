@@ -37,42 +37,42 @@ Partial Module XMLExcel
 
         ' Found once, before any clone is added, so every copy lands in order ahead of the same
         ' element. When no definition follows, the clones are appended at the end.
-        Dim before As Column = wsPart.Worksheet.Descendants(Of Column)().Where(Function(col) col.Min > cellref).FirstOrDefault
+        Dim before As Column = wsPart.Worksheet.Descendants(Of Column)().Where(Function(col) col.Min.Value > cellref).FirstOrDefault
         For ii As Int32 = 0 To count - 1
             For Each col As Column In sourceColumns
                 ' The definition lies wholly inside the source span and is shifted as a block.
                 ' Example: source 3..5, dest 10, copy 1: Min 4 becomes 4 + 10 - 3 + 3 = 14.
-                If col.Min >= sourceBeginColumnIndex And col.Max <= srcEndColumnIndex Then
+                If col.Min.Value >= sourceBeginColumnIndex And col.Max.Value <= srcEndColumnIndex Then
                     Dim insertcol As Column = col.Clone()
                     ' Bounds are clamped to XLMaxColumnNumber so a copy never points past the last
                     ' sheet column.
-                    insertcol.Min = CType(IIf(col.Min + cellref - sourceBeginColumnIndex + width * ii < XLMaxColumnNumber, _
-                                              col.Min + cellref - sourceBeginColumnIndex + width * ii, _
+                    insertcol.Min = CType(IIf(col.Min.Value + cellref - sourceBeginColumnIndex + width * ii < XLMaxColumnNumber, _
+                                              col.Min.Value + cellref - sourceBeginColumnIndex + width * ii, _
                                               XLMaxColumnNumber), UInteger)
-                    insertcol.Max = CType(IIf(col.Max + cellref - sourceBeginColumnIndex + width * ii < XLMaxColumnNumber, _
-                                              col.Max + cellref - sourceBeginColumnIndex + width * ii, _
+                    insertcol.Max = CType(IIf(col.Max.Value + cellref - sourceBeginColumnIndex + width * ii < XLMaxColumnNumber, _
+                                              col.Max.Value + cellref - sourceBeginColumnIndex + width * ii, _
                                               XLMaxColumnNumber), UInteger)
                     cols.InsertBefore(insertcol, before)
-                ElseIf col.Min < sourceBeginColumnIndex And sourceBeginColumnIndex <= col.Max And col.Max <= srcEndColumnIndex Then
+                ElseIf col.Min.Value < sourceBeginColumnIndex And sourceBeginColumnIndex <= col.Max.Value And col.Max.Value <= srcEndColumnIndex Then
                     ' The definition starts left of the source, so the copy is cut to begin at the
                     ' copy's first destination column.
                     Dim insertcol As Column = col.Clone()
                     insertcol.Min = CType(cellref + width * ii, UInteger)
-                    insertcol.Max = CType(IIf(col.Max + cellref - sourceBeginColumnIndex + width * ii < XLMaxColumnNumber, _
-                                              col.Max + cellref - sourceBeginColumnIndex + width * ii, _
+                    insertcol.Max = CType(IIf(col.Max.Value + cellref - sourceBeginColumnIndex + width * ii < XLMaxColumnNumber, _
+                                              col.Max.Value + cellref - sourceBeginColumnIndex + width * ii, _
                                               XLMaxColumnNumber), UInteger)
                     cols.InsertBefore(insertcol, before)
-                ElseIf col.Min >= sourceBeginColumnIndex And col.Min <= srcEndColumnIndex And col.Max > srcEndColumnIndex Then
+                ElseIf col.Min.Value >= sourceBeginColumnIndex And col.Min.Value <= srcEndColumnIndex And col.Max.Value > srcEndColumnIndex Then
                     ' The definition runs past the source end, so the copy is cut to stop at the
                     ' copy's last destination column.
                     Dim insertcol As Column = col.Clone()
-                    insertcol.Min = CType(IIf(col.Min + cellref - sourceBeginColumnIndex + width * ii < XLMaxColumnNumber, _
-                                              col.Min + cellref - sourceBeginColumnIndex + width * ii, _
+                    insertcol.Min = CType(IIf(col.Min.Value + cellref - sourceBeginColumnIndex + width * ii < XLMaxColumnNumber, _
+                                              col.Min.Value + cellref - sourceBeginColumnIndex + width * ii, _
                                               XLMaxColumnNumber), UInteger)
                     insertcol.Max = CType(destEndColumnIndex + width * ii, UInteger)
                     cols.InsertBefore(insertcol, before)
-                ElseIf col.Min >= sourceBeginColumnIndex And col.Max < srcEndColumnIndex Or _
-                    col.Min > sourceBeginColumnIndex And col.Max <= srcEndColumnIndex Then
+                ElseIf col.Min.Value >= sourceBeginColumnIndex And col.Max.Value < srcEndColumnIndex Or _
+                    col.Min.Value > sourceBeginColumnIndex And col.Max.Value <= srcEndColumnIndex Then
                     Dim insertcol As Column = col.Clone()
                     insertcol.Min = CType(cellref + width * ii, UInteger)
                     insertcol.Max = CType(destEndColumnIndex + width * ii, UInteger)

@@ -80,7 +80,6 @@ Partial Module XMLExcel
     ''' <summary>
     ''' Last row used when a range spans whole columns.
     ''' </summary>
-    Public Const XLMaxRowNumber As UInt32 = 1048575
 
     ''' <summary>
     ''' Inserts whole columns for one record. Column definitions, then formulas, then the cells of

@@ -4,8 +4,6 @@ Imports DocumentFormat.OpenXml.Spreadsheet
 
 Partial Module XMLExcel
 
-    Public Const XLMaxColumnNumber As UInt32 = 16384
-    Public Const XLMaxRowNumber As UInt32 = 1048575
 
     ''' <summary>
     ''' Removes the cells of a rectangle and shifts the cells to its right, in the same rows only,
@@ -47,9 +45,9 @@ Partial Module XMLExcel
 
         ' Formulas and other references are given the deleted rectangle itself, not the area that
         ' moved.
-        UpdateFormulasWhenChangeRange(wsPart, FormulaUpdateType.Delete, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex, 1)
+        UpdateFormulasWhenChangeRange(wsPart, RangeActionValues.DeleteRange, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex, 1)
         UpdateMergeCellsWhenDeleteRangeByColumn(wsPart, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex)
-        UpdateReferencesWhenChangeRange(wsPart, FormulaUpdateType.Delete, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex, 1)
+        UpdateReferencesWhenChangeRange(wsPart, RangeActionValues.DeleteRange, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex, 1)
     End Sub
 
     ''' <summary>
@@ -86,7 +84,7 @@ Partial Module XMLExcel
         RemoveRows(wsPart, destBeginRowIndex, newEndRowIndex)
         ' The calculation chain is updated over the full width of the destination rows before the
         ' new cells are added.
-        UpdateCalculationChainWhenChangeRange(wsPart, FormulaUpdateType.Copy, destBeginRowIndex, 1, newEndRowIndex, XLMaxColumnNumber, 0)
+        UpdateCalculationChainWhenChangeRange(wsPart, RangeActionValues.CopyRange, destBeginRowIndex, 1, newEndRowIndex, XLMaxColumnNumber, 0)
         InsertSourceRows(wsPart, sourceRows, sourceBeginRowIndex, destBeginRowIndex, sourceRange.Height, count)
 
         ' Tables, merged cells and images span every column, because whole rows were copied.
@@ -125,7 +123,7 @@ Partial Module XMLExcel
         ' Only the destination rectangle is removed. It has the source width and Height * count
         ' rows.
         RemoveRange(wsPart, beginRowIndex, sourceRange.BeginCell.ColumnIndex, newEndRowIndex, sourceRange.EndCell.ColumnIndex)
-        UpdateCalculationChainWhenChangeRange(wsPart, FormulaUpdateType.Copy, beginRowIndex, sourceRange.BeginCell.ColumnIndex, newEndRowIndex, sourceRange.EndCell.ColumnIndex, 0)
+        UpdateCalculationChainWhenChangeRange(wsPart, RangeActionValues.CopyRange, beginRowIndex, sourceRange.BeginCell.ColumnIndex, newEndRowIndex, sourceRange.EndCell.ColumnIndex, 0)
         InsertSourceRangeByRow(wsPart, sourceRows, sourceRange, beginRowIndex, count)
 
         UpdateTablesWhenCopyRowRange(wsPart, sourceRange.BeginCell.RowIndex, sourceRange.BeginCell.ColumnIndex, sourceRange.EndCell.RowIndex, sourceRange.EndCell.ColumnIndex, beginRowIndex, sourceRange.BeginCell.ColumnIndex, count)
@@ -183,7 +181,7 @@ Partial Module XMLExcel
 
         ' The calculation chain and the table, merge and image updates cover rows 1 to
         ' XLMaxRowNumber, because whole columns were copied.
-        UpdateCalculationChainWhenChangeRange(wsPart, FormulaUpdateType.Copy, 1, destBeginColumnIndex, XLMaxRowNumber, newEndColumnIndex, 1)
+        UpdateCalculationChainWhenChangeRange(wsPart, RangeActionValues.CopyRange, 1, destBeginColumnIndex, XLMaxRowNumber, newEndColumnIndex, 1)
 
         UpdateTablesWhenCopyColumnRange(wsPart, 1, sourceBeginColumnIndex, XLMaxRowNumber, sourceEndColumnIndex, 1, destBeginColumnIndex, count)
         UpdateMergeCellsWhenCopyColumnRange(wsPart, 1, sourceBeginColumnIndex, XLMaxRowNumber, sourceEndColumnIndex, 1, destBeginColumnIndex, count)
@@ -218,7 +216,7 @@ Partial Module XMLExcel
         Dim sheetName As String = GetSheetName(wbPart, wsPart)
         Dim sheetNameForFormula As String = sheetName.Replace("''", "'")
 
-        Dim rows = wsPart.Worksheet.Descendants(Of Row)().Where(Function(row) row.RowIndex >= sourceRange.BeginCell.RowIndex AndAlso row.RowIndex <= sourceRange.EndCell.RowIndex)
+        Dim rows = wsPart.Worksheet.Descendants(Of Row)().Where(Function(row) row.RowIndex.Value >= sourceRange.BeginCell.RowIndex AndAlso row.RowIndex.Value <= sourceRange.EndCell.RowIndex)
 
         For Each row In rows
             Dim sourceCells As New List(Of Cell)
@@ -229,7 +227,7 @@ Partial Module XMLExcel
             InsertSourceCellsInRow(sheetNameForFormula, row, sourceCells, sourceRange.BeginCell.ColumnIndex, beginColumnIndex, sourceRange.Width, count)
         Next
 
-        UpdateCalculationChainWhenChangeRange(wsPart, FormulaUpdateType.Copy, sourceRange.BeginCell.RowIndex, beginColumnIndex,
+        UpdateCalculationChainWhenChangeRange(wsPart, RangeActionValues.CopyRange, sourceRange.BeginCell.RowIndex, beginColumnIndex,
                                               sourceRange.EndCell.RowIndex, newEndColumnIndex, 1)
 
         UpdateTablesWhenCopyColumnRange(wsPart, sourceRange.BeginCell.RowIndex, sourceRange.BeginCell.ColumnIndex,
@@ -269,13 +267,13 @@ Partial Module XMLExcel
 
         ' Formulas are updated after the shift but before the clones go in, with the inserted
         ' block as the changed range.
-        UpdateFormulasWhenChangeRange(wsPart, FormulaUpdateType.Insert, destBeginRowIndex, 1,
+        UpdateFormulasWhenChangeRange(wsPart, RangeActionValues.InsertRange, destBeginRowIndex, 1,
                                       destBeginRowIndex + sourceRange.Height * count - 1, XLMaxColumnNumber, 0)
         InsertSourceRows(wsPart, sourceRows, sourceBeginRowIndex, destBeginRowIndex, sourceRange.Height, count)
         UpdateTablesWhenInsertRangeByRow(wsPart, sourceBeginRowIndex, 1,
         sourceEndRowIndex, XLMaxColumnNumber, destBeginRowIndex, 1, count, copy)
         UpdateMergeCellsWhenInsertRows(wsPart, sourceBeginRowIndex, sourceEndRowIndex, destBeginRowIndex, count, copy)
-        UpdateReferencesWhenChangeRange(wsPart, FormulaUpdateType.Insert, destBeginRowIndex, 1,
+        UpdateReferencesWhenChangeRange(wsPart, RangeActionValues.InsertRange, destBeginRowIndex, 1,
                                       destBeginRowIndex + sourceRange.Height * (count - 1), XLMaxColumnNumber, 0)
         UpdateImagesWhenInsertRowRange(wsPart, sourceBeginRowIndex, 1,
         sourceEndRowIndex, XLMaxColumnNumber, destBeginRowIndex, 1, count, copy)
@@ -308,7 +306,7 @@ Partial Module XMLExcel
         ' use the same column span.
         MoveEndRangeDown(wsPart, beginRowIndex, sourceRange.Height * count, sourceRange.BeginCell.ColumnIndex, sourceRange.EndCell.ColumnIndex)
 
-        UpdateFormulasWhenChangeRange(wsPart, FormulaUpdateType.Insert, beginRowIndex, sourceRange.BeginCell.ColumnIndex,
+        UpdateFormulasWhenChangeRange(wsPart, RangeActionValues.InsertRange, beginRowIndex, sourceRange.BeginCell.ColumnIndex,
                                       CUInt(beginRowIndex + sourceRange.Height * count - 1), sourceRange.EndCell.ColumnIndex, 0)
 
         InsertSourceRangeByRow(wsPart, sourceRows, sourceRange, beginRowIndex, count)
@@ -316,7 +314,7 @@ Partial Module XMLExcel
         UpdateTablesWhenInsertRangeByRow(wsPart, sourceRange.BeginCell.RowIndex, sourceRange.BeginCell.ColumnIndex,
         sourceRange.EndCell.RowIndex, sourceRange.EndCell.ColumnIndex, beginRowIndex, sourceRange.BeginCell.ColumnIndex, count, copy)
         UpdateMergeCellsWhenInsertRangeByRow(wsPart, sourceRange.BeginCell.RowIndex, sourceRange.BeginCell.ColumnIndex, sourceRange.EndCell.RowIndex, sourceRange.EndCell.ColumnIndex, beginRowIndex, sourceRange.BeginCell.ColumnIndex, count, copy)
-        UpdateReferencesWhenChangeRange(wsPart, FormulaUpdateType.Insert, beginRowIndex, sourceRange.BeginCell.ColumnIndex,
+        UpdateReferencesWhenChangeRange(wsPart, RangeActionValues.InsertRange, beginRowIndex, sourceRange.BeginCell.ColumnIndex,
                                         CUInt(beginRowIndex + sourceRange.Height * count - 1), sourceRange.EndCell.ColumnIndex, 0)
 
         UpdateImagesWhenInsertRowRange(wsPart, sourceRange.BeginCell.RowIndex, sourceRange.BeginCell.ColumnIndex,

@@ -59,7 +59,7 @@ Partial Module XMLExcel
         ' after the destination.
         For Each colElem As Column In wsPart.Worksheet.Descendants(Of Column)().Where( _
                                             (Function(element)
-                                                 Return sourceBeginColumnIndex <= element.Min And element.Max <= sourceEndColumnIndex
+                                                 Return sourceBeginColumnIndex <= element.Min.Value And element.Max.Value <= sourceEndColumnIndex
                                              End Function)
                                         )
 
@@ -80,7 +80,7 @@ Partial Module XMLExcel
         ' elements as it goes.
         For Each colElem As Column In wsPart.Worksheet.Descendants(Of Column)().Where( _
                                               (Function(element)
-                                                   Return destBeginColumnIndex <= element.Max
+                                                   Return destBeginColumnIndex <= element.Max.Value
                                                End Function)
                                           ).ToArray()
 
@@ -130,7 +130,7 @@ Partial Module XMLExcel
         ' Inserting copies before it keeps the Column list in ascending order.
         Dim insertBeforeColumn As Column = wsPart.Worksheet.Descendants(Of Column)().Where( _
                         (Function(element)
-                             Return destBeginColumnIndex <= element.Min
+                             Return destBeginColumnIndex <= element.Min.Value
                          End Function)
                     ).FirstOrDefault()
 
@@ -187,7 +187,7 @@ Partial Module XMLExcel
 
 
         ' Formulas are updated before any cell moves, over all rows and the inserted column span.
-        UpdateFormulasWhenChangeRange(wsPart, ImportMode.Row, 1, destBeginColumnIndex, XMLExcel.XLMaxRowNumber, destBeginColumnIndex + sourceRange.Width * count - 1, 1)
+        UpdateFormulasWhenChangeRange(wsPart, RangeActionValues.InsertRange, 1, destBeginColumnIndex, XMLExcel.XLMaxRowNumber, destBeginColumnIndex + sourceRange.Width * count - 1, 1)
 
 
         Dim workbookPart As WorkbookPart = wsPart.GetParentParts().First()
@@ -216,7 +216,7 @@ Partial Module XMLExcel
 
         UpdateMergeCellsWhenInsertColumns(wsPart, sourceBeginColumnIndex, sourceEndColumnIndex, destBeginColumnIndex, count, copy)
 
-        UpdateReferencesWhenChangeRange(wsPart, ImportMode.Row, 1, destBeginColumnIndex, XMLExcel.XLMaxRowNumber, destBeginColumnIndex + sourceRange.Width * count - 1, 1)
+        UpdateReferencesWhenChangeRange(wsPart, RangeActionValues.InsertRange, 1, destBeginColumnIndex, XMLExcel.XLMaxRowNumber, destBeginColumnIndex + sourceRange.Width * count - 1, 1)
 
         UpdateImagesWhenInsertColumnRange(wsPart, 1, sourceBeginColumnIndex, XMLExcel.XLMaxRowNumber, sourceEndColumnIndex, 1, destBeginColumnIndex, count, copy)
 
@@ -257,7 +257,7 @@ Partial Module XMLExcel
         End If
 
 
-        UpdateFormulasWhenChangeRange(wsPart, ImportMode.Row, sourceRange.BeginCell.RowIndex, beginColumnIndex, sourceRange.EndCell.RowIndex, _
+        UpdateFormulasWhenChangeRange(wsPart, RangeActionValues.InsertRange, sourceRange.BeginCell.RowIndex, beginColumnIndex, sourceRange.EndCell.RowIndex, _
                                       beginColumnIndex + sourceRange.Width * count - 1, 1)
 
 
@@ -269,7 +269,7 @@ Partial Module XMLExcel
 
         For Each rowElem As Row In wsPart.Worksheet.Descendants(Of Row)().Where( _
                                             (Function(element)
-                                                 Return sourceRange.BeginCell.RowIndex <= element.RowIndex And element.RowIndex <= sourceRange.EndCell.RowIndex
+                                                 Return sourceRange.BeginCell.RowIndex <= element.RowIndex.Value And element.RowIndex.Value <= sourceRange.EndCell.RowIndex
                                              End Function)
                                         )
 
@@ -287,7 +287,7 @@ Partial Module XMLExcel
         UpdateMergeCellsWhenInsertRangeByColumn(wsPart, sourceRange.BeginCell.RowIndex, sourceRange.BeginCell.ColumnIndex, sourceRange.EndCell.RowIndex, sourceRange.EndCell.ColumnIndex, _
                                             sourceRange.BeginCell.RowIndex, beginColumnIndex, count, copy)
 
-        UpdateReferencesWhenChangeRange(wsPart, ImportMode.Row, sourceRange.BeginCell.RowIndex, beginColumnIndex, sourceRange.EndCell.RowIndex, _
+        UpdateReferencesWhenChangeRange(wsPart, RangeActionValues.InsertRange, sourceRange.BeginCell.RowIndex, beginColumnIndex, sourceRange.EndCell.RowIndex, _
                                         beginColumnIndex + sourceRange.Width * count - 1, 1)
 
         UpdateImagesWhenInsertColumnRange(wsPart, sourceRange.BeginCell.RowIndex, sourceRange.BeginCell.ColumnIndex, sourceRange.EndCell.RowIndex, sourceRange.EndCell.ColumnIndex, _

@@ -10,8 +10,6 @@ Partial Module XMLExcel
     ''' A source range ending at one of these limits marks a whole-row or whole-column copy. That
     ''' switches the copy routines to a looser removal rule.
     ''' </summary>
-    Public Const XLMaxColumnNumber As UInt32 = 16384
-    Public Const XLMaxRowNumber As UInt32 = 1048575
 
     ''' <summary>
     ''' Deletes the cells in the given rectangle and shifts the cells to their right leftwards.

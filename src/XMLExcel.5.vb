@@ -11,7 +11,6 @@ Partial Module XMLExcel
     ''' Used as the default end column. An end column equal to this value means whole rows are being
     ''' deleted.
     ''' </summary>
-    Public Const XLMaxColumnNumber = 16384UI
 
     '************************************************************************
     '* Update merge cell range when insert range by column
@@ -127,7 +126,7 @@ Partial Module XMLExcel
         For rowIndex As UInteger = beginRowIndex To endRowIndex
             ' Rows with no element or no height take the default. Example: rows 3-5 with only row
             ' 4 at 30pt gives 30 + 15 + 15 = 60.
-            Dim row As Row = wsPart.Worksheet.Descendants(Of Row)().Where(Function(x) x.RowIndex = rowIndex).FirstOrDefault()
+            Dim row As Row = wsPart.Worksheet.Descendants(Of Row)().Where(Function(x) x.RowIndex.Value = rowIndex).FirstOrDefault()
             If Not row Is Nothing AndAlso Not row.Height Is Nothing Then
                 rowsHeight = rowsHeight + row.Height.Value
             Else
@@ -156,7 +155,7 @@ Partial Module XMLExcel
             defaultColWidth = sheetFormatProperties.DefaultColumnWidth.Value
         End If
         For columnIndex As UInteger = beginColumnIndex To endColumnIndex
-            Dim column As Column = wsPart.Worksheet.Descendants(Of Column)().Where(Function(x) x.ColumnIndex = columnIndex).FirstOrDefault()
+            Dim column As Column = wsPart.Worksheet.Descendants(Of Column)().Where(Function(x) x.Min.Value <= columnIndex AndAlso columnIndex <= x.Max.Value).FirstOrDefault()
             If Not column Is Nothing AndAlso Not column.Width Is Nothing Then
                 columnsWidth = columnsWidth + column.Width.Value
             Else

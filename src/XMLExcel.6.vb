@@ -8,8 +8,6 @@ Imports DV = DocumentFormat.OpenXml.Drawing.Spreadsheet
 Imports DocumentFormat.OpenXml.Packaging
 
 Partial Module XMLExcel
-    Public Const XLMaxColumnNumber As UInt32 = 16384
-    Public Const XLMaxRowNumber As UInt32 = 1048575
     ''' <summary>
     ''' Adjusts picture anchors after deleting columns beginColumnIndex..endColumnIndex inside rows
     ''' beginRowIndex..endRowIndex. The default row range means whole columns. Anchors are moved,
@@ -82,7 +80,7 @@ Partial Module XMLExcel
             ' offset. For example, width 8.43 and digit width 7 give Truncate((2158.08 + 18) / 256
             ' * 7) = 59 px.
             anchorColumnWidth = PixelsToEmu(
-                CInt(Math.Truncate((256 * GetColumnsWidth(wsPart, anchorBeginColumnIndex, anchorEndColumnIndex - 1) + Math.Truncate(128 / maxDigitWidth)) / 256 * maxDigitWidth)),
+                CInt(System.Math.Truncate((256 * GetColumnsWidth(wsPart, anchorBeginColumnIndex, anchorEndColumnIndex - 1) + System.Math.Truncate(128 / maxDigitWidth)) / 256 * maxDigitWidth)),
                 verticalResolution) + anchorEndColumnOffset - anchorBeginColumnOffset
 
             ' An end marker with offset 0 sits on the left edge of its column, so the picture does
@@ -413,14 +411,14 @@ Partial Module XMLExcel
                         ' This is the pixel width of the destination begin column converted to
                         ' EMU, using the same formula as the width calculation in the delete
                         ' routine.
-                        Dim showImageWidth = PixelsToEmu(CInt(Math.Truncate((256 * GetColumnsWidth(wsPart, newColumnBegin, newColumnBegin) + Math.Truncate(128 / maxDigitWidth)) / 256 * maxDigitWidth)), verticalResolution)
+                        Dim showImageWidth = PixelsToEmu(CInt(System.Math.Truncate((256 * GetColumnsWidth(wsPart, newColumnBegin, newColumnBegin) + System.Math.Truncate(128 / maxDigitWidth)) / 256 * maxDigitWidth)), verticalResolution)
                         If anchorBeginColumnOffset >= showImageWidth Then
                             ' chia đôi, phần trôi ra được để vào ô mới
                             newColumnBegin += 1
                             cloneTwoCellAnchor.FromMarker.ColumnOffset.Text = "0"
                         End If
 
-                        showImageWidth = PixelsToEmu(CInt(Math.Truncate((256 * GetColumnsWidth(wsPart, newColumnEnd, newColumnEnd) + Math.Truncate(128 / maxDigitWidth)) / 256 * maxDigitWidth)), verticalResolution)
+                        showImageWidth = PixelsToEmu(CInt(System.Math.Truncate((256 * GetColumnsWidth(wsPart, newColumnEnd, newColumnEnd) + System.Math.Truncate(128 / maxDigitWidth)) / 256 * maxDigitWidth)), verticalResolution)
 
                         ' When the end offset does not fit in the destination column, the end
                         ' moves to the next column with offset 0.

@@ -11,12 +11,10 @@ Partial Module XMLExcel
     ''' <summary>
     ''' the max column No allowed in a EXCEL
     ''' </summary>
-    Public Const XLMaxColumnNumber As UInteger = 16384UI
 
     ''' <summary>
     ''' the max row No allowed in a Worksheet
     ''' </summary>
-    Public Const XLMaxRowNumber As UInteger = 1048575UI
 #Region "图片处理"
     Private Sub UpdateImagesWhenInsertRowRange(
            ByVal wsPart As WorksheetPart,
@@ -287,24 +285,24 @@ Partial Module XMLExcel
                         ' Truncate((256 * width + Truncate(128 / digitWith)) / 256 * digitWith)
                         ' before PixelsToEmu. With width 10 and digitWith 7: (2560 + 18) / 256 * 7
                         ' = 70.49, giving 70 px.
-                        newCellOffset = PixelsToEmu(CInt(Math.Truncate((256 * GetColumnsWidth(wsPart, fromColumn + sourceColumnCount * count, bakToColumn - 1 + sourceColumnCount * count) + Math.Truncate(128 / digitWith)) / 256 * digitWith)), verPixPerInc) + toColumnOffset - fromColumnOffset
-                        Dim startOffset As Long = PixelsToEmu(CInt(Math.Truncate((256 * GetColumnsWidth(wsPart, destBeginColumnIndex, fromColumn - 1) + Math.Truncate(128 / digitWith)) / 256 * digitWith)), verPixPerInc)
+                        newCellOffset = PixelsToEmu(CInt(System.Math.Truncate((256 * GetColumnsWidth(wsPart, fromColumn + sourceColumnCount * count, bakToColumn - 1 + sourceColumnCount * count) + System.Math.Truncate(128 / digitWith)) / 256 * digitWith)), verPixPerInc) + toColumnOffset - fromColumnOffset
+                        Dim startOffset As Long = PixelsToEmu(CInt(System.Math.Truncate((256 * GetColumnsWidth(wsPart, destBeginColumnIndex, fromColumn - 1) + System.Math.Truncate(128 / digitWith)) / 256 * digitWith)), verPixPerInc)
                         SetImageColumnPosition(wsPart, cellAnchor, newCellOffset, destBeginColumnIndex, startOffset + fromColumnOffset, verPixPerInc, digitWith, 0UI, 0UI)
                     ElseIf fromColumn < destBeginColumnIndex And destBeginColumnIndex <= toColumn Then  '图片起始列在目标第一列左侧，结尾列行号大于等于目标左侧, 让其在此目标列向右移动一个目标列宽度
                         Dim destWidth As Double = GetColumnsWidth(wsPart, fromColumn, destBeginColumnIndex - 1) + GetColumnsWidth(wsPart, destBeginColumnIndex + sourceColumnCount * count, destBeginColumnIndex + sourceColumnCount * count + bakToColumn - destBeginColumnIndex - 1)
-                        newCellOffset = PixelsToEmu(CInt(Math.Truncate((256 * destWidth + Math.Truncate(128 / digitWith)) / 256 * digitWith)), verPixPerInc) + toColumnOffset - fromColumnOffset
+                        newCellOffset = PixelsToEmu(CInt(System.Math.Truncate((256 * destWidth + System.Math.Truncate(128 / digitWith)) / 256 * digitWith)), verPixPerInc) + toColumnOffset - fromColumnOffset
                         '设置开始位置
                         SetImageColumnPosition(wsPart, cellAnchor, newCellOffset, fromColumn, fromColumnOffset, verPixPerInc, digitWith, 0UI, 0UI)
                     End If
                 Case Xdr.EditAsValues.OneCell '内容大小会改变
                     If destBeginColumnIndex <= fromColumn Then     '图片完全在目标列的右侧, 让其右移
                         If destRange = XLMaxRowNumber Then
-                            newCellOffset = PixelsToEmu(CInt(Math.Truncate((256 * GetColumnsWidth(wsPart, fromColumn + sourceColumnCount * count, bakToColumn - 1 + sourceColumnCount * count) + Math.Truncate(128 / digitWith)) / 256 * digitWith)), verPixPerInc) + toColumnOffset - fromColumnOffset
+                            newCellOffset = PixelsToEmu(CInt(System.Math.Truncate((256 * GetColumnsWidth(wsPart, fromColumn + sourceColumnCount * count, bakToColumn - 1 + sourceColumnCount * count) + System.Math.Truncate(128 / digitWith)) / 256 * digitWith)), verPixPerInc) + toColumnOffset - fromColumnOffset
                             '设置开始位置
                             SetImageColumnPosition(wsPart, cellAnchor, newCellOffset, fromColumn + sourceColumnCount * count, fromColumnOffset, verPixPerInc, digitWith, 0UI, 0UI)
 
                         Else
-                            newCellOffset = PixelsToEmu(CInt(Math.Truncate((256 * GetColumnsWidth(wsPart, fromColumn, bakToColumn - 1) + Math.Truncate(128 / digitWith)) / 256 * digitWith)), verPixPerInc) + toColumnOffset - fromColumnOffset
+                            newCellOffset = PixelsToEmu(CInt(System.Math.Truncate((256 * GetColumnsWidth(wsPart, fromColumn, bakToColumn - 1) + System.Math.Truncate(128 / digitWith)) / 256 * digitWith)), verPixPerInc) + toColumnOffset - fromColumnOffset
                             '设置开始位置
                             SetImageColumnPosition(wsPart, cellAnchor, newCellOffset, fromColumn + sourceColumnCount * count, fromColumnOffset, verPixPerInc, digitWith, 0UI, 0UI)
 
@@ -312,7 +310,7 @@ Partial Module XMLExcel
                     ElseIf fromColumn < destBeginColumnIndex And destBeginColumnIndex <= toColumn Then  '图片起始列在目标第一列左侧，截止列大于等于目标第一列, 让其在此目标列向右移动一个目标列宽度
                         If destRange = XLMaxRowNumber Then
                             Dim destWidth As Double = GetColumnsWidth(wsPart, fromColumn, destBeginColumnIndex - 1) + GetColumnsWidth(wsPart, destBeginColumnIndex + sourceColumnCount * count, destBeginColumnIndex + sourceColumnCount * count + bakToColumn - destBeginColumnIndex - 1)
-                            newCellOffset = PixelsToEmu(CInt(Math.Truncate((256 * destWidth + Math.Truncate(128 / digitWith)) / 256 * digitWith)), verPixPerInc) + toColumnOffset - fromColumnOffset
+                            newCellOffset = PixelsToEmu(CInt(System.Math.Truncate((256 * destWidth + System.Math.Truncate(128 / digitWith)) / 256 * digitWith)), verPixPerInc) + toColumnOffset - fromColumnOffset
                             '设置开始位置
                             SetImageColumnPosition(wsPart, cellAnchor, newCellOffset, fromColumn, fromColumnOffset, verPixPerInc, digitWith, 0UI, 0UI)
 
@@ -349,12 +347,12 @@ Partial Module XMLExcel
                         ' pixel width moves to the next column with the offset reset to 0.
                         If destRange < XLMaxRowNumber Then
                             '判断如果开始偏移大于起始列尺寸，开始列+1，转移距离到下一列
-                            If fromColumnOffset >= PixelsToEmu(CInt(Math.Truncate((256 * GetColumnsWidth(wsPart, newtoRow, newtoRow) + Math.Truncate(128 / digitWith)) / 256 * digitWith)), verPixPerInc) Then
+                            If fromColumnOffset >= PixelsToEmu(CInt(System.Math.Truncate((256 * GetColumnsWidth(wsPart, newtoRow, newtoRow) + System.Math.Truncate(128 / digitWith)) / 256 * digitWith)), verPixPerInc) Then
                                 newtoRow += 1
                                 CType(newCellAnchor.FromMarker.ColumnOffset, DocumentFormat.OpenXml.OpenXmlLeafTextElement).Text = "0"
                             End If
                             '判断如果结束偏移大于起始列尺寸，结束列+1，转移距离到下一列
-                            If toColumnOffset >= PixelsToEmu(CInt(Math.Truncate((256 * GetColumnsWidth(wsPart, newtoCol, newtoCol) + Math.Truncate(128 / digitWith)) / 256 * digitWith)), verPixPerInc) Then
+                            If toColumnOffset >= PixelsToEmu(CInt(System.Math.Truncate((256 * GetColumnsWidth(wsPart, newtoCol, newtoCol) + System.Math.Truncate(128 / digitWith)) / 256 * digitWith)), verPixPerInc) Then
                                 newtoCol += 1
                                 CType(newCellAnchor.ToMarker.ColumnOffset, DocumentFormat.OpenXml.OpenXmlLeafTextElement).Text = "0"
                             End If
@@ -382,12 +380,12 @@ Partial Module XMLExcel
 
         ' ToArray is needed because breaks are removed while looping. Both counters drop by one
         ' for each break inside the deleted rows.
-        For Each break In rb.Descendants(Of [Break])().Where(Function(a) a.Id >= beginRowIndex And a.Id <= endRowIndex).ToArray
+        For Each break In rb.Descendants(Of [Break])().Where(Function(a) a.Id.Value >= beginRowIndex And a.Id.Value <= endRowIndex).ToArray
             break.Remove()
             rb.ManualBreakCount.Value -= 1
             rb.Count.Value -= 1
         Next
-        For Each break In rb.Descendants(Of [Break])().Where(Function(a) a.Id > endRowIndex).ToArray
+        For Each break In rb.Descendants(Of [Break])().Where(Function(a) a.Id.Value > endRowIndex).ToArray
             ' Later breaks move up by the number of deleted rows; deleting rows 5..7 moves a break
             ' at 10 to 7.
             break.Id.Value -= endRowIndex - beginRowIndex + 1

@@ -13,9 +13,9 @@ Partial Module XMLExcel
         If rowBreaks IsNot Nothing Then
             ' ToArray takes a snapshot so the Ids can be changed while iterating.
             Dim breaks = (From br In rowBreaks.Descendants(Of Break)()
-                          Where br.Id >= beginRowIndex).ToArray()
+                          Where br.Id.Value >= beginRowIndex).ToArray()
             For Each rowBreak As Break In breaks
-                rowBreak.Id += height
+                rowBreak.Id.Value += CUInt(height)
             Next
         End If
     End Sub
@@ -28,7 +28,7 @@ Partial Module XMLExcel
         Dim colBreaks As ColumnBreaks = wsPart.Worksheet.GetFirstChild(Of ColumnBreaks)()
         If colBreaks IsNot Nothing Then
             Dim breaks = (From br In colBreaks.Descendants(Of Break)()
-                          Where br.Id >= beginColumnIndex AndAlso br.Id <= endColumnIndex).ToArray()
+                          Where br.Id.Value >= beginColumnIndex AndAlso br.Id.Value <= endColumnIndex).ToArray()
             For Each colBreak As Break In breaks
                 colBreak.Remove()
                 ' ManualBreakCount and Count each drop by one per removed break, so they track the
@@ -37,10 +37,10 @@ Partial Module XMLExcel
                 colBreaks.Count.Value -= 1UI
             Next
             breaks = (From br In colBreaks.Descendants(Of Break)()
-                      Where br.Id > endColumnIndex).ToArray()
+                      Where br.Id.Value > endColumnIndex).ToArray()
             For Each colBreak As Break In breaks
                 ' Deleting columns 3 to 5 moves a break at column 8 to column 5.
-                colBreak.Id -= (endColumnIndex - beginColumnIndex) + 1UI
+                colBreak.Id.Value -= (endColumnIndex - beginColumnIndex) + 1UI
             Next
             ' An empty ColumnBreaks element is removed rather than left with a zero count.
             If colBreaks.Count.Value <= 0UI Then colBreaks.Remove()
@@ -53,9 +53,9 @@ Partial Module XMLExcel
         Dim colBreaks As ColumnBreaks = wsPart.Worksheet.GetFirstChild(Of ColumnBreaks)()
         If colBreaks IsNot Nothing Then
             Dim breaks = (From br In colBreaks.Descendants(Of Break)()
-                          Where br.Id >= beginColumnIndex).ToArray()
+                          Where br.Id.Value >= beginColumnIndex).ToArray()
             For Each colBreak As Break In breaks
-                colBreak.Id += width
+                colBreak.Id.Value += CUInt(width)
             Next
         End If
     End Sub
@@ -266,27 +266,27 @@ Partial Module XMLExcel
         Return rangeString
     End Function
     ''' <summary>
-    ''' Routes one range string to the handler for action. shiftDirection is read against a
-    ''' different enum for each action. Any other action returns the text unchanged.
+    ''' Routes one range string to the handler for action, shiftDirection ByRow or ByColumn.
+    ''' Any other action returns the text unchanged.
     ''' </summary>
     Private Function ReplaceRangeStringWhenChangeRange(formuaText As String, action As Int16, sheetName As String, beginRowIndex As Integer, beginColumnIndex As Integer, endRowIndex As Integer, endColumnIndex As Integer, shiftDirection As Int16) As String
         Select Case action
-            Case XLChangeTypeEnum.xlcDeleteSheet
+            Case RangeActionValues.DeleteSheet
                 formuaText = ReplaceRangeStringWhenDeleteSheet(formuaText, sheetName)
-            Case XLChangeTypeEnum.xlcDeleteRange
-                If shiftDirection = XLDeleteShiftEnum.xlShiftToLeft Then
+            Case RangeActionValues.DeleteRange
+                If shiftDirection = ShiftDirectionValues.ByRow Then
                     formuaText = ReplaceRangeStringWhenDeleteRangeByRow(formuaText, sheetName, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex)
                 Else
                     formuaText = ReplaceRangeStringWhenDeleteRangeByColumn(formuaText, sheetName, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex)
                 End If
-            Case XLChangeTypeEnum.xlcInsertRange
-                If shiftDirection = XLInsertShiftEnum.xlShiftToRight Then
+            Case RangeActionValues.InsertRange
+                If shiftDirection = ShiftDirectionValues.ByRow Then
                     formuaText = ReplaceRangeStringWhenInsertRangeByRow(formuaText, sheetName, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex)
                 Else
                     formuaText = ReplaceRangeStringWhenInsertRangeByColumn(formuaText, sheetName, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex)
                 End If
-            Case XLChangeTypeEnum.xlcCopyRange
-                If shiftDirection = XLMoveCopyRangeDirectionEnum.xlMoveRangeByRow Then
+            Case RangeActionValues.CopyRange
+                If shiftDirection = ShiftDirectionValues.ByRow Then
                     ' For copies the begin indexes carry the source position and the end indexes
                     ' the destination.
                     formuaText = ReplaceRangeStringWhenCopyRangeByRow(formuaText, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex)

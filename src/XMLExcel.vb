@@ -138,7 +138,7 @@ Partial Friend Module XMLExcel
     Friend Function XLGetColumn(ByVal worksheetPart As WorksheetPart, ByVal columnIndex As UInteger) As Column
         ' The first Column element whose Min..Max span contains the index, or Nothing.
         Dim columns As IEnumerable(Of Column) = worksheetPart.Worksheet.Descendants(Of Column)().Where(Function(c)
-                                                                                                            Return ((c.Min <= columnIndex) AndAlso (columnIndex <= c.Max))
+                                                                                                            Return ((c.Min.Value <= columnIndex) AndAlso (columnIndex <= c.Max.Value))
                                                                                                         End Function)
 
         If columns.Count > 0 Then
@@ -191,10 +191,10 @@ Partial Friend Module XMLExcel
 
         ' Bounds are inclusive, so the overlap runs from the larger begin to the smaller end.
         ' Touching edges, such as 1..3 and 3..5, count as intersecting.
-        x3 = Math.Max(beginX1, beginX2)
-        y3 = Math.Max(beginY1, beginY2)
-        x4 = Math.Min(endX1, endX2)
-        y4 = Math.Min(endY1, endY2)
+        x3 = System.Math.Max(beginX1, beginX2)
+        y3 = System.Math.Max(beginY1, beginY2)
+        x4 = System.Math.Min(endX1, endX2)
+        y4 = System.Math.Min(endY1, endY2)
 
         If (x3 > x4 Or y3 > y4) Then
             Return False

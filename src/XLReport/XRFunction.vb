@@ -804,7 +804,7 @@ Namespace XLReport
                 '-- 1. Get ReportType
                 Select Case ReportType.ToUpper
                     Case "FIX"
-                        StartUp.xlrpt.ReportType = XLReportEngine.ReportTypes.StaticReport
+                        StartUp.xlrpt.ReportType = Report.ReportTypeValues.FixTable
                         ' A static report copies the range only when COPYRANGE was given.
                         If IsCopyRange = "Y" Then
                             StartUp.xlrpt.IsCopyRange = True
@@ -812,7 +812,7 @@ Namespace XLReport
                             StartUp.xlrpt.IsCopyRange = False
                         End If
                     Case "VAR", ""
-                        StartUp.xlrpt.ReportType = XLReportEngine.ReportTypes.DynamicReport
+                        StartUp.xlrpt.ReportType = Report.ReportTypeValues.VarTable
                         ' A dynamic report, the default, copies unless RANGE was given.
                         If IsCopyRange = "N" Then
                             StartUp.xlrpt.IsCopyRange = False
@@ -830,9 +830,9 @@ Namespace XLReport
                 Select Case FillOrder.ToUpper
                     ' An empty FILLORDER means by row.
                     Case "ROW", "ROWRANGE", ""
-                        StartUp.xlrpt.FillOrder = XLReportEngine.FillOrders.ByRow
+                        StartUp.xlrpt.FillOrder = 0
                     Case "COL", "COLRANGE"
-                        StartUp.xlrpt.FillOrder = XLReportEngine.FillOrders.ByColumn
+                        StartUp.xlrpt.FillOrder = 1
                     Case Else
                         StartUp.xrf.WriteErrLog(StartUp.xrf.LogWriter, _
                         "Syntax error. Unknown value " & """" & FillOrder & """" & " for the parameter " & _
@@ -854,11 +854,11 @@ Namespace XLReport
                 ' Any unrecognised NODATA value means no action.
                 Select Case NoData.ToUpper
                     Case "DELRANGE"
-                        StartUp.xlrpt.NoDataAction = XLReportEngine.NoDataActions.DeleteRange
+                        StartUp.xlrpt.NoDataAction = Report.NoDataActionValues.DeleteRange
                     Case "DELSHEET"
-                        StartUp.xlrpt.NoDataAction = XLReportEngine.NoDataActions.DeleteSheet
+                        StartUp.xlrpt.NoDataAction = Report.NoDataActionValues.DeleteSheet
                     Case Else
-                        StartUp.xlrpt.NoDataAction = XLReportEngine.NoDataActions.None
+                        StartUp.xlrpt.NoDataAction = Report.NoDataActionValues.DoNothing
                 End Select
 
                 StartUp.xrf.WriteLog(StartUp.xrf.LogWriter, SQL, False)
@@ -917,14 +917,14 @@ Namespace XLReport
                 '-- 1. Get ReportType
                 Select Case ReportType.ToUpper
                     Case "FIX"
-                        StartUp.xlrpt.ReportType = XLReportEngine.ReportTypes.StaticReport
+                        StartUp.xlrpt.ReportType = Report.ReportTypeValues.FixTable
                         If IsCopyRange = "Y" Then
                             StartUp.xlrpt.IsCopyRange = True
                         Else
                             StartUp.xlrpt.IsCopyRange = False
                         End If
                     Case "VAR", ""
-                        StartUp.xlrpt.ReportType = XLReportEngine.ReportTypes.DynamicReport
+                        StartUp.xlrpt.ReportType = Report.ReportTypeValues.VarTable
                         If IsCopyRange = "N" Then
                             StartUp.xlrpt.IsCopyRange = False
                         Else
@@ -940,9 +940,9 @@ Namespace XLReport
                 '-- 2. Get FillOrder
                 Select Case FillOrder.ToUpper
                     Case "ROW", "ROWRANGE", ""
-                        StartUp.xlrpt.FillOrder = XLReportEngine.FillOrders.ByRow
+                        StartUp.xlrpt.FillOrder = 0
                     Case "COL", "COLRANGE"
-                        StartUp.xlrpt.FillOrder = XLReportEngine.FillOrders.ByColumn
+                        StartUp.xlrpt.FillOrder = 1
                     Case Else
                         StartUp.xrf.WriteErrLog(StartUp.xrf.LogWriter, _
                         "Syntax error. Unknown value " & """" & FillOrder & """" & " for the parameter " & _
@@ -961,11 +961,11 @@ Namespace XLReport
                 If StartUp.xlrpt.RangeCount <> 2 Then StartUp.xlrpt.RangeCount = 1
                 Select Case NoData.ToUpper
                     Case "DELRANGE"
-                        StartUp.xlrpt.NoDataAction = XLReportEngine.NoDataActions.DeleteRange
+                        StartUp.xlrpt.NoDataAction = Report.NoDataActionValues.DeleteRange
                     Case "DELSHEET"
-                        StartUp.xlrpt.NoDataAction = XLReportEngine.NoDataActions.DeleteSheet
+                        StartUp.xlrpt.NoDataAction = Report.NoDataActionValues.DeleteSheet
                     Case Else
-                        StartUp.xlrpt.NoDataAction = XLReportEngine.NoDataActions.None
+                        StartUp.xlrpt.NoDataAction = Report.NoDataActionValues.DoNothing
                 End Select
 
                 StartUp.xrf.WriteLog(StartUp.xrf.LogWriter, SQL, False)
