@@ -161,7 +161,8 @@ Partial Module XMLExcel
     ''' <summary>
     ''' Inserts one copy of the source cells in targetRow, as InsertSourceCellsInRow does, with
     ''' record recordNumber written into the cells of the fields of level dataGroupLevel and the
-    ''' levels inside it. The source cells are at their template columns in the same row.
+    ''' levels inside it. The source cells are at their template columns in the same row; the
+    ''' record is written into these clones before InsertSourceCellsInRow copies them.
     ''' </summary>
     ''' <param name="sharedStringPart">Shared strings of the workbook; Nothing makes one</param>
     ''' <param name="newCellsInRow">Cloned source cells</param>
