@@ -402,7 +402,7 @@ Partial Module XMLExcel
                 Dim curRowIndex As UInteger = srcRow.RowIndex.Value
                 For Each curCell As Cell In clonedRow.Elements(Of Cell)().ToArray()
                     Dim index As UInteger = GetColumnIndex(curCell.CellReference.Value)
-                    If Not range.IsEntireRow AndAlso index < range.BeginCell.ColumnIndex And index > range.EndCell.ColumnIndex Then
+                    If Not range.IsEntireRow AndAlso (index < range.BeginCell.ColumnIndex Or index > range.EndCell.ColumnIndex) Then
                         curCell.Remove()
                     Else
                         ' 2015-07-12
@@ -536,7 +536,7 @@ Partial Module XMLExcel
         ' Compile error was changed by following code
         Dim targetRows As Row() = ( _
             From r In wsPart.Worksheet.Descendants(Of Row)() _
-            Where r.RowIndex.Value > rowIndex _
+            Where r.RowIndex.Value >= rowIndex _
             Order By r.RowIndex.Value Descending).ToArray()
 
         ' 2015-07-14

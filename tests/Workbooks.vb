@@ -89,17 +89,17 @@ Module Workbooks
 
     ''' <summary>
     ''' The text of a cell as Excel would show it before formatting: shared and inline strings
-    ''' resolved, numbers as stored; Nothing when the cell is absent.
+    ''' resolved, numbers as stored, a formula as "=" and its text; Nothing when the cell is absent.
     ''' </summary>
     Function CellText(wsPart As WorksheetPart, ref As String) As String
         Dim cell = wsPart.Worksheet.Descendants(Of Cell)().FirstOrDefault(Function(c) c.CellReference.Value = ref)
         If cell Is Nothing Then Return Nothing
+        If cell.CellFormula IsNot Nothing Then Return "=" & cell.CellFormula.Text
+        If cell.CellValue Is Nothing OrElse cell.CellValue.Text = "" Then Return ""
         If cell.DataType IsNot Nothing AndAlso cell.DataType.Value = CellValues.SharedString Then
             Dim sst = wsPart.GetParentParts().OfType(Of WorkbookPart)().First().SharedStringTablePart.SharedStringTable
             Return sst.Elements(Of SharedStringItem)().ElementAt(Integer.Parse(cell.CellValue.Text)).InnerText
         End If
-        If cell.DataType IsNot Nothing AndAlso cell.DataType.Value = CellValues.InlineString Then Return cell.InlineString.InnerText
-        If cell.CellValue Is Nothing Then Return ""
         Return cell.CellValue.Text
     End Function
 

@@ -1,0 +1,74 @@
+Imports DocumentFormat.OpenXml.Packaging
+Imports DocumentFormat.OpenXml.Spreadsheet
+
+''' <summary>
+''' The Excel module as the report engine calls it, on workbooks made here.
+''' </summary>
+Public Class XMLExcelTests
+
+    Private Function Field(index As Short, type As XMLExcel.DataTypeValues, row As Integer, column As Integer) As XMLExcel.FieldStruct
+        Dim f As New XMLExcel.FieldStruct With {.Index = index, .Type = type}
+        f.Cell.RowIndex = row
+        f.Cell.ColumnIndex = column
+        Return f
+    End Function
+
+    <Fact>
+    Public Sub RecordsPutByRowAndByColumnLandWithTheirTypes()
+        Dim file = CreateWorkbook(Path.Combine(NewFolder(), "w.xlsx"), OneSheet("A1=Head", "A2=x", "F1=x"))
+        Dim data(,) As Object = {{"apple", 3.5, #1/5/2024#}, {"pear", 5, #2/6/2024#}}
+        Using doc = SpreadsheetDocument.Open(file, True)
+            Dim ws = SheetPart(doc)
+            Dim byRow = {Field(0, XMLExcel.DataTypeValues.StringType, 2, 1), Field(1, XMLExcel.DataTypeValues.NumericType, 2, 2), Field(2, XMLExcel.DataTypeValues.DateType, 2, 3)}
+            XMLExcel.XLPutNullRecord(ws, byRow)
+            XMLExcel.XLPutDataByRow(ws, data, 2, byRow, New XMLExcel.RangeStruct("", 2, 1, 2, 3))
+            Dim byColumn = {Field(0, XMLExcel.DataTypeValues.StringType, 1, 6), Field(1, XMLExcel.DataTypeValues.NumericType, 2, 6), Field(2, XMLExcel.DataTypeValues.DateType, 3, 6)}
+            XMLExcel.XLPutNullRecord(ws, byColumn)
+            XMLExcel.XLPutDataByColumn(ws, data, 2, byColumn, New XMLExcel.RangeStruct("", 1, 6, 3, 6))
+
+            Assert.Equal({"apple", "3.5", "45296", "pear", "5", "45328"}, {"A2", "B2", "C2", "A3", "B3", "C3"}.Select(Function(r) CellText(ws, r)))
+            Assert.Equal({"apple", "3.5", "45296", "pear", "5", "45328"}, {"F1", "F2", "F3", "G1", "G2", "G3"}.Select(Function(r) CellText(ws, r)))
+            Dim cells = ws.Worksheet.Descendants(Of Cell)().ToDictionary(Function(c) c.CellReference.Value)
+            Assert.Equal(CellValues.SharedString, cells("G1").DataType.Value)
+            Assert.True(cells("G2").DataType Is Nothing OrElse cells("G2").DataType.Value = CellValues.Number)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub InsertingRowsMovesRowsMergesAndFormulasBelow()
+        Dim file = CreateWorkbook(Path.Combine(NewFolder(), "w.xlsx"), OneSheet("A2=x", "B2=#1", "A3=Total", "B3=|=SUM(B2:B2)+B4", "B4=#7"))
+        Using doc = SpreadsheetDocument.Open(file, True)
+            Dim ws = SheetPart(doc)
+            ws.Worksheet.AppendChild(New MergeCells(New MergeCell() With {.Reference = "A4:C4"}))
+            XMLExcel.XLInsertRowsFrom(ws, 2, 2, 3, 2, True)
+
+            Assert.Equal({"x", "1", "x", "1", "Total", "7"}, {"A3", "B3", "A4", "B4", "A5", "B6"}.Select(Function(r) CellText(ws, r)))
+            Dim total = ws.Worksheet.Descendants(Of Cell)().Single(Function(c) c.CellReference.Value = "B5")
+            Assert.Equal("SUM(B2:B2)+B6", total.CellFormula.Text)
+            Assert.Equal("A6:C6", ws.Worksheet.Descendants(Of MergeCell)().Single().Reference.Value)
+            Assert.Equal(ws.Worksheet.Descendants(Of Row)().Count(), ws.Worksheet.Descendants(Of Row)().Select(Function(r) r.RowIndex.Value).Distinct().Count())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CopyingARangeByRowCopiesItsCells()
+        Dim file = CreateWorkbook(Path.Combine(NewFolder(), "w.xlsx"), OneSheet("A2=a", "B2=#2", "C2=keep", "C5=other"))
+        Using doc = SpreadsheetDocument.Open(file, True)
+            Dim ws = SheetPart(doc)
+            XMLExcel.XLCopyRangeByRow(ws, XMLExcel.XLGetRange("A2:B2"), 5)
+            Assert.Equal({"a", "2", "other"}, {"A5", "B5", "C5"}.Select(Function(r) CellText(ws, r)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RangesAndColumnNamesAreParsed()
+        Dim range = XMLExcel.XLGetRange("'My Sheet'!$B$3:D7")
+        Assert.Equal({3, 2, 7, 4, 5, 3}, {range.BeginCell.RowIndex, range.BeginCell.ColumnIndex, range.EndCell.RowIndex, range.EndCell.ColumnIndex, range.Height, range.Width})
+        Assert.True(range.BeginCell.IsAbsoluteRow)
+        Assert.True(XMLExcel.XLGetRange("2:3").IsEntireRow)
+        Assert.True(XMLExcel.XLGetRange("B:C").IsEntireColumn)
+        Assert.Equal({"A", "Z", "AB", "XFD"}, {1, 26, 28, 16384}.Select(Function(n) XMLExcel.ColumnNumberToName(n)))
+        Assert.Equal(16384UI, XMLExcel.ColumnNameToNumber("xfd"))
+    End Sub
+
+End Class
