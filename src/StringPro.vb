@@ -410,16 +410,16 @@ Module StringPro
 			If My.Computer.FileSystem.DirectoryExists(strDirName) Then
 				Return True
 			End If
-			' The trailing "\" makes the loop also create the last folder.
-			If Right(strDirName, 1) <> "\" Then strDirName = strDirName & "\"
+			' The trailing separator makes the loop also create the last folder.
+			If Right(strDirName, 1) <> IO.Path.DirectorySeparatorChar Then strDirName = strDirName & IO.Path.DirectorySeparatorChar
 			MakePathAux = False
 			intPos = 0
-			' The first segment, such as "C:", is never created; creating starts at the second
-			' "\".
-			intNext = InStr(intPos + 1, strDirName, "\")
+			' The first segment, such as "C:" (or "" before the root "/"), is never created;
+			' creating starts at the second separator.
+			intNext = InStr(intPos + 1, strDirName, IO.Path.DirectorySeparatorChar)
 			intPos = intNext
 			Do
-				intNext = InStr(intPos + 1, strDirName, "\")
+				intNext = InStr(intPos + 1, strDirName, IO.Path.DirectorySeparatorChar)
 				intPos = intNext
 				If intPos > 0 Then
 					Dim strPath As String = Left(strDirName, intNext - 1)

@@ -309,12 +309,16 @@ Namespace XLReport
                     ' A line whose first non-blank character is "@" starts a function. While SQL
                     ' is being collected, it ends the previous function instead: IsReady is set
                     ' and LineBuffer is left as it is, so the next GetFunction parses this same
-                    ' line as the new header.
+                    ' line as the new header. Otherwise what a failed or unfinished header left
+                    ' is dropped, as GetFunction does.
                     If Mid(StartUp.xrf.LineBuffer, idx, 1) = "@" Then
                         If ParsingStatus = ParsingFlags.SQL Then
                             IsReady = True
                             Return
                         Else
+                            Initialize()
+                            ReDim GroupString(MaxGroupsCount - 1)
+                            ReDim GroupRangeString(MaxGroupsCount - 1)
                             ParsingStatus = ParsingFlags.FunctionFlag
                         End If
                     End If
