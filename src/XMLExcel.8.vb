@@ -267,9 +267,11 @@ Partial Module XMLExcel
     End Function
     ''' <summary>
     ''' Routes one range string to the handler for action, shiftDirection ByRow or ByColumn.
-    ''' Any other action returns the text unchanged.
+    ''' Any other action returns the text unchanged. A reference in the quoted form 'My Sheet'!A1
+    ''' is matched with the quoted sheet name.
     ''' </summary>
     Private Function ReplaceRangeStringWhenChangeRange(formuaText As String, action As Int16, sheetName As String, beginRowIndex As Integer, beginColumnIndex As Integer, endRowIndex As Integer, endColumnIndex As Integer, shiftDirection As Int16) As String
+        If formuaText.StartsWith("'" & sheetName & "'!") Then sheetName = "'" & sheetName & "'"
         Select Case action
             Case RangeActionValues.DeleteSheet
                 formuaText = ReplaceRangeStringWhenDeleteSheet(formuaText, sheetName)
