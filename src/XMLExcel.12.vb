@@ -97,8 +97,8 @@ Partial Module XMLExcel
         Select Case dataType
             Case DataTypeValues.StringType
                 ' Defined name text is a formula, so a string must be quoted: ABC is stored as
-                ' "ABC".
-                definedName.Text = """" & value.ToString() & """"
+                ' "ABC", and A"B as "A""B".
+                definedName.Text = """" & value.ToString().Replace("""", """""") & """"
             Case DataTypeValues.DateType
                 ' value is typed Object, so this call is late bound and needs a Date at run time.
                 definedName.Text = value.ToOADate().ToString()
