@@ -686,7 +686,7 @@ Friend Class XrfFile
         DSConnected(shtIdx) = ConnectDataSource(shtIdx)
         If DSConnected(shtIdx) Then shtConnectionCount = shtConnectionCount + 1
       Next
-      System.Windows.Forms.Application.DoEvents()
+      If StartUp.isInWinMode Then System.Windows.Forms.Application.DoEvents()
       If IsCanceled Then Throw New ApplicationException("Interrupted by user.")
       Call CreateReportFile()
       If shtConnectionCount > 0 Then Call ProcessText(srText, txtText)
