@@ -101,9 +101,9 @@ Partial Module XMLExcel
                 definedName.Text = """" & value.ToString().Replace("""", """""") & """"
             Case DataTypeValues.DateType
                 ' value is typed Object, so this call is late bound and needs a Date at run time.
-                definedName.Text = value.ToOADate().ToString()
+                definedName.Text = Convert.ToString(value.ToOADate(), Globalization.CultureInfo.InvariantCulture)
             Case Else
-                definedName.Text = value.ToString()
+                definedName.Text = Convert.ToString(value, Globalization.CultureInfo.InvariantCulture)
         End Select
         result = True
         Return result

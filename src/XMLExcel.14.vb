@@ -263,7 +263,7 @@ Partial Module XMLExcel
                 Else
                     ' Dates are stored as OLE Automation serial numbers, the form Excel expects
                     ' for date cells.
-                    DataToCellValue = dataValue.ToOADate().ToString()
+                    DataToCellValue = Convert.ToString(dataValue.ToOADate(), Globalization.CultureInfo.InvariantCulture)
                 End If
 
             Case DataTypeValues.StringType
@@ -276,7 +276,7 @@ Partial Module XMLExcel
                 If dataValue Is Nothing Then
                     DataToCellValue = String.Empty
                 Else
-                    DataToCellValue = dataValue.ToString()
+                    DataToCellValue = Convert.ToString(dataValue, Globalization.CultureInfo.InvariantCulture)
                 End If
         End Select
 

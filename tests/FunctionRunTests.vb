@@ -23,6 +23,19 @@ Public Class FunctionRunTests
         End Using
     End Function
 
+    ''' <summary>
+    ''' Runs as RunReport does, in a culture that writes numbers with a decimal comma.
+    ''' </summary>
+    Private Function RunReportInGerman(dir As String, sql As String) As String
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Return RunReport(dir, sql)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Function
+
     <Fact>
     Public Sub ExecSqlRunsItsSqlUpToTheTenthFunction()
         Dim dir = NewData()
@@ -40,11 +53,11 @@ Public Class FunctionRunTests
     Public Sub NameWritesTheFirstRowIntoNamesByType()
         Dim dir = NewData()
         CreateWorkbook(Path.Combine(dir, "t.xlsx"), OneSheet("A1=|=Fruit"), {"Fruit=Sheet1!$A$1", "Qty=Sheet1!$A$2", "Day=Sheet1!$A$3"})
-        Dim log = RunReport(dir, "@1 = NAME(NAME=Fruit,Qty,Day) select name || ' ""ok""', qty, day from t order by qty desc")
+        Dim log = RunReportInGerman(dir, "@1 = NAME(NAME=Fruit,Qty,Day) select name || ' ""ok""', qty / 2.0, day from t order by qty desc")
         Assert.DoesNotContain("Error", log)
         Using doc = OpenReport(dir)
             Dim names = doc.WorkbookPart.Workbook.Descendants(Of DefinedName)().Select(Function(d) d.Text)
-            Assert.Equal({"""pear """"ok""""""", "5", "45328"}, names)
+            Assert.Equal({"""pear """"ok""""""", "2.5", "45328"}, names)
         End Using
     End Sub
 
@@ -61,11 +74,11 @@ Public Class FunctionRunTests
                 New C.SeriesText(New C.StringReference(New C.Formula("'My Chart'!$A$4"))),
                 New C.Values(New C.NumberReference(New C.Formula("'My Chart'!$B$2:$B$3"))))))))
         End Using
-        Dim log = RunReport(dir, "@1 = CHART(SHEET=""My Chart"" CELL=A2,B2 RANGECOUNT=2) select name, qty from t order by qty")
+        Dim log = RunReportInGerman(dir, "@1 = CHART(SHEET=""My Chart"" CELL=A2,B2 RANGECOUNT=2) select name, qty / 2.0 from t order by qty")
         Assert.DoesNotContain("Error", log)
         Using doc = OpenReport(dir)
             Dim sheet = SheetPart(doc, "My Chart")
-            Assert.Equal({"apple", "3", "pear", "5", "plum", "7", "Total"}, {"A2", "B2", "A3", "B3", "A4", "B4", "A5"}.Select(Function(r) CellText(sheet, r)))
+            Assert.Equal({"apple", "1.5", "pear", "2.5", "plum", "3.5", "Total"}, {"A2", "B2", "A3", "B3", "A4", "B4", "A5"}.Select(Function(r) CellText(sheet, r)))
             Assert.Equal({"'My Chart'!$A$5", "'My Chart'!$B$2:$B$4"},
                          sheet.DrawingsPart.ChartParts.First().ChartSpace.Descendants(Of C.Formula)().Select(Function(f) f.Text))
         End Using
