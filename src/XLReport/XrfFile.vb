@@ -679,7 +679,7 @@ Friend Class XrfFile
           Throw New Exception("Failed to create the report file """ & ActualReportFileName & """. " & ex.Message)
         End Try
       End If
-      If FileConverter.Converters.Count <= 0 Then Call WriteLog(LogWriter, "Warning: The file """ & My.Application.Info.DirectoryPath & "\xconv.cfg"" does not exist. You can not convert file format.", True)
+      If FileConverter.Converters.Count <= 0 Then Call WriteLog(LogWriter, "Warning: The file """ & Path.Combine(My.Application.Info.DirectoryPath, "xconv.cfg") & """ does not exist. You can not convert file format.", True)
       If DataSources.Count <= 0 Then Call WriteLog(LogWriter, "Warning: None of data sources is defined.", True)
       shtConnectionCount = 0
       For shtIdx = 0 To DataSources.Count - 1
