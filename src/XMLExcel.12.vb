@@ -94,6 +94,8 @@ Partial Module XMLExcel
         If definedName Is Nothing Then
             Return result
         End If
+        ' A NULL of any type is written as the empty string "", as REPORT leaves its cell empty.
+        If value Is DBNull.Value Then dataType = DataTypeValues.StringType
         Select Case dataType
             Case DataTypeValues.StringType
                 ' Defined name text is a formula, so a string must be quoted: ABC is stored as

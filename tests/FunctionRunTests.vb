@@ -52,12 +52,14 @@ Public Class FunctionRunTests
     <Fact>
     Public Sub NameWritesTheFirstRowIntoNamesByType()
         Dim dir = NewData()
-        CreateWorkbook(Path.Combine(dir, "t.xlsx"), OneSheet("A1=|=Fruit"), {"Fruit=Sheet1!$A$1", "Qty=Sheet1!$A$2", "Day=Sheet1!$A$3"})
-        Dim log = RunReportInGerman(dir, "@1 = NAME(NAME=Fruit,Qty,Day) select name || ' ""ok""', qty / 2.0, day from t order by qty desc")
+        Execute(dir, "insert into t values ('none', null, null)")
+        CreateWorkbook(Path.Combine(dir, "t.xlsx"), OneSheet("A1=|=Fruit"), {"Fruit=Sheet1!$A$1", "Qty=Sheet1!$A$2", "Day=Sheet1!$A$3", "None=Sheet1!$A$4"})
+        Dim log = RunReportInGerman(dir, "@1 = NAME(NAME=Fruit,Qty,Day,None) select a.name || ' ""ok""', a.qty / 2.0, a.day, b.day from t a, t b " &
+                                    "where a.name = 'pear' and b.name = 'none'")
         Assert.DoesNotContain("Error", log)
         Using doc = OpenReport(dir)
             Dim names = doc.WorkbookPart.Workbook.Descendants(Of DefinedName)().Select(Function(d) d.Text)
-            Assert.Equal({"""pear """"ok""""""", "2.5", "45328"}, names)
+            Assert.Equal({"""pear """"ok""""""", "2.5", "45328", """"""}, names)
         End Using
     End Sub
 
