@@ -94,16 +94,18 @@ Partial Module XMLExcel
         If definedName Is Nothing Then
             Return result
         End If
+        ' A NULL of any type is written as the empty string "", as REPORT leaves its cell empty.
+        If value Is DBNull.Value Then dataType = DataTypeValues.StringType
         Select Case dataType
             Case DataTypeValues.StringType
                 ' Defined name text is a formula, so a string must be quoted: ABC is stored as
-                ' "ABC".
-                definedName.Text = """" & value.ToString() & """"
+                ' "ABC", and A"B as "A""B".
+                definedName.Text = """" & value.ToString().Replace("""", """""") & """"
             Case DataTypeValues.DateType
                 ' value is typed Object, so this call is late bound and needs a Date at run time.
-                definedName.Text = value.ToOADate().ToString()
+                definedName.Text = Convert.ToString(value.ToOADate(), Globalization.CultureInfo.InvariantCulture)
             Case Else
-                definedName.Text = value.ToString()
+                definedName.Text = Convert.ToString(value, Globalization.CultureInfo.InvariantCulture)
         End Select
         result = True
         Return result
