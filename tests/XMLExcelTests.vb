@@ -35,17 +35,16 @@ Public Class XMLExcelTests
     End Sub
 
     <Fact>
-    Public Sub InsertingRowsMovesRowsMergesAndFormulasBelow()
-        Dim file = CreateWorkbook(Path.Combine(NewFolder(), "w.xlsx"), OneSheet("A2=x", "B2=#1", "A3=Total", "B3=|=SUM(B2:B2)+B4", "B4=#7"))
+    Public Sub InsertingRowsMovesRowsMergesFormulasAndNamesBelow()
+        Dim file = CreateWorkbook(Path.Combine(NewFolder(), "w.xlsx"), OneSheet("A2=x", "B2=#1", "A3=y", "A4=Total", "B4=|=SUM(B2:B3)+B5", "B5=#7"), {"Tot=Sheet1!$A$4"})
         Using doc = SpreadsheetDocument.Open(file, True)
             Dim ws = SheetPart(doc)
-            ws.Worksheet.AppendChild(New MergeCells(New MergeCell() With {.Reference = "A4:C4"}))
-            XMLExcel.XLInsertRowsFrom(ws, 2, 2, 3, 2, True)
+            ws.Worksheet.AppendChild(New MergeCells(New MergeCell() With {.Reference = "A5:C5"}))
+            XMLExcel.XLInsertRowsFrom(ws, 2, 3, 4, 1, True)
 
-            Assert.Equal({"x", "1", "x", "1", "Total", "7"}, {"A3", "B3", "A4", "B4", "A5", "B6"}.Select(Function(r) CellText(ws, r)))
-            Dim total = ws.Worksheet.Descendants(Of Cell)().Single(Function(c) c.CellReference.Value = "B5")
-            Assert.Equal("SUM(B2:B2)+B6", total.CellFormula.Text)
-            Assert.Equal("A6:C6", ws.Worksheet.Descendants(Of MergeCell)().Single().Reference.Value)
+            Assert.Equal({"x", "1", "y", "Total", "=SUM(B2:B3)+B7", "7"}, {"A4", "B4", "A5", "A6", "B6", "B7"}.Select(Function(r) CellText(ws, r)))
+            Assert.Equal("A7:C7", ws.Worksheet.Descendants(Of MergeCell)().Single().Reference.Value)
+            Assert.Equal("Sheet1!$A$6", doc.WorkbookPart.Workbook.Descendants(Of DefinedName)().Single().Text)
             Assert.Equal(ws.Worksheet.Descendants(Of Row)().Count(), ws.Worksheet.Descendants(Of Row)().Select(Function(r) r.RowIndex.Value).Distinct().Count())
         End Using
     End Sub
