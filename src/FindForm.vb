@@ -67,6 +67,8 @@ Friend Class FindForm
 		' A DropDownList starts with no selection (-1), so Down is picked here to keep -1 from
 		' reaching the search methods.
 		cboDirection.SelectedIndex = 0
+		' Picks the tab and its buttons now, since a display with no window manager never activates the form.
+		FindForm_Activated(Me, eventArgs)
 	End Sub
 	
     Private Sub tabFindReplace_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tabFindReplace.SelectedIndexChanged
