@@ -436,7 +436,7 @@ Friend Class XrfFile
       ReadText = False
       strLine = ""
       txtText.Text = ""
-      If Not (sr.EndOfStream) Then txtText.Text = sr.ReadToEnd
+      If Not (sr.EndOfStream) Then txtText.Text = sr.ReadToEnd.Replace(vbCrLf, vbLf)
       txtText.ClearUndo()
       XrfTextChanged = False
       ReadText = True
