@@ -58,7 +58,7 @@ Friend Class XrfFile
     Call Initialize()
   End Sub
   Friend Sub Initialize()
-    Version = "2.0"
+    Version = CurrentVersion
     TemplateFileName = ""
     ReportFileName = ""
     ReportFileType = ""
