@@ -84,7 +84,7 @@ Public Class EditorTests
     End Sub
 
     ''' <summary>Opens a report on a new SQLite file, starts a run of text on it and returns its log.</summary>
-    Private Function RunFromEditor(text As String, display As Boolean, Optional cancel As Boolean = False) As String
+    Private Function RunFromEditor(text As String, display As Boolean, Optional endAtFirstRecord As Boolean = False) As String
         Dim dir = NewFolder()
         CreateWorkbook(Path.Combine(dir, "t.xlsx"), OneSheet("A1=Name"))
         IO.File.WriteAllText(Path.Combine(dir, "r.xrf"), "ExcelReport Version 5.0" & vbCrLf & "[Data Source]" & vbCrLf &
@@ -96,11 +96,12 @@ Public Class EditorTests
         StartUp.frmRun = New RunForm
         StartUp.frmRun.Show(edit)
         StartUp.frmRun.chkDispReport.Checked = display
-        StartUp.xrf.IsCanceled = cancel
+        ' End answered Yes while the first record shows.
+        If endAtFirstRecord Then AddHandler StartUp.frmRun.lblRecordCnt.TextChanged, Sub() StartUp.xrf.IsCanceled = True
         StartUp.frmRun.cmdStart.PerformClick()
         Assert.Equal("Done", StartUp.frmRun.lblStatus.Text)
         Assert.True(StartUp.frmRun.cmdClose.Enabled)
-        Assert.Equal(Not cancel, StartUp.isExpired)
+        Assert.True(StartUp.isExpired)
         StartUp.isExpired = False
         StartUp.frmRun.Close()
         edit.Dispose()
@@ -121,10 +122,11 @@ Public Class EditorTests
     End Sub
 
     <Fact>
-    Public Sub CanceledRunStopsBeforeTheReport()
-        Dim log = RunFromEditor("@1 = EXECSQL(CONNECT=1) create table t(name text)", False, True)
-        Assert.Contains("Error: Interrupted by user.", log)
-        Assert.DoesNotContain("Create the report file", log)
+    Public Sub EndStopsTheRun()
+        Dim log = RunFromEditor("@1 = EXECSQL(CONNECT=1) create table t as select 'pear' as name" & vbLf &
+            "@2 = REPORT(SHEET=Sheet1 TYPE=VAR FILLORDER=ROW CELL=A2) select name from t" & vbLf & "@3 = EXECSQL(CONNECT=1) drop table t", False, True)
+        Assert.Contains("Error Info: Interrupted by user.", log)
+        Assert.DoesNotContain("[3]", log)
     End Sub
 
 End Class

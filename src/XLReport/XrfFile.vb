@@ -618,7 +618,7 @@ Friend Class XrfFile
     LineBuffer = ""
     LineCounter = 0
     ReadFinished = False
-    Do While Not ReadFinished
+    Do While Not (ReadFinished Or IsCanceled)
       Call StartUp.xrfun.GetFunction(srText, txtText)
       If StartUp.xrfun.IsReady Then Call StartUp.xrfun.Execute()
     Loop
