@@ -60,21 +60,24 @@ Public Class EditorTests
     Public Sub SaveThenOpenKeepsHeadAndText()
         Dim file = Path.Combine(NewFolder(), "r.xrf")
         IO.File.WriteAllText(file, "ExcelReport Version 5.0" & vbCrLf & "[Data Source]" & vbCrLf & "EncryptPassword=Y" & vbCrLf &
-            "Name1=Db" & vbCrLf & "ConnectionString1=Driver=SQLite3;UID=bob;PWD=secret" & vbCrLf & "[File]" & vbCrLf &
+            "Name1=Db" & vbCrLf & "ConnectionString1=Driver=SQLite3;UID=bob;PWD=secret" & vbCrLf & "Name2=Dsn" & vbCrLf & "User2=ann" & vbCrLf & "[File]" & vbCrLf &
             "ReportTemplateFileName=t.xlsx" & vbCrLf & "[SQL]" & vbCrLf & "@1 = EXECSQL(CONNECT=1)" & vbCrLf & "select 1" & vbCrLf)
         Dim edit = NewEditor()
         Assert.True(edit.OpenReport(file))
         Assert.Equal("@1 = EXECSQL(CONNECT=1)" & vbLf & "select 1" & vbLf, edit.txtEdit.Text)
+        StartUp.xrf.DataSources(1).Password = "hidden"
         edit.mnuFileSave.PerformClick()
         Dim saved = IO.File.ReadAllText(file)
         Assert.StartsWith("ExcelReport Version 5.0", saved)
         Assert.DoesNotContain("secret", saved)
+        Assert.DoesNotContain("hidden", saved)
         Assert.EndsWith("@1 = EXECSQL(CONNECT=1)" & vbCrLf & "select 1" & vbCrLf, saved)
 
         edit = NewEditor()
         Assert.True(edit.OpenReport(file))
         Assert.Equal("t.xlsx", StartUp.xrf.TemplateFileName)
         Assert.Equal("driver=SQLite3;uid=bob;pwd=secret", StartUp.xrf.DataSources(0).ConString)
+        Assert.Equal("hidden", StartUp.xrf.DataSources(1).Password)
         Assert.Equal("@1 = EXECSQL(CONNECT=1)" & vbLf & "select 1" & vbLf, edit.txtEdit.Text)
         edit.mnuFileSave.PerformClick()
         Assert.Equal(saved, IO.File.ReadAllText(file))
