@@ -58,7 +58,7 @@ Friend Class XrfFile
     Call Initialize()
   End Sub
   Friend Sub Initialize()
-    Version = "2.0"
+    Version = CurrentVersion
     TemplateFileName = ""
     ReportFileName = ""
     ReportFileType = ""
@@ -436,7 +436,7 @@ Friend Class XrfFile
       ReadText = False
       strLine = ""
       txtText.Text = ""
-      If Not (sr.EndOfStream) Then txtText.Text = sr.ReadToEnd
+      If Not (sr.EndOfStream) Then txtText.Text = sr.ReadToEnd.Replace(vbCrLf, vbLf)
       txtText.ClearUndo()
       XrfTextChanged = False
       ReadText = True
@@ -618,7 +618,7 @@ Friend Class XrfFile
     LineBuffer = ""
     LineCounter = 0
     ReadFinished = False
-    Do While Not ReadFinished
+    Do While Not (ReadFinished Or IsCanceled)
       Call StartUp.xrfun.GetFunction(srText, txtText)
       If StartUp.xrfun.IsReady Then Call StartUp.xrfun.Execute()
     Loop
