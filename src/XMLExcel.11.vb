@@ -136,8 +136,8 @@ Partial Module XMLExcel
       FC = (From Bk In ColumnBreaks.Descendants(Of Break)() Where Bk.Id.Value >= columnIndex).FirstOrDefault
     End If
     Dim B As New Break()
-    ' Column ids are stored as given, unlike row ids, which are stored one lower.
-    B.Id = columnIndex
+    ' As for rows, the stored Id is one less than the column, so column 4 is saved as Id 3.
+    B.Id = columnIndex - 1UI
     ' The break spans every row, just as row breaks use Max 16383 to span the columns.
     B.Max = XLMaxRowNumber
     B.ManualPageBreak = True

@@ -42,6 +42,7 @@ Partial Module XMLExcel
             imagePart = drawingsPart.AddImagePart(imgType, wsPart.GetIdOfPart(drawingsPart))
 
             worksheetDrawing = New Xdr.WorksheetDrawing
+            drawingsPart.WorksheetDrawing = worksheetDrawing
         Else
             drawingsPart = wsPart.DrawingsPart
             imagePart = drawingsPart.AddImagePart(imgType)
@@ -56,7 +57,7 @@ Partial Module XMLExcel
         Dim imageCount As Integer
         imageCount = drawingsPart.ImageParts.Count + 1
 
-        If imageCount = 1 Then 'first image?
+        If wsPart.Worksheet.GetFirstChild(Of DocumentFormat.OpenXml.Spreadsheet.Drawing)() Is Nothing Then 'first image?
             Dim drawing As New DocumentFormat.OpenXml.Spreadsheet.Drawing
             drawing.Id = drawingsPart.GetIdOfPart(imagePart)
             wsPart.Worksheet.Append(drawing)

@@ -536,7 +536,7 @@ Partial Module XMLExcel
         ' Compile error was changed by following code
         Dim targetRows As Row() = ( _
             From r In wsPart.Worksheet.Descendants(Of Row)() _
-            Where r.RowIndex.Value > rowIndex _
+            Where r.RowIndex.Value >= rowIndex _
             Order By r.RowIndex.Value Descending).ToArray()
 
         ' 2015-07-14

@@ -156,7 +156,7 @@ Public Class Report
 
             For intCounter = 0 To dataReader.FieldCount - 1
                 ' Callers pass 1 for a text comparison, so names match regardless of case.
-                If StrComp(dataReader(intCounter).Name, strTarget, intCompare) = 0 Then
+                If StrComp(dataReader.GetName(intCounter), strTarget, intCompare) = 0 Then
                     intResult = intCounter
                     Exit For
                 End If
@@ -1006,6 +1006,7 @@ Public Class Report
                 End If
             ElseIf NoDataAction = 2 Then
                 XLDeleteSheet(StartUp.xrf.Document, WorksheetPart)
+                Exit Sub
             End If
         End If
         XLUpdateTableColumnNames(WorksheetPart)
