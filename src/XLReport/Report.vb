@@ -1196,7 +1196,7 @@ Public Class Report
 
         For k = 0 To j - 1
             For i = 0 To RecordCountInBuffer - 1
-                Dim strTemp As String = DataBuffer(i, FildexOfImages(k)).Trim
+                Dim strTemp As String = Trim(DataBuffer(i, FildexOfImages(k)))
                 Dim l As Integer
                 Dim m As Integer
                 If strTemp = "" Then Continue For
@@ -1254,7 +1254,7 @@ Public Class Report
                 ' Only image fields of the record's level and inner levels carry a value for this
                 ' record; outer group fields were not stored.
                 If fields(i).GroupLevel >= dataGroupLevel Then
-                    strTemp = dataBuffer(recordNumber, i).Trim
+                    strTemp = Trim(dataBuffer(recordNumber, i))
                     If strTemp <> "" Then
                         Try
                             If Not (StringPro.IsURL(strTemp)) Then
