@@ -274,7 +274,7 @@ Partial Module XMLExcel
         sourceEndRowIndex, XLMaxColumnNumber, destBeginRowIndex, 1, count, copy)
         UpdateMergeCellsWhenInsertRows(wsPart, sourceBeginRowIndex, sourceEndRowIndex, destBeginRowIndex, count, copy)
         UpdateReferencesWhenChangeRange(wsPart, RangeActionValues.InsertRange, destBeginRowIndex, 1,
-                                      destBeginRowIndex + sourceRange.Height * (count - 1), XLMaxColumnNumber, 0)
+                                      destBeginRowIndex + sourceRange.Height * count - 1, XLMaxColumnNumber, 0)
         UpdateImagesWhenInsertRowRange(wsPart, sourceBeginRowIndex, 1,
         sourceEndRowIndex, XLMaxColumnNumber, destBeginRowIndex, 1, count, copy)
         ' Page breaks at or below the insert point move down by the same number of rows.
