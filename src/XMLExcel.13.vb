@@ -133,6 +133,9 @@ Partial Module XMLExcel
             shapeProperties.Transform2D.Extents.Cx = PointsToEmu(width)
             shapeProperties.Transform2D.Extents.Cy =
              (shapeProperties.Transform2D.Extents.Cx.Value * (CSng(bmpImage.Height) / bmpImage.Width))
+        Else
+            shapeProperties.Transform2D.Extents.Cx = PointsToEmu(width)
+            shapeProperties.Transform2D.Extents.Cy = PointsToEmu(height)
         End If
 
         Dim prstGeom As Drawing.PresetGeometry
