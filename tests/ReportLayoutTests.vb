@@ -58,13 +58,17 @@ Public Class ReportLayoutTests
 
     ''' <summary>
     ''' Merges, table, break ids, picture anchors as "row,column" (zero-based), formulas and
-    ''' names of the report's first sheet, each list joined with spaces.
+    ''' names of the report's first sheet, each list joined with spaces, once the report is
+    ''' found valid and its rows in order.
     ''' </summary>
     Private Function Layout(dir As String) As String()
         Using doc = OpenReport(dir)
             Assert.Empty(New OpenXmlValidator().Validate(doc))
             Dim ws = SheetPart(doc)
-            Dim anchors = If(ws.DrawingsPart Is Nothing, {}, ws.DrawingsPart.WorksheetDrawing.Elements(Of Xdr.TwoCellAnchor)().Select(Function(a) a.FromMarker.RowId.Text & "," & a.FromMarker.ColumnId.Text).ToArray())
+            Dim rows = ws.Worksheet.Descendants(Of Row)().Select(Function(r) r.RowIndex.Value).ToArray()
+            Assert.Equal(rows.Distinct().OrderBy(Function(r) r), rows)
+            Dim drawing = ws.Worksheet.GetFirstChild(Of Drawing)()
+            Dim anchors = If(drawing Is Nothing, {}, CType(ws.GetPartById(drawing.Id.Value), DrawingsPart).WorksheetDrawing.Elements(Of Xdr.TwoCellAnchor)().Select(Function(a) a.FromMarker.RowId.Text & "," & a.FromMarker.ColumnId.Text).ToArray())
             Return {String.Join(" ", ws.Worksheet.Descendants(Of MergeCell)().Select(Function(m) m.Reference.Value)),
                     String.Join(" ", ws.TableDefinitionParts.Select(Function(p) p.Table.Reference.Value)),
                     String.Join(" ", ws.Worksheet.Descendants(Of Break)().Select(Function(b) b.Id.Value.ToString())),
