@@ -42,6 +42,7 @@ Partial Module XMLExcel
             imagePart = drawingsPart.AddImagePart(imgType, wsPart.GetIdOfPart(drawingsPart))
 
             worksheetDrawing = New Xdr.WorksheetDrawing
+            drawingsPart.WorksheetDrawing = worksheetDrawing
         Else
             drawingsPart = wsPart.DrawingsPart
             imagePart = drawingsPart.AddImagePart(imgType)
@@ -56,10 +57,11 @@ Partial Module XMLExcel
         Dim imageCount As Integer
         imageCount = drawingsPart.ImageParts.Count + 1
 
-        If imageCount = 1 Then 'first image?
+        If wsPart.Worksheet.GetFirstChild(Of DocumentFormat.OpenXml.Spreadsheet.Drawing)() Is Nothing Then 'first image?
             Dim drawing As New DocumentFormat.OpenXml.Spreadsheet.Drawing
             drawing.Id = drawingsPart.GetIdOfPart(imagePart)
-            wsPart.Worksheet.Append(drawing)
+            ' The drawing goes in front of the elements the schema puts after it, such as tableParts.
+            wsPart.Worksheet.InsertBefore(drawing, wsPart.Worksheet.Elements(Of OpenXmlElement)().FirstOrDefault(Function(e) TypeOf e Is LegacyDrawing OrElse TypeOf e Is LegacyDrawingHeaderFooter OrElse TypeOf e Is Picture OrElse TypeOf e Is OleObjects OrElse TypeOf e Is Controls OrElse TypeOf e Is WebPublishItems OrElse TypeOf e Is TableParts OrElse TypeOf e Is WorksheetExtensionList))
         End If
 
         Dim twoCellAnchor As Xdr.TwoCellAnchor
@@ -131,6 +133,9 @@ Partial Module XMLExcel
             shapeProperties.Transform2D.Extents.Cx = PointsToEmu(width)
             shapeProperties.Transform2D.Extents.Cy =
              (shapeProperties.Transform2D.Extents.Cx.Value * (CSng(bmpImage.Height) / bmpImage.Width))
+        Else
+            shapeProperties.Transform2D.Extents.Cx = PointsToEmu(width)
+            shapeProperties.Transform2D.Extents.Cy = PointsToEmu(height)
         End If
 
         Dim prstGeom As Drawing.PresetGeometry
