@@ -141,6 +141,7 @@ Partial Module XMLExcel
                     ' TwoCell anchors keep their offsets; only the marker row numbers move. A
                     ' picture lying wholly below moves by the inserted row count, and one that
                     ' straddles stretches by moving only its end marker.
+                    If preColumnCount = XLMaxColumnNumber Then '目标为整列
                         If destBeginRowIndex <= fromRow Then       '图片完全在目标行的右侧, 让其下移
                             '设置结束位置
                             cellAnchor.FromMarker.RowId.Text = (CInt(cellAnchor.FromMarker.RowId.Text) + sourceRowCount * count).ToString()
@@ -149,6 +150,7 @@ Partial Module XMLExcel
                             '设置结束位置
                             cellAnchor.ToMarker.RowId.Text = (CInt(cellAnchor.ToMarker.RowId.Text) + sourceRowCount * count).ToString()
                         End If
+                    End If
             End Select
 
             ' Copies are made only of pictures whose covered rows lie wholly inside the source
@@ -318,6 +320,7 @@ Partial Module XMLExcel
                     ' TwoCell anchors keep their offsets: a picture lying wholly to the right
                     ' shifts both markers, and one that straddles widens by moving only its end
                     ' marker.
+                    If destRange = XLMaxRowNumber Then '目标为整列
                         If destBeginColumnIndex <= fromColumn Then     '图片完全在目标列的右侧, 让其右移 
                             '设置开始位置
                             cellAnchor.FromMarker.ColumnId.Text = (CInt(cellAnchor.FromMarker.ColumnId.Text) + sourceColumnCount * count).ToString()
@@ -327,6 +330,7 @@ Partial Module XMLExcel
                             '设置结束位置
                             cellAnchor.ToMarker.ColumnId.Text = (CInt(cellAnchor.ToMarker.ColumnId.Text) + sourceColumnCount * count).ToString()
                         End If
+                    End If
             End Select
 
             ' Copies are made only of pictures wholly inside the source columns.

@@ -85,7 +85,7 @@ Public Class ReportLayoutTests
         Dim log = RunReport(dir, "@1 = REPORT(SHEET=Sheet1 CELL=A2,B2 IMAGE=pic) select name, pic from t where qty < 9")
         Assert.DoesNotContain("Error", log)
         Assert.Equal({"apple", "", "pear", "plum", "end"}, Cells(dir, "A2", "B2", "A3", "A4", "A5"))
-        Assert.Equal("4,0 1,1 3,1", Layout(dir)(3))
+        Assert.Equal("2,0 1,1 3,1", Layout(dir)(3))
         Using doc = OpenReport(dir)
             Dim size = SheetPart(doc).DrawingsPart.WorksheetDrawing.Descendants(Of DocumentFormat.OpenXml.Drawing.Extents)().Last()
             Assert.Equal({254000L, 127000L}, {size.Cx.Value, size.Cy.Value})
@@ -150,7 +150,7 @@ Public Class ReportLayoutTests
                  "B1:B2", "C1:C2", "E1:E3", "T:F1:G3", "P:1,8", "N:D=Sheet1!$B$1:$C$3")
         Assert.DoesNotContain("Error", RunReport(dir, "@1 = REPORT(SHEET=Sheet1 FILLORDER=COL CELL=B1,B3 RESERVE=2) select name, qty from t where qty < 9"))
         Assert.Equal({"apple", "pear", "plum", "7", "Total"}, Cells(dir, "B1", "C1", "D1", "D3", "E1"))
-        Assert.Equal({"B1:B2 D1:D2 F1:F3 C1:C2", "G1:H3", "", "0,8", "SUM(B3:D3)", "Sheet1!$B$1:$D$3"}, Layout(dir))
+        Assert.Equal({"B1:B2 D1:D2 F1:F3 C1:C2", "G1:H3", "", "0,7", "SUM(B3:D3)", "Sheet1!$B$1:$D$3"}, Layout(dir))
     End Sub
 
     <Fact>
