@@ -170,9 +170,9 @@ Partial Module XMLExcel
     wbPart.DeletePart(wsPart)
     Dim BV As WorkbookView = wbPart.Workbook.Descendants(Of WorkbookView)().FirstOrDefault
     If Not BV Is Nothing Then
-      ' The active tab is reset, since its stored index could point at the deleted sheet or past
-      ' the last remaining one.
-      BV.ActiveTab = New UInt32Value
+      ' The active tab is reset to the first sheet, since its stored index could point at the
+      ' deleted sheet or past the last remaining one.
+      BV.ActiveTab = 0UI
     End If
     Return True
   End Function

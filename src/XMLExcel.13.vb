@@ -59,7 +59,7 @@ Partial Module XMLExcel
 
         If wsPart.Worksheet.GetFirstChild(Of DocumentFormat.OpenXml.Spreadsheet.Drawing)() Is Nothing Then 'first image?
             Dim drawing As New DocumentFormat.OpenXml.Spreadsheet.Drawing
-            drawing.Id = drawingsPart.GetIdOfPart(imagePart)
+            drawing.Id = wsPart.GetIdOfPart(drawingsPart)
             ' The drawing goes in front of the elements the schema puts after it, such as tableParts.
             wsPart.Worksheet.InsertBefore(drawing, wsPart.Worksheet.Elements(Of OpenXmlElement)().FirstOrDefault(Function(e) TypeOf e Is LegacyDrawing OrElse TypeOf e Is LegacyDrawingHeaderFooter OrElse TypeOf e Is Picture OrElse TypeOf e Is OleObjects OrElse TypeOf e Is Controls OrElse TypeOf e Is WebPublishItems OrElse TypeOf e Is TableParts OrElse TypeOf e Is WorksheetExtensionList))
         End If

@@ -37,8 +37,8 @@ Partial Module XMLExcel
         Dim sheetFormatProps As SheetFormatProperties
         sheetFormatProps = wsPart.Worksheet.Elements(Of SheetFormatProperties)().FirstOrDefault()
         Dim defaultColumnWidth As Double
-        If sheetFormatProps Is Nothing Then
-            ' Used when the worksheet has no sheetFormatPr element.
+        If sheetFormatProps Is Nothing OrElse sheetFormatProps.DefaultColumnWidth Is Nothing Then
+            ' Used when the worksheet declares no default column width.
             defaultColumnWidth = 8.43
         Else
             defaultColumnWidth = sheetFormatProps.DefaultColumnWidth()

@@ -147,7 +147,7 @@ Partial Module XMLExcel
             Return 0#
         End If
         Dim sheetFormatProperties As SheetFormatProperties = wsPart.Worksheet.Elements(Of SheetFormatProperties)().FirstOrDefault()
-        If sheetFormatProperties Is Nothing Then
+        If sheetFormatProperties Is Nothing OrElse sheetFormatProperties.DefaultColumnWidth Is Nothing Then
             ' When the sheet declares no default column width, 8.43 is used, in the same units as
             ' Column.Width.
             defaultColWidth = 8.43

@@ -13,14 +13,15 @@ Public Class ReportLayoutTests
         Dim dir = NewFolder()
         Execute(dir, "create table t (g text, name text, qty integer, pic text)",
                 "insert into t values ('a', 'apple', 3, 'p.png'), ('a', 'pear', 5, ''), ('b', 'plum', 7, 'p.png'), ('c', 'fig', 9, ''), ('c', 'kiwi', 11, 'p.png')")
-        Using bmp As New System.Drawing.Bitmap(4, 2)
+        Using bmp As New System.Drawing.Bitmap(200, 2)
             bmp.Save(Path.Combine(dir, "p.png"), System.Drawing.Imaging.ImageFormat.Png)
         End Using
         Return dir
     End Function
 
     ''' <summary>
-    ''' Writes t.xlsx with the cells, then adds what each spec names, as Excel writes it: a merge
+    ''' Writes t.xlsx with the cells and a sheetFormatPr with no default column width, then adds
+    ''' what each spec names, as Excel writes it: a merge
     ''' "B2:C2", a table "T:A1:B3" named by its header cells, a row break "B:4" (above row 5, before any table), a
     ''' picture "P:row,column" or a defined name "N:D=Sheet1!$A$1".
     ''' </summary>
@@ -28,6 +29,7 @@ Public Class ReportLayoutTests
         Dim file = CreateWorkbook(Path.Combine(dir, "t.xlsx"), OneSheet(cells), specs.Where(Function(n) n.StartsWith("N:")).Select(Function(n) n.Substring(2)).ToArray())
         Using doc = SpreadsheetDocument.Open(file, True)
             Dim ws = SheetPart(doc)
+            ws.Worksheet.InsertBefore(New SheetFormatProperties() With {.DefaultRowHeight = 15}, ws.Worksheet.GetFirstChild(Of SheetData)())
             For Each cf In doc.WorkbookPart.WorkbookStylesPart.Stylesheet.CellFormats.Elements(Of CellFormat)()
                 cf.FontId = 0UI
             Next
@@ -96,11 +98,16 @@ Public Class ReportLayoutTests
     Public Sub ImageFieldsOfGroupsAndOfAnEmptyResult()
         Dim dir = NewData()
         Template(dir, {"A1=Name", "A2=g", "B2=MAS", "C2=x", "A3=end"})
-        Assert.DoesNotContain("Error", RunReport(dir, "@1 = REPORT(SHEET=Sheet1 CELL=A2,B2,C2 GROUP=g,pic IMAGE=pic) select g, 'p.png' as pic, name from t where qty < 9"))
-        Assert.Equal("1,1 3,1", Layout(dir)(3))
+        Dim log = RunReport(dir, "@1 = REPORT(SHEET=Sheet1 CELL=A2,B2,C2 GROUP=g,pic IMAGE=pic) select g, case g when 'a' then 'none.png' else 'p.png' end as pic, name from t where qty < 9")
+        Assert.Equal(1, log.Split({"Error"}, StringSplitOptions.None).Length - 1)
+        Assert.Contains("Failed to insert the image file", log)
+        Assert.Equal("3,1", Layout(dir)(3))
         Template(dir, {"A1=Name", "A2=g", "A3=x", "B3=MAS", "A4=end"})
         Assert.DoesNotContain("Error", RunReport(dir, "@1 = REPORT(SHEET=Sheet1 CELL=A2,A3,B3 GROUP=g IMAGE=pic NODATA=DELRANGE) select g, name, pic from t where 0"))
         Assert.Equal({"end"}, Cells(dir, "A2"))
+        Template(dir, {"A1=Name", "B1=g", "C1=x", "C2=MAS", "D1=end"}, "P:1,6")
+        Assert.DoesNotContain("Error", RunReport(dir, "@1 = REPORT(SHEET=Sheet1 FILLORDER=COL CELL=B1,C1,C2 GROUP=g IMAGE=pic NODATA=DELRANGE) select g, name, pic from t where 0"))
+        Assert.Equal({"end", "0,3"}, {Cells(dir, "B1")(0), Layout(dir)(3)})
     End Sub
 
     <Fact>
@@ -123,12 +130,16 @@ Public Class ReportLayoutTests
         Template(dir, {"A1=Name", "A2=x", "B2=#0", "A3=Total", "B3=|=SUM(B2:B2)+1"})
         RunReport(dir, "@1 = REPORT(SHEET=Sheet1 CELL=A2,B2 NODATA=DELRANGE) select name, qty from t where 0")
         Assert.Equal({"Total", "SUM(#REF!)+1"}, {Cells(dir, "A2")(0), Layout(dir)(4)})
-        CreateWorkbook(Path.Combine(dir, "t.xlsx"), New Dictionary(Of String, String()) From {{"Sheet1", {"A1=x"}}, {"Sheet2", {"A1=y"}}})
+        Using doc = SpreadsheetDocument.Open(CreateWorkbook(Path.Combine(dir, "t.xlsx"), New Dictionary(Of String, String()) From {{"Sheet1", {"A1=x"}}, {"Sheet2", {"A1=y"}}}), True)
+            doc.WorkbookPart.Workbook.PrependChild(New BookViews(New WorkbookView() With {.ActiveTab = 1UI}))
+        End Using
         Dim log = RunReport(dir, "@1 = REPORT(SHEET=Sheet1 CELL=A1 NODATA=DELSHEET) select name from t where 0")
         Assert.DoesNotContain("Error", log)
         Assert.Contains("[1]    Success.", log)
         Using doc = OpenReport(dir)
             Assert.Equal({"Sheet2"}, doc.WorkbookPart.Workbook.Descendants(Of Sheet)().Select(Function(s) s.Name.Value).ToArray())
+            Assert.Empty(New OpenXmlValidator().Validate(doc))
+            Assert.Equal(0UI, doc.WorkbookPart.Workbook.Descendants(Of WorkbookView)().Single().ActiveTab.Value)
         End Using
     End Sub
 

@@ -238,7 +238,7 @@ Friend Class XrfFile
   Public Sub WriteLog(ByRef targetWriter As StreamWriter, ByRef strLine As String, Optional ByVal blnTime As Boolean = True)
     Try
       If blnTime Then
-        targetWriter.WriteLine("[" & Today.ToString("yyyyMMdd") & " " & TimeOfDay.ToString("hh:mm:ss") & "]    " & strLine)
+        targetWriter.WriteLine("[" & Today.ToString("yyyyMMdd") & " " & TimeOfDay.ToString("HH:mm:ss") & "]    " & strLine)
       Else
         targetWriter.WriteLine(strLine)
       End If
