@@ -474,10 +474,10 @@ Module StringPro
 				intItemCnt = intItemCnt + 1
 				strItem(intItemCnt - 1) = ""
 			Else
-				strPrev = strTrimQuotation(strWord)
+				strPrev = strWord
 				If strPrev <> "," Then
 					intItemCnt = intItemCnt + 1
-					strItem(intItemCnt - 1) = strPrev
+					strItem(intItemCnt - 1) = strTrimQuotation(strWord)
 				End If
 			End If
 		End While

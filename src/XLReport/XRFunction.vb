@@ -509,6 +509,11 @@ Namespace XLReport
                                             Throw New System.ApplicationException("Syntax error. Unknown parameter name " & _
                                             """" & strSymbol & """" & ".")
                                         End If
+                                        If GroupLevelCounter > MaxGroupsCount Then
+                                            Throw New System.ApplicationException("Too much parameter name " & _
+                                               """" & "GROUP" & """" & ". The number of parameter " & _
+                                               """" & "GROUP" & """" & " can not be more than " & MaxGroupsCount & ".")
+                                        End If
                                     End If
                                 End If
                             Case ParsingFlags.ParameterSeparator
@@ -718,49 +723,52 @@ Namespace XLReport
                 If i = 0 Then
                     StartUp.xrf.WriteErrLog(StartUp.xrf.LogWriter, "Syntax error. There is a lack of the parameter " & _
                                             """" & "NAME" & """" & ".", "")
+                    Exit Function
                 ElseIf arrName(0) = "" Then
                     StartUp.xrf.WriteErrLog(StartUp.xrf.LogWriter, "Syntax error. It is not a valid name " & _
                                             """" & """" & " for the parameter " & _
                                             """" & "NAME" & """" & ".", "")
+                    Exit Function
                 End If
 
                 StartUp.xrf.WriteLog(StartUp.xrf.LogWriter, SQL, False)
                 Using cmdTmp As DbCommand = StartUp.xrf.Connection(db).CreateCommand()
                     cmdTmp.CommandText = SQL
                     cmdTmp.CommandTimeout = 0
-                    Dim reader As DbDataReader = cmdTmp.ExecuteReader()
-                    Dim j As Short
-                    ' Only the first row is used, hence the record count of 1.
-                    If reader.Read Then
-                        If StartUp.isInWinMode Then StartUp.frmRun.lblRecordCnt.Text = 1
-                        StartUp.xrf.WriteLog(StartUp.xrf.LogWriter, "[" & FunctionLabel & "]    " & _
-                                             "Returns 1 record from the data source.", True)
-                        ' Columns map to names by position. Columns past the last name are
-                        ' ignored, and names past the last column are left unchanged.
-                        For j = 0 To reader.FieldCount - 1
-                            If j >= i Then Exit For
-                            ' Columns of any other type, such as Boolean, are not written.
-                            Select Case System.Type.GetTypeCode(reader.GetFieldType(j))
-                                Case TypeCode.String, TypeCode.Char
-                                    XMLExcel.XLUpdateName(StartUp.xrf.Document, _
-                                                          arrName(j), reader.GetValue(j), XMLExcel.DataTypeValues.StringType)
-                                Case TypeCode.SByte, TypeCode.Byte, TypeCode.Int16, _
-                                    TypeCode.UInt16, TypeCode.Int32, TypeCode.UInt32, _
-                                    TypeCode.Int64, TypeCode.UInt64, _
-                                    TypeCode.Single, TypeCode.Double, TypeCode.Decimal
-                                    XMLExcel.XLUpdateName(StartUp.xrf.Document, _
-                                                          arrName(j), reader.GetValue(j), XMLExcel.DataTypeValues.NumericType)
-                                Case TypeCode.DateTime
-                                    XMLExcel.XLUpdateName(StartUp.xrf.Document, _
-                                                          arrName(j), reader.GetValue(j), XMLExcel.DataTypeValues.DateType)
-                            End Select
-                        Next
-                        blnRtn = True
-                    Else
-                        StartUp.xrf.WriteLog(StartUp.xrf.LogWriter, "[" & FunctionLabel & "]    " & _
-                                             "Returns 0 record from the data source.", True)
-                    End If
-                    If Not (reader Is Nothing) AndAlso Not reader.IsClosed Then reader.Close()
+                    Using reader As DbDataReader = cmdTmp.ExecuteReader()
+                        Dim j As Short
+                        ' Only the first row is used, hence the record count of 1.
+                        If reader.Read Then
+                            If StartUp.isInWinMode Then StartUp.frmRun.lblRecordCnt.Text = 1
+                            StartUp.xrf.WriteLog(StartUp.xrf.LogWriter, "[" & FunctionLabel & "]    " & _
+                                                 "Returns 1 record from the data source.", True)
+                            ' Columns map to names by position. Columns past the last name are
+                            ' ignored, and names past the last column are left unchanged.
+                            For j = 0 To reader.FieldCount - 1
+                                If j >= i Then Exit For
+                                ' Columns of any other type, such as Boolean, are not written.
+                                Select Case System.Type.GetTypeCode(reader.GetFieldType(j))
+                                    Case TypeCode.String, TypeCode.Char
+                                        XMLExcel.XLUpdateName(StartUp.xrf.Document, _
+                                                              arrName(j), reader.GetValue(j), XMLExcel.DataTypeValues.StringType)
+                                    Case TypeCode.SByte, TypeCode.Byte, TypeCode.Int16, _
+                                        TypeCode.UInt16, TypeCode.Int32, TypeCode.UInt32, _
+                                        TypeCode.Int64, TypeCode.UInt64, _
+                                        TypeCode.Single, TypeCode.Double, TypeCode.Decimal
+                                        XMLExcel.XLUpdateName(StartUp.xrf.Document, _
+                                                              arrName(j), reader.GetValue(j), XMLExcel.DataTypeValues.NumericType)
+                                    Case TypeCode.DateTime
+                                        XMLExcel.XLUpdateName(StartUp.xrf.Document, _
+                                                              arrName(j), reader.GetValue(j), XMLExcel.DataTypeValues.DateType)
+                                End Select
+                            Next
+                            blnRtn = True
+                        Else
+                            StartUp.xrf.WriteLog(StartUp.xrf.LogWriter, "[" & FunctionLabel & "]    " & _
+                                                 "Returns 0 record from the data source.", True)
+                        End If
+                        If Not (reader Is Nothing) AndAlso Not reader.IsClosed Then reader.Close()
+                    End Using
                 End Using
 
             Catch ex As Exception
@@ -872,8 +880,11 @@ Namespace XLReport
                     ' Run reads from the open reader. The reader is closed afterwards if Run left
                     ' it open, before the command is disposed.
                     StartUp.xlrpt.DataReader = cmdTmp.ExecuteReader()
-                    StartUp.xlrpt.Run()
-                    If Not (StartUp.xlrpt.DataReader Is Nothing) AndAlso Not StartUp.xlrpt.DataReader.IsClosed Then StartUp.xlrpt.DataReader.Close()
+                    Try
+                        StartUp.xlrpt.Run()
+                    Finally
+                        If Not (StartUp.xlrpt.DataReader Is Nothing) AndAlso Not StartUp.xlrpt.DataReader.IsClosed Then StartUp.xlrpt.DataReader.Close()
+                    End Try
                 End Using
 
                 ExecuteReport = True
@@ -977,8 +988,11 @@ Namespace XLReport
                     cmdTmp.CommandText = SQL
                     cmdTmp.CommandTimeout = 0
                     StartUp.xlrpt.DataReader = cmdTmp.ExecuteReader()
-                    StartUp.xlrpt.Run()
-                    If Not (StartUp.xlrpt.DataReader Is Nothing) AndAlso Not StartUp.xlrpt.DataReader.IsClosed Then StartUp.xlrpt.DataReader.Close()
+                    Try
+                        StartUp.xlrpt.Run()
+                    Finally
+                        If Not (StartUp.xlrpt.DataReader Is Nothing) AndAlso Not StartUp.xlrpt.DataReader.IsClosed Then StartUp.xlrpt.DataReader.Close()
+                    End Try
                 End Using
 
                 ExecuteChart = True
