@@ -718,6 +718,10 @@ Friend Class XrfFile
       Next
     Catch ex As Exception
       Call WriteErrLog(LogWriter, ex.Message, "")
+      Try
+        If Not (Document Is Nothing) Then Document.Dispose()
+      Catch
+      End Try
       For shtIdx = 0 To DataSources.Count - 1
         If DSConnected(shtIdx) Then CloseDataSource(shtIdx)
       Next
