@@ -156,7 +156,7 @@ Partial Module XMLExcel
 
         Dim sourceColumns As New List(Of Column)
         XLCloneColumns(wsPart, sourceRange, sourceColumns)
-        RemoveColumns(wsPart, destBeginColumnIndex, destEndColumnIndex)
+        RemoveColumns(wsPart, destBeginColumnIndex, newEndColumnIndex)
         InsertSourceColumns(wsPart, sourceColumns, sourceBeginColumnIndex, destBeginColumnIndex, sourceRange.Width, count)
 
         Dim wbPart As WorkbookPart = CType(wsPart.GetParentParts.First, WorkbookPart)

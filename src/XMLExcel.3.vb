@@ -396,8 +396,8 @@ Partial Module XMLExcel
             ElseIf IsRectangleIntersecting(beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex, _
                                            tempRangeA.BeginCell.RowIndex, tempRangeA.BeginCell.ColumnIndex, _
                                            tempRangeA.EndCell.RowIndex, tempRangeA.EndCell.ColumnIndex) _
-                    Or (endRowIndex < tempRangeA.BeginCell.RowIndex And tempRangeA.BeginCell.ColumnIndex < beginColumnIndex And beginColumnIndex < tempRangeA.EndCell.ColumnIndex) _
-                    Or (endRowIndex < tempRangeA.BeginCell.RowIndex And tempRangeA.BeginCell.ColumnIndex < endColumnIndex And endColumnIndex < tempRangeA.EndCell.ColumnIndex) Then
+                    Or (endRowIndex < tempRangeA.BeginCell.RowIndex And tempRangeA.BeginCell.ColumnIndex < beginColumnIndex And beginColumnIndex <= tempRangeA.EndCell.ColumnIndex) _
+                    Or (endRowIndex < tempRangeA.BeginCell.RowIndex And tempRangeA.BeginCell.ColumnIndex <= endColumnIndex And endColumnIndex < tempRangeA.EndCell.ColumnIndex) Then
 
                 ' Merges that touch the deleted block, or lie below it across its left or right
                 ' edge, would be torn by the partial shift and are removed.

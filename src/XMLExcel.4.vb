@@ -46,8 +46,8 @@ Partial Module XMLExcel
                                            xlRange.BeginCell.ColumnIndex,
                                            xlRange.EndCell.RowIndex,
                                            xlRange.EndCell.ColumnIndex) Or
-                   ((endColumnIndex < xlRange.BeginCell.ColumnIndex) And (xlRange.BeginCell.RowIndex < beginRowIndex) And (beginRowIndex < xlRange.EndCell.RowIndex)) Or
-                   ((endColumnIndex < xlRange.BeginCell.ColumnIndex) And (xlRange.BeginCell.RowIndex < endRowIndex) And (endRowIndex < xlRange.EndCell.RowIndex)) Then
+                   ((endColumnIndex < xlRange.BeginCell.ColumnIndex) And (xlRange.BeginCell.RowIndex < beginRowIndex) And (beginRowIndex <= xlRange.EndCell.RowIndex)) Or
+                   ((endColumnIndex < xlRange.BeginCell.ColumnIndex) And (xlRange.BeginCell.RowIndex <= endRowIndex) And (endRowIndex < xlRange.EndCell.RowIndex)) Then
                 _MergeCell.Remove()
                 MergeCells.Count.Value -= 1
             End If

@@ -176,7 +176,7 @@ Partial Module XMLExcel
             Dim blipFill As xdr.BlipFill = twoCellAnchor.Elements(Of xdr.BlipFill).First
             If Not blipFill Is Nothing Then
                 Dim blip As A.Blip = blipFill.Blip
-                If Not blip Is Nothing Then
+                If Not blip Is Nothing AndAlso Not blip.Embed Is Nothing Then
                     imageId = blip.Embed.Value
                     imageType = 1
                 End If

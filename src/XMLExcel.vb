@@ -213,7 +213,7 @@ Partial Friend Module XMLExcel
         Dim range As RangeStruct
         ' The sheet prefix is optional and stops at "!". Column letters and row digits are each
         ' optional and may carry "$". With no end anchor, trailing text is ignored.
-        Dim r As New Regex("^((?<sheet>[^\[\]*?/\\]+)!)?(?<col1>\$?[a-zA-Z]*)(?<row1>\$?\d*)(\s*:\s*(?<col2>\$?[a-zA-Z]*)(?<row2>\$?\d*))?")
+        Dim r As New Regex("^((?<sheet>[^\[\]*?/\\]+)!)?(?<col1>(\$?[a-zA-Z]+)?)(?<row1>\$?\d*)(\s*:\s*(?<col2>(\$?[a-zA-Z]+)?)(?<row2>\$?\d*))?")
 
         m = r.Match(rangeString)
         range.SheetName = m.Groups("sheet").Value

@@ -60,11 +60,44 @@ Public Class XMLExcelTests
     End Sub
 
     <Fact>
+    Public Sub CopyingColumnsClearsTheDefinitionsUnderEveryCopy()
+        Dim file = CreateWorkbook(Path.Combine(NewFolder(), "w.xlsx"), OneSheet("A1=Name", "B1=x"))
+        Using doc = SpreadsheetDocument.Open(file, True)
+            Dim ws = SheetPart(doc)
+            ws.Worksheet.InsertBefore(New Columns(New Column() With {.Min = 2UI, .Max = 2UI, .Width = 20, .CustomWidth = True, .Collapsed = True},
+                                                  New Column() With {.Min = 3UI, .Max = 3UI, .Width = 30, .CustomWidth = True},
+                                                  New Column() With {.Min = 4UI, .Max = 5UI, .Width = 25, .CustomWidth = True}), ws.Worksheet.GetFirstChild(Of SheetData)())
+            XMLExcel.XLCopyColumns(ws, 2, 2, 3, 2)
+            Assert.Equal({"2:2", "3:3", "4:4", "5:5"}, ws.Worksheet.Descendants(Of Column)().Select(Function(c) c.Min.Value & ":" & c.Max.Value))
+            Assert.Equal({"x", "x", "x"}, {"B1", "C1", "D1"}.Select(Function(r) CellText(ws, r)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DeletingARangeDropsTheMergesItsShiftWouldTear()
+        Dim file = CreateWorkbook(Path.Combine(NewFolder(), "w.xlsx"), OneSheet("B2=x", "C2=#0", "A5=a", "B5=b", "C6=c", "D6=d", "B7=e"))
+        Using doc = SpreadsheetDocument.Open(file, True)
+            Dim ws = SheetPart(doc)
+            ws.Worksheet.AppendChild(New MergeCells(New MergeCell() With {.Reference = "A5:B5"}, New MergeCell() With {.Reference = "C6:D6"}, New MergeCell() With {.Reference = "B7:C7"}) With {.Count = 3UI})
+            XMLExcel.XLDeleteRangeByRow(ws, 2, 2, 2, 3)
+            Assert.Equal({"B6:C6"}, ws.Worksheet.Descendants(Of MergeCell)().Select(Function(m) m.Reference.Value))
+        End Using
+        file = CreateWorkbook(Path.Combine(NewFolder(), "w.xlsx"), OneSheet("B2=x", "B3=#0", "D1=a", "D2=b", "E3=c", "E4=d", "F2=e"))
+        Using doc = SpreadsheetDocument.Open(file, True)
+            Dim ws = SheetPart(doc)
+            ws.Worksheet.AppendChild(New MergeCells(New MergeCell() With {.Reference = "D1:D2"}, New MergeCell() With {.Reference = "E3:E4"}, New MergeCell() With {.Reference = "F2:G3"}) With {.Count = 3UI})
+            XMLExcel.XLDeleteRangeByColumn(ws, 2, 2, 3, 2)
+            Assert.Equal({"E2:F3"}, ws.Worksheet.Descendants(Of MergeCell)().Select(Function(m) m.Reference.Value))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub RangesAndColumnNamesAreParsed()
         Dim range = XMLExcel.XLGetRange("'My Sheet'!$B$3:D7")
         Assert.Equal({3, 2, 7, 4, 5, 3}, {range.BeginCell.RowIndex, range.BeginCell.ColumnIndex, range.EndCell.RowIndex, range.EndCell.ColumnIndex, range.Height, range.Width})
         Assert.True(range.BeginCell.IsAbsoluteRow)
         Assert.True(XMLExcel.XLGetRange("2:3").IsEntireRow)
+        Assert.Equal("Sheet1!$3:$5", XMLExcel.XLRangeToString(XMLExcel.XLGetRange("Sheet1!$3:$5")))
         Assert.True(XMLExcel.XLGetRange("B:C").IsEntireColumn)
         Assert.Equal({"A", "Z", "AB", "XFD"}, {1, 26, 28, 16384}.Select(Function(n) XMLExcel.ColumnNumberToName(n)))
         Assert.Equal(16384UI, XMLExcel.ColumnNameToNumber("xfd"))
