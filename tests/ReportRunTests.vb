@@ -68,6 +68,11 @@ Public Class ReportRunTests
         RunReport(dir, "@1 = REPORT(SHEET=Sheet1 CELL=A2,B2,C2 GROUP=GRP) select grp, name, qty from t order by qty")
         Assert.Equal({"A", "apple", "", "pear", "B", "plum", "Total"}, Cells(dir, "A2", "B2", "A3", "B3", "A4", "B4", "A5"))
 
+        ' A null group value starts a group of its own, after a number and before one.
+        Execute(dir, "update t set qty = null where name = 'pear'")
+        Assert.DoesNotContain("Error", RunReport(dir, "@1 = REPORT(SHEET=Sheet1 CELL=A2,B2 GROUP=qty) select qty, name from t order by name"))
+        Assert.Equal({"3", "apple", "", "pear", "7", "plum", "Total"}, Cells(dir, "A2", "B2", "A3", "B3", "A4", "B4", "A5"))
+
         ' Two levels on rows of their own: each record is inserted at the range of its level.
         dir = NewData({"A2=g", "B3=n", "C4=#0", "A5=Total"})
         RunReport(dir, "@1 = REPORT(SHEET=Sheet1 CELL=A2,B3,C4 GROUP=grp GROUPRANGE=A2:C4 GROUP=name GROUPRANGE=A3:C4) select grp, name, qty from t order by qty")

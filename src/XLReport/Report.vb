@@ -1041,7 +1041,9 @@ Public Class Report
         GetGroupLevel = Range.Count - 1
         For h = 0 To Range.Count - 1
             For m = 0 To Groups(h).Fields.Count - 1
-                If Fields(Groups(h).Fields(m).Index).InGroup AndAlso DataReader.GetValue(Groups(h).Fields(m).Index) <> FieldValueForGroup(Groups(h).Fields(m).Index) Then
+                ' A null is compared as the empty string it is kept as, and Equals compares a number
+                ' or date with that string without converting it.
+                If Fields(Groups(h).Fields(m).Index).InGroup AndAlso Not Object.Equals(IIf(DataReader.IsDBNull(Groups(h).Fields(m).Index), "", DataReader.GetValue(Groups(h).Fields(m).Index)), FieldValueForGroup(Groups(h).Fields(m).Index)) Then
                     GetGroupLevel = h
                     Exit Function
                 End If
@@ -1316,7 +1318,7 @@ Public Class Report
             ' puts the group range at 5 and detail at 6, and after the step both start at 7.
             For k = 0 To destRange.Count - 1
                 destRange(k).BeginCell.RowIndex = sourceRange(k).BeginCell.RowIndex + destRange(dataGroupLevel(i)).BeginCell.RowIndex - sourceRange(dataGroupLevel(i)).BeginCell.RowIndex
-                destRange(k).EndCell.RowIndex = destRange(k).EndCell.RowIndex + destRange(k).Height
+                destRange(k).EndCell.RowIndex = destRange(k).BeginCell.RowIndex + destRange(k).Height - 1
             Next
             For m = 0 To destRange.Count - 1
                 destRange(m).BeginCell.RowIndex = destRange(m).BeginCell.RowIndex + destRange(m).Height
@@ -1424,7 +1426,7 @@ Public Class Report
                 ' Levels are realigned to the level just written before each moves right by its
                 ' width.
                 destRange(k).BeginCell.ColumnIndex = sourceRange(k).BeginCell.ColumnIndex + destRange(dataGroupLevel(i)).BeginCell.ColumnIndex - sourceRange(dataGroupLevel(i)).BeginCell.ColumnIndex
-                destRange(k).EndCell.ColumnIndex = destRange(k).EndCell.ColumnIndex + destRange(k).Width
+                destRange(k).EndCell.ColumnIndex = destRange(k).BeginCell.ColumnIndex + destRange(k).Width - 1
             Next
             For m = 0 To destRange.Count - 1
                 destRange(m).BeginCell.ColumnIndex = destRange(m).BeginCell.ColumnIndex + destRange(m).Width
