@@ -40,12 +40,12 @@ Partial Module XMLExcel
                 ' The first image's vertical resolution and a Graphics on it are used for every
                 ' pixel and EMU conversion in this call. The Bitmap constructor throws if the
                 ' stream is not a readable image.
-                Dim first_bit As New System.Drawing.Bitmap(iptFirstImagePart.GetStream())
-                verticalResolution = first_bit.VerticalResolution
-                Dim g As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(first_bit)
-                maxDigitWidth = GetMaxDigitWidth(wsPart, g)
-                g.Dispose()
-                first_bit.Dispose()
+                Using imageStream = iptFirstImagePart.GetStream(), first_bit As New System.Drawing.Bitmap(imageStream)
+                    verticalResolution = first_bit.VerticalResolution
+                    Using g As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(first_bit)
+                        maxDigitWidth = GetMaxDigitWidth(wsPart, g)
+                    End Using
+                End Using
             End If
         End If
 
@@ -115,13 +115,20 @@ Partial Module XMLExcel
                                     SetImageColumnPosition(wsPart, anchorElement, anchorColumnWidth,
                                                            anchorBeginColumnIndex, anchorBeginColumnOffset,
                                                            verticalResolution, maxDigitWidth, beginColumnIndex, endColumnIndex)
+                                    ' SetImageColumnPosition counts columns as they were before the
+                                    ' deletion, so markers past the deleted columns move left by
+                                    ' their count, as in the OneCell case below.
+                                    If beginColumnIndex = anchorBeginColumnIndex Then anchorElement.FromMarker.ColumnId.Text = (CInt(anchorElement.FromMarker.ColumnId.Text) - deleteColumnCount).ToString()
+                                    anchorElement.ToMarker.ColumnId.Text = (CInt(anchorElement.ToMarker.ColumnId.Text) - deleteColumnCount).ToString()
                                 ElseIf beginColumnIndex < anchorBeginColumnIndex Then
                                     ' ở trước ảnh
                                     ' kéo cả ảnh sang trái theo vùng xóa
-                                    Dim rowsHeightInEmu As System.Int64 = PointsToEmu(GetRowsHeight(wsPart, beginColumnIndex, anchorBeginColumnIndex - 1))
+                                    Dim columnsWidthInEmu As System.Int64 = PixelsToEmu(CInt(System.Math.Truncate((256 * GetColumnsWidth(wsPart, beginColumnIndex, anchorBeginColumnIndex - 1) + System.Math.Truncate(128 / maxDigitWidth)) / 256 * maxDigitWidth)), verticalResolution)
                                     SetImageColumnPosition(wsPart, anchorElement, anchorColumnWidth,
-                                                           beginColumnIndex, rowsHeightInEmu + anchorBeginColumnOffset,
+                                                           beginColumnIndex, columnsWidthInEmu + anchorBeginColumnOffset,
                                                            verticalResolution, maxDigitWidth, beginColumnIndex, endColumnIndex)
+                                    anchorElement.FromMarker.ColumnId.Text = (CInt(anchorElement.FromMarker.ColumnId.Text) - deleteColumnCount).ToString()
+                                    anchorElement.ToMarker.ColumnId.Text = (CInt(anchorElement.ToMarker.ColumnId.Text) - deleteColumnCount).ToString()
                                 End If
                             End If
 
@@ -269,7 +276,7 @@ Partial Module XMLExcel
             ' offset 0 on the begin row or column.
             If anchorBeginRowIndex > anchorEndRowIndex Or anchorBeginColumnIndex > anchorEndColumnIndex Then Continue For
             If sourceBeginRowIndex <= anchorBeginRowIndex And anchorEndRowIndex <= sourceEndRowIndex _
-                And (destBeginColumnIndex <= anchorBeginColumnIndex And anchorEndColumnIndex <= lastColumn) Then
+                And (sourceBeginColumnIndex <= anchorBeginColumnIndex And anchorEndColumnIndex <= sourceEndColumnIndex) Then
 
                 ' thêm ảnh vào vùng mới
                 For index = 0 To count - 1
@@ -344,12 +351,12 @@ Partial Module XMLExcel
             iptFirstImagePart = wsDrawingPart.DrawingsPart.ImageParts.FirstOrDefault()
             If iptFirstImagePart IsNot Nothing Then
 
-                Dim first_bit As New System.Drawing.Bitmap(iptFirstImagePart.GetStream())
-                verticalResolution = first_bit.VerticalResolution
-                Dim g As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(first_bit)
-                maxDigitWidth = GetMaxDigitWidth(wsPart, g)
-                g.Dispose()
-                first_bit.Dispose()
+                Using imageStream = iptFirstImagePart.GetStream(), first_bit As New System.Drawing.Bitmap(imageStream)
+                    verticalResolution = first_bit.VerticalResolution
+                    Using g As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(first_bit)
+                        maxDigitWidth = GetMaxDigitWidth(wsPart, g)
+                    End Using
+                End Using
             End If
         End If
 
@@ -395,7 +402,7 @@ Partial Module XMLExcel
             If anchorBeginRowIndex > anchorEndRowIndex Or anchorBeginColumnIndex > anchorEndColumnIndex Then Continue For
 
             If sourceBeginRowIndex <= anchorBeginRowIndex And anchorEndRowIndex <= sourceEndRowIndex _
-                And (destBeginColumnIndex <= anchorBeginColumnIndex And anchorEndColumnIndex <= lastColumn) Then
+                And (sourceBeginColumnIndex <= anchorBeginColumnIndex And anchorEndColumnIndex <= sourceEndColumnIndex) Then
 
                 ' thêm ảnh vào vùng mới
                 For index = 0 To count - 1

@@ -218,12 +218,12 @@ Partial Module XMLExcel
             ' applied to every anchor.
             Dim img As ImagePart = wd.DrawingsPart.ImageParts.FirstOrDefault()
             If img IsNot Nothing Then
-                Dim ipt As New Bitmap(img.GetStream())
-                verPixPerInc = ipt.VerticalResolution
-                Dim gpt As Graphics = Graphics.FromImage(ipt)
-                digitWith = GetMaxDigitWidth(wsPart, gpt)
-                gpt.Dispose()
-                ipt.Dispose()
+                Using imgStream = img.GetStream(), ipt As New Bitmap(imgStream)
+                    verPixPerInc = ipt.VerticalResolution
+                    Using gpt As Graphics = Graphics.FromImage(ipt)
+                        digitWith = GetMaxDigitWidth(wsPart, gpt)
+                    End Using
+                End Using
             End If
         End If
 

@@ -126,8 +126,7 @@ Partial Module XMLExcel
     Private Function ReplaceRangeStringWhenDeleteRangeByColumn(rangeString As String, sheetName As String, beginRowIndex As Integer, beginColumnIndex As Integer, endRowIndex As Integer, endColumnIndex As Integer) As String
         Dim rg = XLGetRange(rangeString)
         Dim newRg As RangeStruct = rg.Clone()
-        ' Only the begin cell's row is tested against the deleted row span.
-        If sheetName = rg.SheetName AndAlso (beginRowIndex <= rg.BeginCell.RowIndex And rg.BeginCell.RowIndex <= endRowIndex) Then
+        If sheetName = rg.SheetName AndAlso (beginRowIndex <= rg.BeginCell.RowIndex And rg.EndCell.RowIndex <= endRowIndex) Then
             If rg.HasEndCell = False Then
                 If endColumnIndex < rg.BeginCell.ColumnIndex Then
                     newRg.BeginCell.ColumnIndex = rg.BeginCell.ColumnIndex - (endColumnIndex - beginColumnIndex + 1)
@@ -227,6 +226,7 @@ Partial Module XMLExcel
         Else
             If rg.BeginCell.IsAbsoluteRow = False Then
                 newRg.BeginCell.RowIndex = rg.BeginCell.RowIndex + (destRowIndex - sourceRowIndex)
+                rangeString = XLRangeToString(newRg)
             End If
             If rg.EndCell.IsAbsoluteRow = False Then
                 newRg.EndCell.RowIndex = rg.EndCell.RowIndex + (destRowIndex - sourceRowIndex)

@@ -115,9 +115,11 @@ Partial Module XMLExcel
                     ' Deleting data rows shrinks the table only when the block spans all of its
                     ' columns.
                     If (beginColumnIndex <= range.BeginCell.ColumnIndex And range.EndCell.ColumnIndex <= endColumnIndex) Then
-                        newRange.EndCell.RowIndex = range.EndCell.RowIndex - (endRowIndex - beginRowIndex + 1)
+                        ' Only the deleted rows inside the table shrink it. Deleting rows 7 to 12
+                        ' from a table at rows 5 to 10 leaves it at rows 5 to 6.
+                        newRange.EndCell.RowIndex = range.EndCell.RowIndex - (System.Math.Min(endRowIndex, range.EndCell.RowIndex) - beginRowIndex + 1)
                         ' At least the header and one data row are kept. For example, a table at
-                        ' rows 5 to 8 with rows 6 to 9 deleted would end at row 4, so it ends at
+                        ' rows 5 to 8 with rows 6 to 9 deleted would end at row 5, so it ends at
                         ' row 6 instead.
                         If newRange.EndCell.RowIndex <= newRange.BeginCell.RowIndex Then newRange.EndCell.RowIndex = newRange.BeginCell.RowIndex + 1
                         tbl.Reference.Value = XLRangeToString(newRange)
@@ -272,7 +274,8 @@ Partial Module XMLExcel
         Dim wbPart = CType(wsPart.GetParentParts.First, WorkbookPart)
         Dim sheetDataElement = wsPart.Worksheet.GetFirstChild(Of SheetData)()
         Dim headerRow As Row = Nothing
-        Dim targetRow = (From sheetRow In sheetDataElement.Elements(Of Row)() Where (sheetRow.RowIndex.Value = range.BeginCell.RowIndex)).FirstOrDefault
+        ' The first row at or below the header row; a missing header row goes in before it.
+        Dim targetRow = (From sheetRow In sheetDataElement.Elements(Of Row)() Where (sheetRow.RowIndex.Value >= range.BeginCell.RowIndex)).FirstOrDefault
 
         If targetRow IsNot Nothing AndAlso targetRow.RowIndex.Value = range.BeginCell.RowIndex Then
             headerRow = targetRow

@@ -1,5 +1,6 @@
 Imports DocumentFormat.OpenXml.Packaging
 Imports DocumentFormat.OpenXml.Spreadsheet
+Imports Xdr = DocumentFormat.OpenXml.Drawing.Spreadsheet
 
 ''' <summary>
 ''' The Excel module as the report engine calls it, on workbooks made here.
@@ -51,11 +52,99 @@ Public Class XMLExcelTests
 
     <Fact>
     Public Sub CopyingARangeByRowCopiesItsCells()
-        Dim file = CreateWorkbook(Path.Combine(NewFolder(), "w.xlsx"), OneSheet("A2=a", "B2=#2", "C2=keep", "C5=other"))
+        Dim file = CreateWorkbook(Path.Combine(NewFolder(), "w.xlsx"), OneSheet("A2=a", "B2=#2", "C2=keep", "C5=other", "E2=#1|=SUM(F2:F$9)"))
         Using doc = SpreadsheetDocument.Open(file, True)
             Dim ws = SheetPart(doc)
             XMLExcel.XLCopyRangeByRow(ws, XMLExcel.XLGetRange("A2:B2"), 5)
             Assert.Equal({"a", "2", "other"}, {"A5", "B5", "C5"}.Select(Function(r) CellText(ws, r)))
+            ' A range whose end row is absolute keeps that end and moves its begin.
+            XMLExcel.XLCopyRangeByRow(ws, XMLExcel.XLGetRange("E2:E2"), 3)
+            Assert.Equal("=SUM(F3:F$9)", CellText(ws, "E3"))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A workbook with a 20 by 2 pixel picture at each "row,column", anchored as anchorType says.
+    ''' </summary>
+    Private Function PictureBook(anchorType As Short, ParamArray cells As String()) As String
+        Dim dir = NewFolder()
+        Using bmp As New System.Drawing.Bitmap(20, 2)
+            bmp.Save(Path.Combine(dir, "p.png"), System.Drawing.Imaging.ImageFormat.Png)
+        End Using
+        Dim file = CreateWorkbook(Path.Combine(dir, "w.xlsx"), OneSheet("A1=x"))
+        Using doc = SpreadsheetDocument.Open(file, True)
+            For Each cf In doc.WorkbookPart.WorkbookStylesPart.Stylesheet.CellFormats.Elements(Of CellFormat)()
+                cf.FontId = 0UI
+            Next
+            For Each cell In cells
+                XMLExcel.XLInsertImage(SheetPart(doc), UInteger.Parse(cell.Split(","c)(0)), UInteger.Parse(cell.Split(","c)(1)), Path.Combine(dir, "p.png"), anchorType)
+            Next
+        End Using
+        Return file
+    End Function
+
+    Private Function Anchors(ws As WorksheetPart) As Xdr.TwoCellAnchor()
+        Return ws.DrawingsPart.WorksheetDrawing.Elements(Of Xdr.TwoCellAnchor)().ToArray()
+    End Function
+
+    <Fact>
+    Public Sub DeletingColumnsLeavesAnAbsolutePictureWhereItIs()
+        Using doc = SpreadsheetDocument.Open(PictureBook(2, "2,6"), True)
+            Dim ws = SheetPart(doc)
+            Dim anchor = Anchors(ws).Single()
+            anchor.FromMarker.ColumnOffset.Text = "1000"
+            anchor.ToMarker.ColumnOffset.Text = (Long.Parse(anchor.ToMarker.ColumnOffset.Text) + 1000).ToString()
+            Dim before = anchor.OuterXml
+            ' The column before the picture, then the column under it.
+            XMLExcel.XLDeleteColumns(ws, 5, 5)
+            Assert.Equal(before, Anchors(ws).Single().OuterXml)
+            XMLExcel.XLDeleteColumns(ws, 6, 6)
+            Assert.Equal(before, Anchors(ws).Single().OuterXml)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CopyingColumnsCopiesThePicturesInThem()
+        Using doc = SpreadsheetDocument.Open(PictureBook(0, "2,1", "2,3"), True)
+            Dim ws = SheetPart(doc)
+            XMLExcel.XLCopyColumns(ws, 1, 1, 3)
+            Assert.Equal({"0", "2", "2"}, Anchors(ws).Select(Function(a) a.FromMarker.ColumnId.Text))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Adds a table over ref whose columns are named by names.
+    ''' </summary>
+    Private Sub AddTable(ws As WorksheetPart, ref As String, ParamArray names As String())
+        Dim columns As New TableColumns() With {.Count = CUInt(names.Length)}
+        For i = 0 To names.Length - 1
+            columns.Append(New TableColumn() With {.Id = CUInt(i + 1), .Name = names(i)})
+        Next
+        Dim part = ws.AddNewPart(Of TableDefinitionPart)()
+        part.Table = New Table(New AutoFilter() With {.Reference = ref}, columns) With {.Id = 1UI, .Name = "T1", .DisplayName = "T1", .Reference = ref}
+        ws.Worksheet.Append(New TableParts(New TablePart() With {.Id = ws.GetIdOfPart(part)}) With {.Count = 1UI})
+    End Sub
+
+    <Fact>
+    Public Sub DeletingRowsShrinksATableByTheRowsItLoses()
+        Dim file = CreateWorkbook(Path.Combine(NewFolder(), "w.xlsx"), OneSheet("A1=Name", "A2=a", "A3=b", "A4=c", "A5=d"))
+        Using doc = SpreadsheetDocument.Open(file, True)
+            Dim ws = SheetPart(doc)
+            AddTable(ws, "A1:A5", "Name")
+            XMLExcel.XLDeleteRows(ws, 4, 7)
+            Assert.Equal("A1:A3", ws.TableDefinitionParts.Single().Table.Reference.Value)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TableColumnNamesGoIntoAHeaderRowInItsPlace()
+        Dim file = CreateWorkbook(Path.Combine(NewFolder(), "w.xlsx"), OneSheet("A2=a", "A3=b"))
+        Using doc = SpreadsheetDocument.Open(file, True)
+            Dim ws = SheetPart(doc)
+            AddTable(ws, "A1:A3", "Name")
+            XMLExcel.XLUpdateTableColumnNames(ws)
+            Assert.Equal({1UI, 2UI, 3UI}, ws.Worksheet.Descendants(Of Row)().Select(Function(r) r.RowIndex.Value))
+            Assert.Equal("Column1", CellText(ws, "A1"))
         End Using
     End Sub
 
