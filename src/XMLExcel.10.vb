@@ -56,10 +56,10 @@ Partial Module XMLExcel
             ' table is never cloned.
             If sourceBeginRowIndex <= tableRange.BeginCell.RowIndex And tableRange.EndCell.RowIndex <= sourceEndRowIndex And _
             sourceBeginColumnIndex <= tableRange.BeginCell.ColumnIndex And tableRange.EndCell.ColumnIndex <= sourceEndColumnIndex Then
-                ' This starts from the number of table parts in this sheet and is re-read for each
-                ' table, so it counts clones added by earlier iterations. The first clone gets
-                ' count + 1.
-                Dim tableId As Integer = wsPart.GetPartsCountOfType(Of TableDefinitionPart)
+                ' This starts from the highest table id in the workbook, since ids and names must
+                ' differ across all sheets, and is re-read for each table, so it counts clones
+                ' added by earlier iterations. The first clone gets that id + 1.
+                Dim tableId As Integer = CType(wsPart.GetParentParts.First, WorkbookPart).WorksheetParts.SelectMany(Function(w) w.TableDefinitionParts).Max(Function(t) CInt(t.Table.Id.Value))
                 For i As Integer = 0 To count - 1
                     tableId += 1
                     Dim beginRowIndex, endRowIndex As Integer
@@ -98,7 +98,7 @@ Partial Module XMLExcel
             Dim tableRange As RangeStruct = XLGetRange(tableDefPart.Table.Reference.Value)
             If sourceBeginRowIndex <= tableRange.BeginCell.RowIndex And tableRange.EndCell.RowIndex <= sourceEndRowIndex And _
            sourceBeginColumnIndex <= tableRange.BeginCell.ColumnIndex And tableRange.EndCell.ColumnIndex <= sourceEndColumnIndex Then
-                Dim tableId As Integer = wsPart.GetPartsCountOfType(Of TableDefinitionPart)
+                Dim tableId As Integer = CType(wsPart.GetParentParts.First, WorkbookPart).WorksheetParts.SelectMany(Function(w) w.TableDefinitionParts).Max(Function(t) CInt(t.Table.Id.Value))
                 For i As Integer = 0 To count - 1
                     tableId += 1
                     Dim beginColumnIndex, endColumnIndex As Integer
@@ -163,7 +163,7 @@ Partial Module XMLExcel
             If destBeginColumnIndex <= tableRange.BeginCell.ColumnIndex And tableRange.EndCell.ColumnIndex <= newEndColumnIndex Then
                 If sourceBeginRowIndex <= tableRange.BeginCell.RowIndex And tableRange.EndCell.RowIndex <= sourceEndRowIndex And _
                 sourceBeginColumnIndex <= tableRange.BeginCell.ColumnIndex And tableRange.EndCell.ColumnIndex <= sourceEndColumnIndex Then
-                    Dim tableId As Integer = wsPart.GetPartsCountOfType(Of TableDefinitionPart)
+                    Dim tableId As Integer = CType(wsPart.GetParentParts.First, WorkbookPart).WorksheetParts.SelectMany(Function(w) w.TableDefinitionParts).Max(Function(t) CInt(t.Table.Id.Value))
                     For i As Integer = 0 To count - 1
                         tableId += 1
                         Dim beginRowIndex, endRowIndex As Integer
@@ -185,11 +185,10 @@ Partial Module XMLExcel
                     table.Reference.Value = XLRangeToString(newtableRange)
                 End If
 
-            ElseIf destEndRowIndex <= tableRange.EndCell.RowIndex AndAlso _
-            ((destBeginColumnIndex <= tableRange.BeginCell.ColumnIndex And tableRange.BeginCell.ColumnIndex <= newEndColumnIndex) Or _
-            (destBeginColumnIndex <= tableRange.EndCell.ColumnIndex And tableRange.EndCell.ColumnIndex <= newEndColumnIndex)) Then
-                ' This fires when the destination columns cover an edge column of the table
-                ' without spanning all its columns, and the inserted block ends at or above the
+            ElseIf destBeginRowIndex <= tableRange.EndCell.RowIndex AndAlso _
+            (destBeginColumnIndex <= tableRange.EndCell.ColumnIndex And tableRange.BeginCell.ColumnIndex <= newEndColumnIndex) Then
+                ' This fires when the destination columns cover some of the table's columns
+                ' without spanning all of them, and the inserted block begins at or above the
                 ' table's last row. Shifting only some of the table's columns would split it.
                 Throw New ArgumentException("Unable to shift cells in a table.")
             End If
@@ -223,7 +222,7 @@ Partial Module XMLExcel
             If destBeginRowIndex <= tableRange.BeginCell.RowIndex And tableRange.EndCell.RowIndex <= newEndRowIndex Then
                 If sourceBeginRowIndex <= tableRange.BeginCell.RowIndex And tableRange.EndCell.RowIndex <= sourceEndRowIndex And _
                 sourceBeginColumnIndex <= tableRange.BeginCell.ColumnIndex And tableRange.EndCell.ColumnIndex <= sourceEndColumnIndex Then
-                    Dim tableId As Integer = wsPart.GetPartsCountOfType(Of TableDefinitionPart)
+                    Dim tableId As Integer = CType(wsPart.GetParentParts.First, WorkbookPart).WorksheetParts.SelectMany(Function(w) w.TableDefinitionParts).Max(Function(t) CInt(t.Table.Id.Value))
                     For i As Integer = 0 To count - 1
                         tableId += 1
                         Dim beginColumnIndex, endColumnIndex As Integer
@@ -279,11 +278,10 @@ Partial Module XMLExcel
                     RefreshTableColumnName(wsPart, table)
                 End If
 
-            ElseIf destEndColumnIndex <= tableRange.EndCell.ColumnIndex AndAlso _
-            ((destBeginRowIndex <= tableRange.BeginCell.RowIndex And tableRange.BeginCell.RowIndex <= newEndRowIndex) Or _
-            (destBeginRowIndex <= tableRange.EndCell.RowIndex And tableRange.EndCell.RowIndex <= newEndRowIndex)) Then
-                ' This fires when the destination rows cover the table's first or last row without
-                ' spanning all its rows, and the inserted block ends at or before its last column.
+            ElseIf destBeginColumnIndex <= tableRange.EndCell.ColumnIndex AndAlso _
+            (destBeginRowIndex <= tableRange.EndCell.RowIndex And tableRange.BeginCell.RowIndex <= newEndRowIndex) Then
+                ' This fires when the destination rows cover some of the table's rows without
+                ' spanning all of them, and the inserted block begins at or before its last column.
                 Throw New ArgumentException("Unable to shift cells in a table.")
             End If
 

@@ -19,8 +19,8 @@ Partial Module XMLExcel
       RowBreaks.Count = 0
       Dim P As OpenXmlElement
       ' The schema fixes the order of worksheet children. This chain looks for the latest element
-      ' present that must come before rowBreaks. SheetData is the fallback because every worksheet
-      ' has one.
+      ' present that must come before rowBreaks, the last of them where it may repeat. SheetData
+      ' is the fallback because every worksheet has one.
       If wsPart.Worksheet.Elements(Of HeaderFooter).Count > 0 Then
         P = wsPart.Worksheet.Elements(Of HeaderFooter).First
       ElseIf wsPart.Worksheet.Elements(Of PageSetup).Count > 0 Then
@@ -34,7 +34,7 @@ Partial Module XMLExcel
       ElseIf wsPart.Worksheet.Elements(Of DataValidations).Count > 0 Then
         P = wsPart.Worksheet.Elements(Of DataValidations).First
       ElseIf wsPart.Worksheet.Elements(Of ConditionalFormatting).Count > 0 Then
-        P = wsPart.Worksheet.Elements(Of ConditionalFormatting).First
+        P = wsPart.Worksheet.Elements(Of ConditionalFormatting).Last
       ElseIf wsPart.Worksheet.Elements(Of PhoneticProperties).Count > 0 Then
         P = wsPart.Worksheet.Elements(Of PhoneticProperties).First
       ElseIf wsPart.Worksheet.Elements(Of MergeCells).Count > 0 Then
@@ -107,7 +107,7 @@ Partial Module XMLExcel
       ElseIf wsPart.Worksheet.Elements(Of DataValidations).Count > 0 Then
         P = wsPart.Worksheet.Elements(Of DataValidations).First
       ElseIf wsPart.Worksheet.Elements(Of ConditionalFormatting).Count > 0 Then
-        P = wsPart.Worksheet.Elements(Of ConditionalFormatting).First
+        P = wsPart.Worksheet.Elements(Of ConditionalFormatting).Last
       ElseIf wsPart.Worksheet.Elements(Of PhoneticProperties).Count > 0 Then
         P = wsPart.Worksheet.Elements(Of PhoneticProperties).First
       ElseIf wsPart.Worksheet.Elements(Of MergeCells).Count > 0 Then

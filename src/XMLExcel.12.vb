@@ -61,7 +61,7 @@ Partial Module XMLExcel
         ' Dates are stored as OLE Automation serial numbers, e.g. 1 Jan 2000 becomes 36526.
         ' Because the type is Number, the cell shows a date only if its style carries a date
         ' format.
-        cell.CellValue = New CellValue(value.ToOADate().ToString())
+        cell.CellValue = New CellValue(Convert.ToString(value.ToOADate(), Globalization.CultureInfo.InvariantCulture))
         cell.DataType = New EnumValue(Of CellValues)(CellValues.Number)
         result = True
         Return result
@@ -70,7 +70,7 @@ Partial Module XMLExcel
     Public Function XLInsertOtherIntoCell(wsPart As WorksheetPart, address As CellStruct, value As Object) As Boolean
         Dim result As Boolean = False
         Dim cell As Cell = InsertCellInWorksheet(wsPart, address)
-        cell.CellValue = New CellValue(value.ToString())
+        cell.CellValue = New CellValue(Convert.ToString(value, Globalization.CultureInfo.InvariantCulture))
         cell.DataType = New EnumValue(Of CellValues)(CellValues.Number)
         result = True
         Return result
@@ -225,9 +225,9 @@ Partial Module XMLExcel
         Dim refCell As Cell = Nothing
         Dim newCell As Cell = Nothing
 
-        ' The first cell whose reference compares at or after the target is either the target
-        ' itself or the insert point. That keeps cells in order within the row.
-        refCell = row.Elements(Of Cell).Where(Function(c) c.CellReference.Value >= CellIndexToAddress(row.RowIndex.Value, columnIndex)).FirstOrDefault()
+        ' The first cell whose column is at or after the target is either the target itself or
+        ' the insert point. That keeps cells in order within the row.
+        refCell = row.Elements(Of Cell).Where(Function(c) GetColumnIndex(c.CellReference.Value) >= columnIndex).FirstOrDefault()
         If Not refCell Is Nothing Then
             If GetColumnIndex(refCell.CellReference) = columnIndex Then
                 newCell = refCell
@@ -280,8 +280,8 @@ Partial Module XMLExcel
         End If
 
         ' Same ordering rule as rows: reuse the matching cell, or insert before the first cell
-        ' that compares after it.
-        refCell = newRow.Elements(Of Cell).Where(Function(c) c.CellReference.Value >= cellReference).FirstOrDefault()
+        ' whose column comes after it.
+        refCell = newRow.Elements(Of Cell).Where(Function(c) GetColumnIndex(c.CellReference.Value) >= address.ColumnIndex).FirstOrDefault()
         If Not refCell Is Nothing Then
             If GetColumnIndex(refCell.CellReference) = address.ColumnIndex Then
                 newCell = refCell

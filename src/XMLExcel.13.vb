@@ -50,7 +50,7 @@ Partial Module XMLExcel
             worksheetDrawing = drawingsPart.WorksheetDrawing
         End If
         'write image part
-        Using inStream As FileStream = New FileStream(imageFileName, FileMode.Open)
+        Using inStream As FileStream = New FileStream(imageFileName, FileMode.Open, FileAccess.Read)
             imagePart.FeedData(inStream)
         End Using
 
@@ -118,7 +118,8 @@ Partial Module XMLExcel
         shapeProperties.Transform2D.Extents = New Drawing.Extents
         ' The size is read back from the stored image part, so it reflects the bytes actually
         ' embedded.
-        Dim bmpImage As Bitmap = New Bitmap(imagePart.GetStream())
+        Dim imageStream As Stream = imagePart.GetStream()
+        Dim bmpImage As Bitmap = New Bitmap(imageStream)
         ' With neither size given, the picture takes its natural size from its pixels and DPI.
         ' With one size given, the other follows the pixel aspect ratio: a 200x100 image given a
         ' height gets a width of twice that height in EMU.
@@ -207,6 +208,7 @@ Partial Module XMLExcel
         worksheetDrawing.Append(twoCellAnchor)
 
         bmpImage.Dispose()
+        imageStream.Dispose()
 
     End Sub
 
@@ -379,7 +381,7 @@ Partial Module XMLExcel
         Dim cellFormatStyle As CellStyle
 
         cellFormatStyle = stylesPart.Stylesheet.CellStyles.Elements(Of CellStyle)() _
-          .Where(Function(cs) cs.BuiltinId.Value <> -1 OrElse cs.Name = StringValue.FromString("Normal")).FirstOrDefault
+          .Where(Function(cs) (cs.BuiltinId IsNot Nothing AndAlso cs.BuiltinId.Value = 0UI) OrElse cs.Name = StringValue.FromString("Normal")).FirstOrDefault
 
         If cellFormatStyle IsNot Nothing Then
             Dim normalFormatId As UInt32
@@ -423,6 +425,7 @@ Partial Module XMLExcel
         ' The width of "0" in the Normal font is the unit that column widths are expressed in.
         ' Calibri 11 is used when no Normal font is found.
         rect = graph.MeasureString("0", font, Integer.MaxValue, StringFormat.GenericTypographic)
+        font.Dispose()
 
         ' CInt rounds half to even, so the width is a whole number.
         Return CInt(rect.Width)

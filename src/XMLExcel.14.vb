@@ -495,8 +495,8 @@ Partial Module XMLExcel
                 For Each curCell As Cell In srcRow.Elements(Of Cell)().ToArray()
                     columnIndex = GetColumnIndex(curCell.CellReference.Value)
                     If Not sourceRange.IsEntireRow AndAlso _
-                            columnIndex < sourceRange.BeginCell.ColumnIndex _
-                            And columnIndex > sourceRange.EndCell.ColumnIndex Then
+                            (columnIndex < sourceRange.BeginCell.ColumnIndex _
+                            Or columnIndex > sourceRange.EndCell.ColumnIndex) Then
                         curCell.Remove()
                     Else
                         ' 2015-07-13

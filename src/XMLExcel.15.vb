@@ -177,11 +177,12 @@ Partial Module XMLExcel
             If column.Min.Value >= beginColumnIndex And column.Max.Value <= endColumnIndex Then
                 'The column definition is inside the removed range
                 column.Remove()
-            ElseIf column.Min.Value <= beginColumnIndex And column.Max.Value > endColumnIndex Or _
-                   column.Min.Value < beginColumnIndex And column.Max.Value >= endColumnIndex Then
-                'The column definition covers the removed range
-                column.Max = New UInt32Value(CUInt(IIf(column.Max.Value - endColumnIndex + beginColumnIndex - 1 >= 1, _
-                                                       column.Max.Value - endColumnIndex + beginColumnIndex - 1, 1)))
+            ElseIf column.Min.Value < beginColumnIndex And column.Max.Value > endColumnIndex Then
+                'The column definition covers the removed range, it is split around it
+                Dim leftColumn As Column = CType(column.Clone(), Column)
+                leftColumn.Max = New UInt32Value(CUInt(beginColumnIndex - 1))
+                column.InsertBeforeSelf(leftColumn)
+                column.Min = New UInt32Value(CUInt(endColumnIndex + 1))
             ElseIf column.Min.Value < beginColumnIndex And beginColumnIndex <= column.Max.Value And column.Max.Value <= endColumnIndex Then
                 'The column definition ends inside the removed range
                 column.Max = New UInt32Value(CUInt(IIf(beginColumnIndex - 1 >= 1, beginColumnIndex - 1, 1)))

@@ -71,8 +71,9 @@ Partial Module XMLExcel
                                               XLMaxColumnNumber), UInteger)
                     insertcol.Max = CType(destEndColumnIndex + width * ii, UInteger)
                     cols.InsertBefore(insertcol, before)
-                ElseIf col.Min.Value >= sourceBeginColumnIndex And col.Max.Value < srcEndColumnIndex Or _
-                    col.Min.Value > sourceBeginColumnIndex And col.Max.Value <= srcEndColumnIndex Then
+                ElseIf col.Min.Value < sourceBeginColumnIndex And col.Max.Value > srcEndColumnIndex Then
+                    ' The definition covers the whole source span, so the copy covers the whole
+                    ' destination span.
                     Dim insertcol As Column = col.Clone()
                     insertcol.Min = CType(cellref + width * ii, UInteger)
                     insertcol.Max = CType(destEndColumnIndex + width * ii, UInteger)

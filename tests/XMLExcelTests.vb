@@ -1,5 +1,8 @@
+Imports DocumentFormat.OpenXml
 Imports DocumentFormat.OpenXml.Packaging
 Imports DocumentFormat.OpenXml.Spreadsheet
+Imports DocumentFormat.OpenXml.Validation
+Imports Xdr = DocumentFormat.OpenXml.Drawing.Spreadsheet
 
 ''' <summary>
 ''' The Excel module as the report engine calls it, on workbooks made here.
@@ -11,6 +14,30 @@ Public Class XMLExcelTests
         f.Cell.RowIndex = row
         f.Cell.ColumnIndex = column
         Return f
+    End Function
+
+    ''' <summary>
+    ''' Adds a table over the range, its columns named by the header cells, as Excel names it.
+    ''' </summary>
+    Private Sub AddTable(ws As WorksheetPart, reference As String, id As UInteger)
+        Dim rg = XMLExcel.XLGetRange(reference)
+        Dim part = ws.AddNewPart(Of TableDefinitionPart)()
+        Dim columns As New TableColumns() With {.Count = CUInt(rg.Width)}
+        For c = 0 To rg.Width - 1
+            columns.Append(New TableColumn() With {.Id = CUInt(c + 1), .Name = CellText(ws, XMLExcel.CellIndexToAddress(CUInt(rg.BeginCell.RowIndex), CUInt(rg.BeginCell.ColumnIndex + c)))})
+        Next
+        part.Table = New Table(New AutoFilter() With {.Reference = reference}, columns) With {.Id = id, .Name = "Table" & id, .DisplayName = "Table" & id, .Reference = reference}
+        Dim tableParts = ws.Worksheet.GetFirstChild(Of TableParts)()
+        If tableParts Is Nothing Then tableParts = ws.Worksheet.AppendChild(New TableParts() With {.Count = 0UI})
+        tableParts.Append(New TablePart() With {.Id = ws.GetIdOfPart(part)})
+        tableParts.Count.Value += 1UI
+    End Sub
+
+    ''' <summary>
+    ''' The column definitions of the sheet as "min-max", joined with spaces.
+    ''' </summary>
+    Private Function ColumnSpans(ws As WorksheetPart) As String
+        Return String.Join(" ", ws.Worksheet.Descendants(Of Column)().Select(Function(c) c.Min.Value & "-" & c.Max.Value))
     End Function
 
     <Fact>
@@ -56,6 +83,117 @@ Public Class XMLExcelTests
             Dim ws = SheetPart(doc)
             XMLExcel.XLCopyRangeByRow(ws, XMLExcel.XLGetRange("A2:B2"), 5)
             Assert.Equal({"a", "2", "other"}, {"A5", "B5", "C5"}.Select(Function(r) CellText(ws, r)))
+            ' Rows taken out of the sheet for a range keep only the range's cells.
+            Dim rows As New List(Of Row)
+            XMLExcel.XLRemoveRowsToSource(ws, {}, XMLExcel.XLGetRange("A2:B2"), True, rows)
+            Assert.Equal({"A2", "B2"}, rows.Single().Elements(Of Cell)().Select(Function(c) c.CellReference.Value))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CellsTakeDatesAndNumbersWithADecimalPointInColumnOrder()
+        Dim file = CreateWorkbook(Path.Combine(NewFolder(), "w.xlsx"), OneSheet("A1=x", "Y1=a", "AA1=c"))
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Using doc = SpreadsheetDocument.Open(file, True)
+                Dim ws = SheetPart(doc)
+                XMLExcel.XLInsertDateIntoCell(ws, New XMLExcel.CellStruct With {.RowIndex = 2, .ColumnIndex = 1}, #1/5/2024 12:00:00 PM#)
+                XMLExcel.XLInsertOtherIntoCell(ws, New XMLExcel.CellStruct With {.RowIndex = 2, .ColumnIndex = 2}, 3.5)
+                Assert.Equal({"45296.5", "3.5"}, {CellText(ws, "A2"), CellText(ws, "B2")})
+                XMLExcel.XLInsertStringIntoCell(ws, New XMLExcel.CellStruct With {.RowIndex = 2, .ColumnIndex = 27}, "z")
+                Assert.Equal({"A2", "B2", "AA2"}, ws.Worksheet.Descendants(Of Row)().Last().Elements(Of Cell)().Select(Function(c) c.CellReference.Value))
+                ' The missing header cell of a table is made between its neighbours.
+                AddTable(ws, "Y1:AA2", 1UI)
+                XMLExcel.XLUpdateTableColumnNames(ws)
+                Assert.Equal({"A1", "Y1", "Z1", "AA1"}, ws.Worksheet.Descendants(Of Row)().First().Elements(Of Cell)().Select(Function(c) c.CellReference.Value))
+            End Using
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub CopiedTablesTakeIdsAndNamesNoOtherTableHas()
+        Dim file = CreateWorkbook(Path.Combine(NewFolder(), "w.xlsx"), New Dictionary(Of String, String()) From {{"Sheet1", {"A1=Name", "A2=x"}}, {"Sheet2", {"A1=Code", "A2=y"}}})
+        Using doc = SpreadsheetDocument.Open(file, True)
+            AddTable(SheetPart(doc), "A1:A2", 1UI)
+            AddTable(SheetPart(doc, "Sheet2"), "A1:A2", 2UI)
+            XMLExcel.XLCopyRows(SheetPart(doc), 1, 2, 5)
+            Dim tables = doc.WorkbookPart.WorksheetParts.SelectMany(Function(w) w.TableDefinitionParts).Select(Function(p) p.Table).ToArray()
+            Assert.Equal(3, tables.Select(Function(t) t.Id.Value).Distinct().Count())
+            Assert.Equal(3, tables.Select(Function(t) t.Name.Value).Distinct().Count())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub InsertingCellsUnderOrBesidePartOfATableFails()
+        Dim file = CreateWorkbook(Path.Combine(NewFolder(), "w.xlsx"), OneSheet("A1=Name", "B1=Qty", "C1=Note", "A2=x", "B2=#1", "C2=y"))
+        Using doc = SpreadsheetDocument.Open(file, True)
+            Dim ws = SheetPart(doc)
+            AddTable(ws, "A1:C4", 1UI)
+            ' Rows in a column inside the table's columns; rows from inside the table past its end.
+            Assert.Throws(Of ArgumentException)(Sub() XMLExcel.XLInsertRangeByRowFrom(ws, XMLExcel.XLGetRange("B2:B2"), 3))
+            Assert.Throws(Of ArgumentException)(Sub() XMLExcel.XLInsertRangeByRowFrom(ws, XMLExcel.XLGetRange("A2:B2"), 3, 3))
+            ' Columns in a row inside the table's rows; columns from its last column past it.
+            Assert.Throws(Of ArgumentException)(Sub() XMLExcel.XLInsertRangeByColumnFrom(ws, XMLExcel.XLGetRange("B2:B2"), 3))
+            Assert.Throws(Of ArgumentException)(Sub() XMLExcel.XLInsertRangeByColumnFrom(ws, XMLExcel.XLGetRange("C1:C1"), 3, 2))
+            Assert.Equal("A1:C4", ws.TableDefinitionParts.Single().Table.Reference.Value)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ColumnDefinitionsFollowCopiedAndDeletedColumns()
+        Dim file = CreateWorkbook(Path.Combine(NewFolder(), "w.xlsx"), OneSheet("A1=x", "B1=y"))
+        Using doc = SpreadsheetDocument.Open(file, True)
+            Dim ws = SheetPart(doc)
+            Dim columns = ws.Worksheet.InsertBefore(New Columns(New Column() With {.Min = 3UI, .Max = 5UI, .Width = 30, .CustomWidth = True}), ws.Worksheet.GetFirstChild(Of SheetData)())
+            ' A definition from the first column copied over, and one around it.
+            XMLExcel.XLCopyColumns(ws, 2, 2, 3)
+            Assert.Equal("4-5", ColumnSpans(ws))
+            columns.Append(New Column() With {.Min = 7UI, .Max = 9UI, .Width = 30, .CustomWidth = True})
+            XMLExcel.XLCopyColumns(ws, 2, 2, 8)
+            Assert.Equal("4-5 7-7 9-9", ColumnSpans(ws))
+            ' Deleted from its first column, it keeps its other columns.
+            XMLExcel.XLDeleteColumns(ws, 4, 4)
+            Assert.Equal("4-4 6-6 8-8", ColumnSpans(ws))
+            ' A collapsed definition around the copied column is copied to its destination.
+            columns.RemoveAllChildren()
+            columns.Append(New Column() With {.Min = 1UI, .Max = 3UI, .Width = 25, .CustomWidth = True, .Collapsed = True})
+            XMLExcel.XLCopyColumns(ws, 2, 2, 5)
+            Assert.Equal("1-3 5-5", ColumnSpans(ws))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PageBreaksGoAfterEveryConditionalFormatting()
+        Dim file = CreateWorkbook(Path.Combine(NewFolder(), "w.xlsx"), OneSheet("A1=#1", "A2=#2"))
+        Using doc = SpreadsheetDocument.Open(file, True)
+            Dim ws = SheetPart(doc)
+            For i = 1 To 2
+                ws.Worksheet.Append(New ConditionalFormatting(New ConditionalFormattingRule(New Formula("A" & i & ">1")) With {.Type = ConditionalFormatValues.Expression, .Priority = i}) With {.SequenceOfReferences = New ListValue(Of StringValue)() With {.InnerText = "A" & i}})
+            Next
+            XMLExcel.XLInsertColumnPageBreak(ws, 2)
+            XMLExcel.XLInsertRowPageBreak(ws, 2)
+            Assert.Empty(New OpenXmlValidator().Validate(ws))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PicturesAreReadFromAReadOnlyFile()
+        Dim dir = NewFolder()
+        Dim png = Path.Combine(dir, "p.png")
+        Using bmp As New System.Drawing.Bitmap(20, 10)
+            bmp.Save(png, System.Drawing.Imaging.ImageFormat.Png)
+        End Using
+        IO.File.SetAttributes(png, FileAttributes.ReadOnly)
+        Dim file = CreateWorkbook(Path.Combine(dir, "w.xlsx"), OneSheet("A1=x"))
+        ' An administrator may open a read-only file for writing, so the picture is also held
+        ' open by a reader that lets others only read it.
+        Using doc = SpreadsheetDocument.Open(file, True), reader As New FileStream(png, FileMode.Open, FileAccess.Read, FileShare.Read)
+            Dim ws = SheetPart(doc)
+            XMLExcel.XLInsertImage(ws, 2, 2, png, 0, True)
+            Assert.Single(ws.DrawingsPart.WorksheetDrawing.Elements(Of Xdr.TwoCellAnchor)())
         End Using
     End Sub
 
