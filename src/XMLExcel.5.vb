@@ -290,6 +290,11 @@ Partial Module XMLExcel
                                         SetImageRowPosition(wsPart, twoCellAnchor, imgHeight, _
                                                             imgBeginRowIndex, imgBeginRowOffset, _
                                                             beginRowIndex, endRowIndex)
+                                        ' SetImageRowPosition counts rows as they were before the
+                                        ' deletion, so markers past the deleted rows move up by
+                                        ' their count, as in the OneCell case below.
+                                        If beginRowIndex = imgBeginRowIndex Then twoCellAnchor.FromMarker.RowId.Text = (CType(twoCellAnchor.FromMarker.RowId.Text, Integer) - rowCount).ToString
+                                        twoCellAnchor.ToMarker.RowId.Text = (CType(twoCellAnchor.ToMarker.RowId.Text, Integer) - rowCount).ToString
 
                                     ElseIf beginRowIndex < imgBeginRowIndex Then
                                         'Update image position
@@ -301,6 +306,8 @@ Partial Module XMLExcel
                                         SetImageRowPosition(wsPart, twoCellAnchor, imgHeight, _
                                                             beginRowIndex, newImgBeginRowOffset + imgBeginRowOffset, _
                                                             beginRowIndex, endRowIndex)
+                                        twoCellAnchor.FromMarker.RowId.Text = (CType(twoCellAnchor.FromMarker.RowId.Text, Integer) - rowCount).ToString
+                                        twoCellAnchor.ToMarker.RowId.Text = (CType(twoCellAnchor.ToMarker.RowId.Text, Integer) - rowCount).ToString
                                     End If
                                 End If
                             Case xdr.EditAsValues.OneCell

@@ -100,6 +100,15 @@ Public Class XMLExcelTests
             Assert.Equal(before, Anchors(ws).Single().OuterXml)
             XMLExcel.XLDeleteColumns(ws, 6, 6)
             Assert.Equal(before, Anchors(ws).Single().OuterXml)
+            ' The row above the picture, then the row under it.
+            anchor = Anchors(ws).Single()
+            anchor.FromMarker.RowOffset.Text = "1000"
+            anchor.ToMarker.RowOffset.Text = (Long.Parse(anchor.ToMarker.RowOffset.Text) + 1000).ToString()
+            before = anchor.OuterXml
+            XMLExcel.XLDeleteRows(ws, 1, 1)
+            Assert.Equal(before, Anchors(ws).Single().OuterXml)
+            XMLExcel.XLDeleteRows(ws, 2, 2)
+            Assert.Equal(before, Anchors(ws).Single().OuterXml)
         End Using
     End Sub
 
