@@ -66,13 +66,11 @@ Partial Module XMLExcel
             If curColumnIndex >= removalBeginColumnIndex And curColumnIndex <= removalEndColumnIndex Then
                 ' Continue
             Else
-                ' Only collapsed column definitions supply a width. Every other column is measured
-                ' at the sheet default.
+                ' The column definition that covers the column supplies its width. A column with
+                ' none is measured at the sheet default.
                 Dim targetColumn As Column = _
                     (From listCol In wsPart.Worksheet.Descendants(Of Column)()
-                     Where listCol.Collapsed IsNot Nothing _
-                         AndAlso listCol.Collapsed.Value _
-                         AndAlso listCol.Min.Value <= curColumnIndex _
+                     Where listCol.Min.Value <= curColumnIndex _
                          AndAlso listCol.Max.Value >= curColumnIndex).FirstOrDefault
 
                 If (targetColumn Is Nothing = False AndAlso targetColumn.Width Is Nothing = False) Then
@@ -425,14 +423,11 @@ Partial Module XMLExcel
         ByVal range As RangeStruct, _
         ByRef cloneColumns As List(Of Column) _
         )
-        ' Takes only the collapsed column definitions whose Min..Max range overlaps the column
-        ' range.
+        ' Takes the column definitions whose Min..Max range overlaps the column range.
         For Each clmn As Column In _
             From c As Column _
             In wsPart.Worksheet.Descendants(Of Column)()
-            Where c.Collapsed IsNot Nothing _
-                AndAlso c.Collapsed.Value _
-                AndAlso c.Min.Value <= range.EndCell.ColumnIndex _
+            Where c.Min.Value <= range.EndCell.ColumnIndex _
                 AndAlso c.Max.Value >= range.BeginCell.ColumnIndex
             cloneColumns.Add(CType(clmn.Clone(), Column))
         Next

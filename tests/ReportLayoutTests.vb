@@ -23,7 +23,7 @@ Public Class ReportLayoutTests
     ''' Writes t.xlsx with the cells and a sheetFormatPr with no default column width, then adds
     ''' what each spec names, as Excel writes it: a merge
     ''' "B2:C2", a table "T:A1:B3" named by its header cells, a row break "B:4" (above row 5, before any table), a
-    ''' picture "P:row,column" or a defined name "N:D=Sheet1!$A$1".
+    ''' column width "W:column,width" (before any picture), a picture "P:row,column" or a defined name "N:D=Sheet1!$A$1".
     ''' </summary>
     Private Sub Template(dir As String, cells As String(), ParamArray specs As String())
         Dim file = CreateWorkbook(Path.Combine(dir, "t.xlsx"), OneSheet(cells), specs.Where(Function(n) n.StartsWith("N:")).Select(Function(n) n.Substring(2)).ToArray())
@@ -46,6 +46,10 @@ Public Class ReportLayoutTests
                     ws.Worksheet.Append(New TableParts(New TablePart() With {.Id = ws.GetIdOfPart(part)}) With {.Count = 1UI})
                 ElseIf spec.StartsWith("B:") Then
                     ws.Worksheet.InsertBefore(New RowBreaks(New Break() With {.Id = UInteger.Parse(value), .Max = 16383UI, .ManualPageBreak = True}) With {.Count = 1UI, .ManualBreakCount = 1UI}, ws.Worksheet.GetFirstChild(Of TableParts)())
+                ElseIf spec.StartsWith("W:") Then
+                    Dim cols = ws.Worksheet.GetFirstChild(Of Columns)()
+                    If cols Is Nothing Then cols = ws.Worksheet.InsertBefore(New Columns(), ws.Worksheet.GetFirstChild(Of SheetData)())
+                    cols.Append(New Column() With {.Min = UInteger.Parse(value.Split(","c)(0)), .Max = UInteger.Parse(value.Split(","c)(0)), .Width = Integer.Parse(value.Split(","c)(1)), .CustomWidth = True})
                 ElseIf spec.StartsWith("P:") Then
                     XMLExcel.XLInsertImage(ws, UInteger.Parse(value.Split(","c)(0)), UInteger.Parse(value.Split(","c)(1)), Path.Combine(dir, "p.png"), 0)
                 ElseIf Not spec.StartsWith("N:") Then
@@ -91,6 +95,12 @@ Public Class ReportLayoutTests
         Using doc = OpenReport(dir)
             Dim size = SheetPart(doc).DrawingsPart.WorksheetDrawing.Descendants(Of DocumentFormat.OpenXml.Drawing.Extents)().Last()
             Assert.Equal({254000L, 127000L}, {size.Cx.Value, size.Cy.Value})
+        End Using
+        ' A picture wider than a default column ends inside its own widened column.
+        Template(dir, {"A1=Name", "B1=Pic", "A2=x"}, "W:2,30")
+        Assert.DoesNotContain("Error", RunReport(dir, "@1 = REPORT(SHEET=Sheet1 CELL=A2,B2 IMAGE=pic) select name, pic from t where qty = 3"))
+        Using doc = OpenReport(dir)
+            Assert.Equal("1", SheetPart(doc).DrawingsPart.WorksheetDrawing.Descendants(Of Xdr.ToMarker)().Single().ColumnId.Text)
         End Using
     End Sub
 
@@ -162,6 +172,12 @@ Public Class ReportLayoutTests
         Assert.DoesNotContain("Error", RunReport(dir, "@1 = REPORT(SHEET=Sheet1 FILLORDER=COL CELL=B1,B3 RESERVE=2) select name, qty from t where qty < 9"))
         Assert.Equal({"apple", "pear", "plum", "7", "Total"}, Cells(dir, "B1", "C1", "D1", "D3", "E1"))
         Assert.Equal({"B1:B2 D1:D2 F1:F3 C1:C2", "G1:H3", "", "0,7", "SUM(B3:D3)", "Sheet1!$B$1:$D$3"}, Layout(dir))
+        ' The columns inserted for each group and record take the widths of their template columns.
+        Template(dir, {"A1=G", "B1=g", "C2=x"}, "W:2,12", "W:3,20")
+        Assert.DoesNotContain("Error", RunReport(dir, "@1 = REPORT(SHEET=Sheet1 FILLORDER=COL CELL=B1,C2 GROUP=g COPYRANGE=C:C) select g, name from t where qty < 9"))
+        Using doc = OpenReport(dir)
+            Assert.Equal("2:12 3:20 4:20 5:12 6:20", String.Join(" ", SheetPart(doc).Worksheet.Descendants(Of Column)().Select(Function(c) c.Min.Value & ":" & c.Width.Value)))
+        End Using
     End Sub
 
     <Fact>
