@@ -123,7 +123,7 @@ Partial Module XMLExcel
                                 ElseIf beginColumnIndex < anchorBeginColumnIndex Then
                                     ' ở trước ảnh
                                     ' kéo cả ảnh sang trái theo vùng xóa
-                                    Dim columnsWidthInEmu As System.Int64 = PixelsToEmu(CInt(System.Math.Truncate((256 * GetColumnsWidth(wsPart, beginColumnIndex, anchorBeginColumnIndex - 1) + System.Math.Truncate(128 / maxDigitWidth)) / 256 * maxDigitWidth)), verticalResolution)
+                                    Dim columnsWidthInEmu As System.Int64 = PixelsToEmu(DigitToPixels(GetColumnsWidth(wsPart, beginColumnIndex, anchorBeginColumnIndex - 1), maxDigitWidth), verticalResolution)
                                     SetImageColumnPosition(wsPart, anchorElement, anchorColumnWidth,
                                                            beginColumnIndex, columnsWidthInEmu + anchorBeginColumnOffset,
                                                            verticalResolution, maxDigitWidth, beginColumnIndex, endColumnIndex)

@@ -151,25 +151,12 @@ Public Class XMLExcelTests
         End Using
     End Sub
 
-    ''' <summary>
-    ''' Adds a table over ref whose columns are named by names.
-    ''' </summary>
-    Private Sub AddTable(ws As WorksheetPart, ref As String, ParamArray names As String())
-        Dim columns As New TableColumns() With {.Count = CUInt(names.Length)}
-        For i = 0 To names.Length - 1
-            columns.Append(New TableColumn() With {.Id = CUInt(i + 1), .Name = names(i)})
-        Next
-        Dim part = ws.AddNewPart(Of TableDefinitionPart)()
-        part.Table = New Table(New AutoFilter() With {.Reference = ref}, columns) With {.Id = 1UI, .Name = "T1", .DisplayName = "T1", .Reference = ref}
-        ws.Worksheet.Append(New TableParts(New TablePart() With {.Id = ws.GetIdOfPart(part)}) With {.Count = 1UI})
-    End Sub
-
     <Fact>
     Public Sub DeletingRowsShrinksATableByTheRowsItLoses()
         Dim file = CreateWorkbook(Path.Combine(NewFolder(), "w.xlsx"), OneSheet("A1=Name", "A2=a", "A3=b", "A4=c", "A5=d"))
         Using doc = SpreadsheetDocument.Open(file, True)
             Dim ws = SheetPart(doc)
-            AddTable(ws, "A1:A5", "Name")
+            AddTable(ws, "A1:A5", 1UI)
             XMLExcel.XLDeleteRows(ws, 4, 7)
             Assert.Equal("A1:A3", ws.TableDefinitionParts.Single().Table.Reference.Value)
         End Using
@@ -180,7 +167,7 @@ Public Class XMLExcelTests
         Dim file = CreateWorkbook(Path.Combine(NewFolder(), "w.xlsx"), OneSheet("A2=a", "A3=b"))
         Using doc = SpreadsheetDocument.Open(file, True)
             Dim ws = SheetPart(doc)
-            AddTable(ws, "A1:A3", "Name")
+            AddTable(ws, "A1:A3", 1UI)
             XMLExcel.XLUpdateTableColumnNames(ws)
             Assert.Equal({1UI, 2UI, 3UI}, ws.Worksheet.Descendants(Of Row)().Select(Function(r) r.RowIndex.Value))
             Assert.Equal("Column1", CellText(ws, "A1"))
