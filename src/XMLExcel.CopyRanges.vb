@@ -45,9 +45,9 @@ Partial Module XMLExcel
 
         ' Formulas and other references are given the deleted rectangle itself, not the area that
         ' moved.
-        UpdateFormulasWhenChangeRange(wsPart, RangeActionValues.DeleteRange, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex, 1)
+        UpdateFormulasWhenChangeRange(wsPart, RangeActionValues.DeleteRange, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex, ShiftDirectionValues.ByColumn)
         UpdateMergeCellsWhenDeleteRangeByColumn(wsPart, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex)
-        UpdateReferencesWhenChangeRange(wsPart, RangeActionValues.DeleteRange, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex, 1)
+        UpdateReferencesWhenChangeRange(wsPart, RangeActionValues.DeleteRange, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex, ShiftDirectionValues.ByColumn)
     End Sub
 
     ''' <summary>
@@ -84,7 +84,7 @@ Partial Module XMLExcel
         RemoveRows(wsPart, destBeginRowIndex, newEndRowIndex)
         ' The calculation chain is updated over the full width of the destination rows before the
         ' new cells are added.
-        UpdateCalculationChainWhenChangeRange(wsPart, RangeActionValues.CopyRange, destBeginRowIndex, 1, newEndRowIndex, XLMaxColumnNumber, 0)
+        UpdateCalculationChainWhenChangeRange(wsPart, RangeActionValues.CopyRange, destBeginRowIndex, 1, newEndRowIndex, XLMaxColumnNumber, ShiftDirectionValues.ByRow)
         InsertSourceRows(wsPart, sourceRows, sourceBeginRowIndex, destBeginRowIndex, sourceRange.Height, count)
 
         ' Tables, merged cells and images span every column, because whole rows were copied.
@@ -123,7 +123,7 @@ Partial Module XMLExcel
         ' Only the destination rectangle is removed. It has the source width and Height * count
         ' rows.
         RemoveRange(wsPart, beginRowIndex, sourceRange.BeginCell.ColumnIndex, newEndRowIndex, sourceRange.EndCell.ColumnIndex)
-        UpdateCalculationChainWhenChangeRange(wsPart, RangeActionValues.CopyRange, beginRowIndex, sourceRange.BeginCell.ColumnIndex, newEndRowIndex, sourceRange.EndCell.ColumnIndex, 0)
+        UpdateCalculationChainWhenChangeRange(wsPart, RangeActionValues.CopyRange, beginRowIndex, sourceRange.BeginCell.ColumnIndex, newEndRowIndex, sourceRange.EndCell.ColumnIndex, ShiftDirectionValues.ByRow)
         InsertSourceRangeByRow(wsPart, sourceRows, sourceRange, beginRowIndex, count)
 
         UpdateTablesWhenCopyRowRange(wsPart, sourceRange.BeginCell.RowIndex, sourceRange.BeginCell.ColumnIndex, sourceRange.EndCell.RowIndex, sourceRange.EndCell.ColumnIndex, beginRowIndex, sourceRange.BeginCell.ColumnIndex, count)
@@ -181,7 +181,7 @@ Partial Module XMLExcel
 
         ' The calculation chain and the table, merge and image updates cover rows 1 to
         ' XLMaxRowNumber, because whole columns were copied.
-        UpdateCalculationChainWhenChangeRange(wsPart, RangeActionValues.CopyRange, 1, destBeginColumnIndex, XLMaxRowNumber, newEndColumnIndex, 1)
+        UpdateCalculationChainWhenChangeRange(wsPart, RangeActionValues.CopyRange, 1, destBeginColumnIndex, XLMaxRowNumber, newEndColumnIndex, ShiftDirectionValues.ByColumn)
 
         UpdateTablesWhenCopyColumnRange(wsPart, 1, sourceBeginColumnIndex, XLMaxRowNumber, sourceEndColumnIndex, 1, destBeginColumnIndex, count)
         UpdateMergeCellsWhenCopyColumnRange(wsPart, 1, sourceBeginColumnIndex, XLMaxRowNumber, sourceEndColumnIndex, 1, destBeginColumnIndex, count)
@@ -228,7 +228,7 @@ Partial Module XMLExcel
         Next
 
         UpdateCalculationChainWhenChangeRange(wsPart, RangeActionValues.CopyRange, sourceRange.BeginCell.RowIndex, beginColumnIndex,
-                                              sourceRange.EndCell.RowIndex, newEndColumnIndex, 1)
+                                              sourceRange.EndCell.RowIndex, newEndColumnIndex, ShiftDirectionValues.ByColumn)
 
         UpdateTablesWhenCopyColumnRange(wsPart, sourceRange.BeginCell.RowIndex, sourceRange.BeginCell.ColumnIndex,
                                               sourceRange.EndCell.RowIndex, sourceRange.EndCell.ColumnIndex, sourceRange.BeginCell.RowIndex, beginColumnIndex, count)
@@ -268,13 +268,13 @@ Partial Module XMLExcel
         ' Formulas are updated after the shift but before the clones go in, with the inserted
         ' block as the changed range.
         UpdateFormulasWhenChangeRange(wsPart, RangeActionValues.InsertRange, destBeginRowIndex, 1,
-                                      destBeginRowIndex + sourceRange.Height * count - 1, XLMaxColumnNumber, 0)
+                                      destBeginRowIndex + sourceRange.Height * count - 1, XLMaxColumnNumber, ShiftDirectionValues.ByRow)
         InsertSourceRows(wsPart, sourceRows, sourceBeginRowIndex, destBeginRowIndex, sourceRange.Height, count)
         UpdateTablesWhenInsertRangeByRow(wsPart, sourceBeginRowIndex, 1,
         sourceEndRowIndex, XLMaxColumnNumber, destBeginRowIndex, 1, count, copy)
         UpdateMergeCellsWhenInsertRows(wsPart, sourceBeginRowIndex, sourceEndRowIndex, destBeginRowIndex, count, copy)
         UpdateReferencesWhenChangeRange(wsPart, RangeActionValues.InsertRange, destBeginRowIndex, 1,
-                                      destBeginRowIndex + sourceRange.Height * count - 1, XLMaxColumnNumber, 0)
+                                      destBeginRowIndex + sourceRange.Height * count - 1, XLMaxColumnNumber, ShiftDirectionValues.ByRow)
         UpdateImagesWhenInsertRowRange(wsPart, sourceBeginRowIndex, 1,
         sourceEndRowIndex, XLMaxColumnNumber, destBeginRowIndex, 1, count, copy)
         ' Page breaks at or below the insert point move down by the same number of rows.
@@ -307,7 +307,7 @@ Partial Module XMLExcel
         MoveEndRangeDown(wsPart, beginRowIndex, sourceRange.Height * count, sourceRange.BeginCell.ColumnIndex, sourceRange.EndCell.ColumnIndex)
 
         UpdateFormulasWhenChangeRange(wsPart, RangeActionValues.InsertRange, beginRowIndex, sourceRange.BeginCell.ColumnIndex,
-                                      CUInt(beginRowIndex + sourceRange.Height * count - 1), sourceRange.EndCell.ColumnIndex, 0)
+                                      CUInt(beginRowIndex + sourceRange.Height * count - 1), sourceRange.EndCell.ColumnIndex, ShiftDirectionValues.ByRow)
 
         InsertSourceRangeByRow(wsPart, sourceRows, sourceRange, beginRowIndex, count)
 
@@ -315,7 +315,7 @@ Partial Module XMLExcel
         sourceRange.EndCell.RowIndex, sourceRange.EndCell.ColumnIndex, beginRowIndex, sourceRange.BeginCell.ColumnIndex, count, copy)
         UpdateMergeCellsWhenInsertRangeByRow(wsPart, sourceRange.BeginCell.RowIndex, sourceRange.BeginCell.ColumnIndex, sourceRange.EndCell.RowIndex, sourceRange.EndCell.ColumnIndex, beginRowIndex, sourceRange.BeginCell.ColumnIndex, count, copy)
         UpdateReferencesWhenChangeRange(wsPart, RangeActionValues.InsertRange, beginRowIndex, sourceRange.BeginCell.ColumnIndex,
-                                        CUInt(beginRowIndex + sourceRange.Height * count - 1), sourceRange.EndCell.ColumnIndex, 0)
+                                        CUInt(beginRowIndex + sourceRange.Height * count - 1), sourceRange.EndCell.ColumnIndex, ShiftDirectionValues.ByRow)
 
         UpdateImagesWhenInsertRowRange(wsPart, sourceRange.BeginCell.RowIndex, sourceRange.BeginCell.ColumnIndex,
         sourceRange.EndCell.RowIndex, sourceRange.EndCell.ColumnIndex, beginRowIndex, sourceRange.BeginCell.ColumnIndex, count, copy)

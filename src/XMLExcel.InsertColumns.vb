@@ -187,7 +187,7 @@ Partial Module XMLExcel
 
 
         ' Formulas are updated before any cell moves, over all rows and the inserted column span.
-        UpdateFormulasWhenChangeRange(wsPart, RangeActionValues.InsertRange, 1, destBeginColumnIndex, XMLExcel.XLMaxRowNumber, destBeginColumnIndex + sourceRange.Width * count - 1, 1)
+        UpdateFormulasWhenChangeRange(wsPart, RangeActionValues.InsertRange, 1, destBeginColumnIndex, XMLExcel.XLMaxRowNumber, destBeginColumnIndex + sourceRange.Width * count - 1, ShiftDirectionValues.ByColumn)
 
 
         Dim workbookPart As WorkbookPart = wsPart.GetParentParts().First()
@@ -216,7 +216,7 @@ Partial Module XMLExcel
 
         UpdateMergeCellsWhenInsertColumns(wsPart, sourceBeginColumnIndex, sourceEndColumnIndex, destBeginColumnIndex, count, copy)
 
-        UpdateReferencesWhenChangeRange(wsPart, RangeActionValues.InsertRange, 1, destBeginColumnIndex, XMLExcel.XLMaxRowNumber, destBeginColumnIndex + sourceRange.Width * count - 1, 1)
+        UpdateReferencesWhenChangeRange(wsPart, RangeActionValues.InsertRange, 1, destBeginColumnIndex, XMLExcel.XLMaxRowNumber, destBeginColumnIndex + sourceRange.Width * count - 1, ShiftDirectionValues.ByColumn)
 
         UpdateImagesWhenInsertColumnRange(wsPart, 1, sourceBeginColumnIndex, XMLExcel.XLMaxRowNumber, sourceEndColumnIndex, 1, destBeginColumnIndex, count, copy)
 
@@ -258,7 +258,7 @@ Partial Module XMLExcel
 
 
         UpdateFormulasWhenChangeRange(wsPart, RangeActionValues.InsertRange, sourceRange.BeginCell.RowIndex, beginColumnIndex, sourceRange.EndCell.RowIndex, _
-                                      beginColumnIndex + sourceRange.Width * count - 1, 1)
+                                      beginColumnIndex + sourceRange.Width * count - 1, ShiftDirectionValues.ByColumn)
 
 
         Dim workbookPart As WorkbookPart = wsPart.GetParentParts().First()
@@ -288,7 +288,7 @@ Partial Module XMLExcel
                                             sourceRange.BeginCell.RowIndex, beginColumnIndex, count, copy)
 
         UpdateReferencesWhenChangeRange(wsPart, RangeActionValues.InsertRange, sourceRange.BeginCell.RowIndex, beginColumnIndex, sourceRange.EndCell.RowIndex, _
-                                        beginColumnIndex + sourceRange.Width * count - 1, 1)
+                                        beginColumnIndex + sourceRange.Width * count - 1, ShiftDirectionValues.ByColumn)
 
         UpdateImagesWhenInsertColumnRange(wsPart, sourceRange.BeginCell.RowIndex, sourceRange.BeginCell.ColumnIndex, sourceRange.EndCell.RowIndex, sourceRange.EndCell.ColumnIndex, _
                             sourceRange.BeginCell.RowIndex, beginColumnIndex, count, copy)

@@ -137,7 +137,7 @@ Partial Module XMLExcel
                     If Not pcell.CellFormula Is Nothing Then
                         ' The formula is rewritten for the move from the source row to the
                         ' destination row.
-                        pcell.CellFormula.Text = ReplaceFormulaTextWhenChangeRange(pcell.CellFormula.Text, 3, sheetName2, True, cellref, 1, rowref, 1, 0)
+                        pcell.CellFormula.Text = ReplaceFormulaTextWhenChangeRange(pcell.CellFormula.Text, RangeActionValues.CopyRange, sheetName2, True, cellref, 1, rowref, 1, ShiftDirectionValues.ByRow)
                     End If
                     prow.InsertBefore(pcell, bcell)
                 Next
@@ -168,8 +168,8 @@ Partial Module XMLExcel
                 Dim ref As UInteger = cellrf + cellref - sourceBeginColumnIndex + width * ii
                 insertCell.CellReference = CellIndexToAddress(rowIndex, ref)
                 If Not insertCell.CellFormula Is Nothing Then
-                    insertCell.CellFormula.Text = ReplaceFormulaTextWhenChangeRange(insertCell.CellFormula.Text, 3, sheetName, _
-                                                                                    True, 1, cellrf, 1, ref, 1)
+                    insertCell.CellFormula.Text = ReplaceFormulaTextWhenChangeRange(insertCell.CellFormula.Text, RangeActionValues.CopyRange, sheetName, _
+                                                                                    True, 1, cellrf, 1, ref, ShiftDirectionValues.ByColumn)
                 End If
                 row.InsertBefore(insertCell, before)
             Next
@@ -310,7 +310,7 @@ Partial Module XMLExcel
         MoveEndRowsDown(wsPart, beginRowIndex, sourceRange.Height)
 
         ' Update Formulas before inserting a destination range
-        UpdateFormulasWhenChangeRange(wsPart, 2, beginRowIndex, 1, endRowIndex, XLMaxColumnNumber, 0)
+        UpdateFormulasWhenChangeRange(wsPart, RangeActionValues.InsertRange, beginRowIndex, 1, endRowIndex, XLMaxColumnNumber, ShiftDirectionValues.ByRow)
 
         ' Insert a data buffer to the destination range
         InsertSourceRowsWithRecord(wsPart, sourceRows, dataBuffer, recordNumber, dataGroupLevel, fields, sourceRange, beginRowIndex)
@@ -325,7 +325,7 @@ Partial Module XMLExcel
                                        beginRowIndex, 1, copy)
 
         ' Update References after inserting a destination range
-        UpdateReferencesWhenChangeRange(wsPart, 2, beginRowIndex, 1, endRowIndex, XLMaxColumnNumber, 0)
+        UpdateReferencesWhenChangeRange(wsPart, RangeActionValues.InsertRange, beginRowIndex, 1, endRowIndex, XLMaxColumnNumber, ShiftDirectionValues.ByRow)
 
         ' Update Images after inserting a destination range
         UpdateImagesWhenInsertRowRange(wsPart, sourceRange.BeginCell.RowIndex, 1, sourceRange.EndCell.RowIndex, XLMaxColumnNumber, _
@@ -362,9 +362,9 @@ Partial Module XMLExcel
         MoveEndRangeDown(wsPart, beginRowIndex, sourceRange.Height, CType(sourceRange.BeginCell.ColumnIndex, UInteger), CType(sourceRange.EndCell.ColumnIndex, UInteger))
 
         ' Step 2. Update formulas
-        UpdateFormulasWhenChangeRange(wsPart, 2, beginRowIndex, _
+        UpdateFormulasWhenChangeRange(wsPart, RangeActionValues.InsertRange, beginRowIndex, _
                                       CType(sourceRange.BeginCell.ColumnIndex, UInteger), endRowIndex, _
-                                      CType(sourceRange.EndCell.ColumnIndex, UInteger), 0)
+                                      CType(sourceRange.EndCell.ColumnIndex, UInteger), ShiftDirectionValues.ByRow)
 
         ' Step 3. Insert new source cells
         InsertSourceRangeByRowWithRecord(wsPart, sourceRows, dataBuffer, recordNumber, dataGroupLevel, fields, sourceRange, beginRowIndex)
@@ -383,9 +383,9 @@ Partial Module XMLExcel
 
 
         ' Update References after inserting a destination range
-        UpdateReferencesWhenChangeRange(wsPart, 2, beginRowIndex, _
+        UpdateReferencesWhenChangeRange(wsPart, RangeActionValues.InsertRange, beginRowIndex, _
                                       CType(sourceRange.BeginCell.ColumnIndex, UInteger), endRowIndex, _
-                                      CType(sourceRange.EndCell.ColumnIndex, UInteger), 0)
+                                      CType(sourceRange.EndCell.ColumnIndex, UInteger), ShiftDirectionValues.ByRow)
 
         ' Update Images after row source cells and the first empty rows are normalized
         UpdateImagesWhenInsertRowRange(wsPart, sourceRange.BeginCell.RowIndex, sourceRange.BeginCell.ColumnIndex, _

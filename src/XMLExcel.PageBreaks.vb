@@ -160,9 +160,9 @@ Partial Module XMLExcel
       Return False
     End If
     'stergem toate formulele care au referinte la foaie
-    UpdateFormulasWhenChangeRange(wsPart, 0, 0UI, 0UI, 0UI, 0UI, 0)
+    UpdateFormulasWhenChangeRange(wsPart, RangeActionValues.DeleteSheet, 0UI, 0UI, 0UI, 0UI, ShiftDirectionValues.ByRow)
     'Stergem toate referintele din aceasta foaie (DefinedNames, Conditional formating)
-    UpdateReferencesWhenChangeRange(wsPart, 0, 0UI, 0UI, 0UI, 0UI, 0)
+    UpdateReferencesWhenChangeRange(wsPart, RangeActionValues.DeleteSheet, 0UI, 0UI, 0UI, 0UI, ShiftDirectionValues.ByRow)
     ' The Sheet entry is removed before its part, so the workbook never lists a sheet whose
     ' relationship is gone.
     sheetToDel.Remove()

@@ -94,7 +94,7 @@ Partial Module XMLExcel
 
         MoveEndColumnsToRight(wsPart, beginColumnIndex, sourceRange.Width)
         InsertSourceColumns(wsPart, sourceColumns, CUInt(sourceRange.BeginCell.ColumnIndex), beginColumnIndex, sourceRange.Width, 1)
-        UpdateFormulasWhenChangeRange(wsPart, 2, 1, beginColumnIndex, XLMaxRowNumber, targetEndColumnIndex, 1)
+        UpdateFormulasWhenChangeRange(wsPart, CShort(RangeActionValues.InsertRange), 1, beginColumnIndex, XLMaxRowNumber, targetEndColumnIndex, CShort(ShiftDirectionValues.ByColumn))
 
         ' Shared strings come from the workbook that owns this sheet. FirstOrDefault gives Nothing
         ' if there is no shared string part.
@@ -120,7 +120,7 @@ Partial Module XMLExcel
         ' Whole columns were inserted, so these updates cover rows 1 to XLMaxRowNumber.
         UpdateTablesWhenInsertRangeByColumn(wsPart, 1, CUInt(sourceRange.BeginCell.ColumnIndex), XLMaxRowNumber, CUInt(sourceRange.EndCell.ColumnIndex), 1, beginColumnIndex, 1, copy)
         UpdateMergeCellsWhenInsertColumns(wsPart, CUInt(sourceRange.BeginCell.ColumnIndex), CUInt(sourceRange.EndCell.ColumnIndex), beginColumnIndex, 1, copy)
-        UpdateReferencesWhenChangeRange(wsPart, 2, 1, beginColumnIndex, XLMaxRowNumber, targetEndColumnIndex, 1)
+        UpdateReferencesWhenChangeRange(wsPart, CShort(RangeActionValues.InsertRange), 1, beginColumnIndex, XLMaxRowNumber, targetEndColumnIndex, CShort(ShiftDirectionValues.ByColumn))
         UpdateImagesWhenInsertColumnRange(wsPart, 1, CUInt(sourceRange.BeginCell.ColumnIndex), XLMaxRowNumber, CUInt(sourceRange.EndCell.ColumnIndex), 1, beginColumnIndex, 1, copy)
         UpdateColumnBreaksWhenInsertColumns(wsPart, beginColumnIndex, sourceRange.Width)
     End Sub
@@ -133,7 +133,7 @@ Partial Module XMLExcel
     Friend Sub XLPutRecordByColumnWithInsertingRange(ByVal wsPart As WorksheetPart, ByRef sourceRows As List(Of Row), ByRef dataBuffer(,) As Object, recordNumber As Integer, dataGroupLevel As Short, ByRef fields() As FieldStruct, _
                                                 sourceRange As RangeStruct, beginColumnIndex As UInt32, copy As Boolean)
 
-        UpdateFormulasWhenChangeRange(wsPart, 2, CUInt(sourceRange.BeginCell.RowIndex), beginColumnIndex, CUInt(sourceRange.EndCell.RowIndex), CUInt(beginColumnIndex + sourceRange.Width - 1), 1)
+        UpdateFormulasWhenChangeRange(wsPart, CShort(RangeActionValues.InsertRange), CUInt(sourceRange.BeginCell.RowIndex), beginColumnIndex, CUInt(sourceRange.EndCell.RowIndex), CUInt(beginColumnIndex + sourceRange.Width - 1), CShort(ShiftDirectionValues.ByColumn))
 
         Dim sharedStringPart As SharedStringTablePart = CType(wsPart.GetParentParts().FirstOrDefault(), WorkbookPart).GetPartsOfType(Of SharedStringTablePart).FirstOrDefault()
 
@@ -162,7 +162,7 @@ Partial Module XMLExcel
 
         UpdateTablesWhenInsertRangeByColumn(wsPart, CUInt(sourceRange.BeginCell.RowIndex), CUInt(sourceRange.BeginCell.ColumnIndex), CUInt(sourceRange.EndCell.RowIndex), CUInt(sourceRange.EndCell.ColumnIndex), CUInt(sourceRange.BeginCell.RowIndex), beginColumnIndex, 1, copy)
         UpdateMergeCellsWhenInsertRangeByColumn(wsPart, CUInt(sourceRange.BeginCell.RowIndex), CUInt(sourceRange.BeginCell.ColumnIndex), CUInt(sourceRange.EndCell.RowIndex), CUInt(sourceRange.EndCell.ColumnIndex), CUInt(sourceRange.BeginCell.RowIndex), beginColumnIndex, 1, copy)
-        UpdateReferencesWhenChangeRange(wsPart, 2, CUInt(sourceRange.BeginCell.RowIndex), beginColumnIndex, CUInt(sourceRange.EndCell.RowIndex), CUInt(beginColumnIndex + sourceRange.Width - 1), 1)
+        UpdateReferencesWhenChangeRange(wsPart, CShort(RangeActionValues.InsertRange), CUInt(sourceRange.BeginCell.RowIndex), beginColumnIndex, CUInt(sourceRange.EndCell.RowIndex), CUInt(beginColumnIndex + sourceRange.Width - 1), CShort(ShiftDirectionValues.ByColumn))
         UpdateImagesWhenInsertColumnRange(wsPart, CUInt(sourceRange.BeginCell.RowIndex), CUInt(sourceRange.BeginCell.ColumnIndex), CUInt(sourceRange.EndCell.RowIndex), CUInt(sourceRange.EndCell.ColumnIndex), CUInt(sourceRange.BeginCell.RowIndex), beginColumnIndex, 1, copy)
     End Sub
 

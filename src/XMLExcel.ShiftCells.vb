@@ -300,7 +300,7 @@ Partial Module XMLExcel
                     If cell.CellFormula IsNot Nothing Then
                         ' The formula is always rebased from the clone's own source row to its
                         ' destination, so repetitions do not compound.
-                        cell.CellFormula.Text = ReplaceFormulaTextWhenChangeRange(cell.CellFormula.Text, 3, excelSheetName, True, CInt(sourceRowIndex), 1, CInt(destRowIndex), 1, 0)
+                        cell.CellFormula.Text = ReplaceFormulaTextWhenChangeRange(cell.CellFormula.Text, RangeActionValues.CopyRange, excelSheetName, True, CInt(sourceRowIndex), 1, CInt(destRowIndex), 1, ShiftDirectionValues.ByRow)
                     End If
                 Next
 

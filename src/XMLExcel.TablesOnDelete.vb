@@ -28,9 +28,9 @@ Partial Module XMLExcel
             End If
 
             If currentSheetId = sheetId Then
-                ' With action 4, entries inside the block are dropped instead of having their
+                ' With ClearRange, entries inside the block are dropped instead of having their
                 ' references rewritten.
-                If action = 4 Then
+                If action = RangeActionValues.ClearRange Then
                     rowIndex = GetRowIndex(element.CellReference.Value)
                     columnIndex = GetColumnIndex(element.CellReference.Value)
                     If beginRowIndex <= rowIndex And rowIndex <= endRowIndex _

@@ -77,15 +77,15 @@ Partial Friend Module XMLExcel
     ''' <returns>The col name.</returns>
     Friend Function ColumnNumberToName(ByVal columnNumber As Integer) As String
         Dim columnName As String = String.Empty
-        Dim mode As Integer
-        Dim columnNumberTemp As Integer = columnNumber
-        Do While columnNumberTemp > 0
+        Dim remainder As Integer
+        Dim remainingNumber As Integer = columnNumber
+        Do While remainingNumber > 0
             ' Column names use bijective base 26: 1 to 26 is A to Z, and there is no zero digit.
-            ' For example, 28 gives mode 1 ("B"), then 1 gives mode 0 ("A"), so the result is
+            ' For example, 28 gives remainder 1 ("B"), then 1 gives remainder 0 ("A"), so the result is
             ' "AB". Zero or a negative number gives an empty string.
-            mode = (columnNumberTemp - 1) Mod 26
-            columnName = Chr(65 + mode) & columnName
-            columnNumberTemp = CInt(Int((columnNumberTemp - mode) / 26))
+            remainder = (remainingNumber - 1) Mod 26
+            columnName = Chr(65 + remainder) & columnName
+            remainingNumber = CInt(Int((remainingNumber - remainder) / 26))
         Loop
         Return columnName
     End Function
@@ -148,9 +148,9 @@ Partial Friend Module XMLExcel
     End Function
 
     Friend Function GetSheetName(ByVal wbPart As WorkbookPart, ByVal wsPart As WorksheetPart) As String
-        Dim thisSheetId As String = wbPart.GetIdOfPart(wsPart)
-        If thisSheetId IsNot Nothing Then
-            Dim theSheet As Sheet = wbPart.Workbook.Descendants(Of Sheet)().Where(Function(s) s.Id = thisSheetId).FirstOrDefault()
+        Dim relationshipId As String = wbPart.GetIdOfPart(wsPart)
+        If relationshipId IsNot Nothing Then
+            Dim theSheet As Sheet = wbPart.Workbook.Descendants(Of Sheet)().Where(Function(s) s.Id = relationshipId).FirstOrDefault()
             If theSheet IsNot Nothing AndAlso theSheet.Name IsNot Nothing Then
                 Return theSheet.Name.Value
             End If
@@ -160,9 +160,9 @@ Partial Friend Module XMLExcel
     End Function
 
     Friend Function GetSheetId(ByVal wbPart As WorkbookPart, ByVal wsPart As WorksheetPart) As Integer
-        Dim thisSheetId As String = wbPart.GetIdOfPart(wsPart)
-        If thisSheetId IsNot Nothing Then
-            Dim theSheet As Sheet = wbPart.Workbook.Descendants(Of Sheet)().Where(Function(s) s.Id = thisSheetId).FirstOrDefault()
+        Dim relationshipId As String = wbPart.GetIdOfPart(wsPart)
+        If relationshipId IsNot Nothing Then
+            Dim theSheet As Sheet = wbPart.Workbook.Descendants(Of Sheet)().Where(Function(s) s.Id = relationshipId).FirstOrDefault()
             If theSheet IsNot Nothing AndAlso theSheet.SheetId IsNot Nothing Then
                 Return CInt(theSheet.SheetId.Value)
             End If
@@ -172,31 +172,30 @@ Partial Friend Module XMLExcel
         Return -1
     End Function
 
-    Friend Function XLGetWorksheetPart(ByVal document As SpreadsheetDocument, ByVal strSheet As String) As WorksheetPart
+    Friend Function XLGetWorksheetPart(ByVal document As SpreadsheetDocument, ByVal sheetName As String) As WorksheetPart
         ' When several sheets share the name, the first one wins. Nothing is returned when the
         ' name is not found.
-        Dim sheets As IEnumerable(Of Sheet) = document.WorkbookPart.Workbook.Descendants(Of Sheet)().Where(Function(s) s.Name = strSheet)
+        Dim sheets As IEnumerable(Of Sheet) = document.WorkbookPart.Workbook.Descendants(Of Sheet)().Where(Function(s) s.Name = sheetName)
 
         If sheets.Count() > 0 Then
             Dim relationshipId As String = sheets.First().Id.Value
-            Dim foundPart As WorksheetPart = CType(document.WorkbookPart.GetPartById(relationshipId), WorksheetPart)
-            Return foundPart
+            Return CType(document.WorkbookPart.GetPartById(relationshipId), WorksheetPart)
         End If
         Return Nothing
     End Function
 
     Private Function IsRectangleIntersecting(ByVal beginX1 As UInteger, ByVal beginY1 As UInteger, ByVal endX1 As UInteger, ByVal endY1 As UInteger,
                                              ByVal beginX2 As UInteger, ByVal beginY2 As UInteger, ByVal endX2 As UInteger, ByVal endY2 As UInteger) As Boolean
-        Dim x3, y3, x4, y4 As UInteger
+        Dim overlapBeginX, overlapBeginY, overlapEndX, overlapEndY As UInteger
 
         ' Bounds are inclusive, so the overlap runs from the larger begin to the smaller end.
         ' Touching edges, such as 1..3 and 3..5, count as intersecting.
-        x3 = System.Math.Max(beginX1, beginX2)
-        y3 = System.Math.Max(beginY1, beginY2)
-        x4 = System.Math.Min(endX1, endX2)
-        y4 = System.Math.Min(endY1, endY2)
+        overlapBeginX = System.Math.Max(beginX1, beginX2)
+        overlapBeginY = System.Math.Max(beginY1, beginY2)
+        overlapEndX = System.Math.Min(endX1, endX2)
+        overlapEndY = System.Math.Min(endY1, endY2)
 
-        If (x3 > x4 Or y3 > y4) Then
+        If (overlapBeginX > overlapEndX Or overlapBeginY > overlapEndY) Then
             Return False
         End If
 
@@ -345,9 +344,9 @@ Partial Friend Module XMLExcel
         Next
 
         ' Formulas and references are updated only after every cell has its new address.
-        UpdateFormulasWhenChangeRange(wsPart, 1, beginRowIndex, 1, endRowIndex, XLMaxColumnNumber, 0)
+        UpdateFormulasWhenChangeRange(wsPart, RangeActionValues.DeleteRange, beginRowIndex, 1, endRowIndex, XLMaxColumnNumber, ShiftDirectionValues.ByRow)
         UpdateMergeCellsWhenDeleteRows(wsPart, beginRowIndex, endRowIndex)
-        UpdateReferencesWhenChangeRange(wsPart, 1, beginRowIndex, 1, endRowIndex, XLMaxColumnNumber, 0)
+        UpdateReferencesWhenChangeRange(wsPart, RangeActionValues.DeleteRange, beginRowIndex, 1, endRowIndex, XLMaxColumnNumber, ShiftDirectionValues.ByRow)
         UpdateRowBreaksWhenDeleteRows(wsPart, beginRowIndex, endRowIndex)
     End Sub
 
@@ -400,9 +399,9 @@ Partial Friend Module XMLExcel
             Next
         Next
 
-        UpdateFormulasWhenChangeRange(wsPart, 1, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex, 0)
+        UpdateFormulasWhenChangeRange(wsPart, RangeActionValues.DeleteRange, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex, ShiftDirectionValues.ByRow)
         UpdateMergeCellsWhenDeleteRangeByRow(wsPart, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex)
-        UpdateReferencesWhenChangeRange(wsPart, 1, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex, 0)
+        UpdateReferencesWhenChangeRange(wsPart, RangeActionValues.DeleteRange, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex, ShiftDirectionValues.ByRow)
     End Sub
 
     ''' <summary>
@@ -451,9 +450,9 @@ Partial Friend Module XMLExcel
             Next
         Next
 
-        UpdateFormulasWhenChangeRange(wsPart, 1, 1, beginColumnIndex, XLMaxRowNumber, endColumnIndex, 1)
+        UpdateFormulasWhenChangeRange(wsPart, RangeActionValues.DeleteRange, 1, beginColumnIndex, XLMaxRowNumber, endColumnIndex, ShiftDirectionValues.ByColumn)
         UpdateMergeCellsWhenDeleteColumns(wsPart, beginColumnIndex, endColumnIndex)
-        UpdateReferencesWhenChangeRange(wsPart, 1, 1, beginColumnIndex, XLMaxRowNumber, endColumnIndex, 1)
+        UpdateReferencesWhenChangeRange(wsPart, RangeActionValues.DeleteRange, 1, beginColumnIndex, XLMaxRowNumber, endColumnIndex, ShiftDirectionValues.ByColumn)
         UpdateColumnBreaksWhenDeleteColumns(wsPart, beginColumnIndex, endColumnIndex)
     End Sub
 
