@@ -69,7 +69,6 @@ Partial Module XMLExcel
         End If
 
         Dim sourceRange As New RangeStruct("", sourceBeginRowIndex, 0, sourceEndRowIndex, 0)
-        Dim destEndRowIndex As UInt32 = destBeginRowIndex + sourceEndRowIndex - sourceBeginRowIndex
         ' This is the last row written. The bound check below is made against it, not against the
         ' last row of one copy.
         Dim newEndRowIndex As UInt32 = destBeginRowIndex + sourceRange.Height * count - 1
@@ -148,7 +147,6 @@ Partial Module XMLExcel
         End If
 
         Dim sourceRange As New RangeStruct("", 0, sourceBeginColumnIndex, 0, sourceEndColumnIndex)
-        Dim destEndColumnIndex As UInt32 = CType(destBeginColumnIndex + sourceEndColumnIndex - sourceBeginColumnIndex, UInt32)
         Dim newEndColumnIndex As UInt32 = CType(destBeginColumnIndex + sourceRange.Width * count - 1, UInt32)
         If sourceEndColumnIndex > XLMaxColumnNumber Or newEndColumnIndex > XLMaxColumnNumber Then
             Throw New ArgumentException("The column index can not be greater than " & XLMaxColumnNumber & ".")
@@ -164,9 +162,6 @@ Partial Module XMLExcel
         ' Doubled apostrophes in the sheet name become single ones before the name is passed to
         ' the cell copy.
         Dim sheetNameForFormula As String = sheetName.Replace("''", "'")
-
-        Dim sharedStringTablePart As SharedStringTablePart = (CType(wsPart.GetParentParts.FirstOrDefault,
-                                     WorkbookPart)).GetPartsOfType(Of SharedStringTablePart).FirstOrDefault
 
         ' Each row clones its source cells before clearing its destination cells, so overlapping
         ' ranges still copy the original values.
@@ -251,7 +246,6 @@ Partial Module XMLExcel
         End If
 
         Dim sourceRange As New RangeStruct("", sourceBeginRowIndex, 0, sourceEndRowIndex, 0)
-        Dim destEndRowIndex As UInt32 = CType(destBeginRowIndex + sourceEndRowIndex - sourceBeginRowIndex, UInt32)
         ' Example: source rows 5 to 6 copied 3 times at row 10 fill rows 10 to 15, and everything
         ' from row 10 moves down 6.
         If sourceRange.EndCell.RowIndex > XLMaxRowNumber Or destBeginRowIndex + sourceRange.Height * count - 1 > XLMaxRowNumber Then

@@ -28,14 +28,14 @@ Partial Module XMLExcel
         Dim sourceRange As RangeStruct = New RangeStruct("", 0, sourceBeginColumnIndex, 0, sourceEndColumnIndex)
 
         ' Last column of the first copy. For source 3..5 and dest 10 this is 12.
-        Dim tempColIndex1 As UInteger = destBeginColumnIndex + sourceEndColumnIndex - sourceBeginColumnIndex
+        Dim firstCopyEndColumnIndex As UInteger = destBeginColumnIndex + sourceEndColumnIndex - sourceBeginColumnIndex
         ' Last column of the whole inserted block. For a width of 3, count 2 and dest 10 this is
         ' 15.
-        Dim tempColIndex2 As UInteger = destBeginColumnIndex + sourceRange.Width * count - 1
+        Dim newEndColumnIndex As UInteger = destBeginColumnIndex + sourceRange.Width * count - 1
 
         ' Check the columns index is valid or not.
         If destBeginColumnIndex <= 0 Or (sourceBeginColumnIndex < destBeginColumnIndex And destBeginColumnIndex <= sourceEndColumnIndex) _
-            Or (destBeginColumnIndex < sourceBeginColumnIndex And sourceBeginColumnIndex <= tempColIndex1) Then
+            Or (destBeginColumnIndex < sourceBeginColumnIndex And sourceBeginColumnIndex <= firstCopyEndColumnIndex) Then
             ' Rejects a destination inside the source after its first column, and a destination
             ' before the source whose first copy would reach into it. A destination equal to the
             ' source start passes.
@@ -52,7 +52,7 @@ Partial Module XMLExcel
 
         ' Step 1.
         ' Get the column elements which need to clone.
-        Dim cloneColumnElemsFl As New List(Of Column)
+        Dim sourceColumns As New List(Of Column)
 
         ' Only Column elements lying wholly inside the source are cloned. They are cloned before
         ' step 2 shifts columns, so they keep the source widths even when the source lies at or
@@ -63,7 +63,7 @@ Partial Module XMLExcel
                                              End Function)
                                         )
 
-            cloneColumnElemsFl.Add(colElem.Clone())
+            sourceColumns.Add(colElem.Clone())
 
         Next
         ' Column elements only exist inside a Columns element, so columnsElem is used only when
@@ -73,8 +73,8 @@ Partial Module XMLExcel
 
         ' Step 2.
         ' Split the column at the destination and shift the columns behind it.
-        Dim tempMaxColumnIndex As UInteger
-        Dim tempMinColumnIndex As UInteger
+        Dim newMaxColumnIndex As UInteger
+        Dim newMinColumnIndex As UInteger
 
         ' ToArray fixes the set first, because the loop inserts, removes and rewrites Column
         ' elements as it goes.
@@ -95,8 +95,8 @@ Partial Module XMLExcel
                 columnsElem.InsertBefore(newColumn1, colElem)
 
                 ' A right part that would start beyond XFD has nowhere to go and is dropped.
-                If tempColIndex2 + 1 <= XLMaxColumnNumber Then
-                    colElem.Min = tempColIndex2 + 1
+                If newEndColumnIndex + 1 <= XLMaxColumnNumber Then
+                    colElem.Min = newEndColumnIndex + 1
                     ' Column.Max must be less than XFD
 
                     Dim newColIndex As UInteger
@@ -112,15 +112,15 @@ Partial Module XMLExcel
 
                 ' Columns at or after the destination shift right by width*count, capped at XFD,
                 ' so near the end several can collapse onto 16384.
-                tempMinColumnIndex = IIf(colElem.Min.Value + sourceRange.Width * count < XLMaxColumnNumber, _
+                newMinColumnIndex = IIf(colElem.Min.Value + sourceRange.Width * count < XLMaxColumnNumber, _
                                             colElem.Min.Value + sourceRange.Width * count, _
                                             XLMaxColumnNumber)
-                tempMaxColumnIndex = IIf(colElem.Max.Value + sourceRange.Width * count < XLMaxColumnNumber, _
+                newMaxColumnIndex = IIf(colElem.Max.Value + sourceRange.Width * count < XLMaxColumnNumber, _
                                          colElem.Max.Value + sourceRange.Width * count, _
                                          XLMaxColumnNumber)
 
-                colElem.Max = tempMaxColumnIndex
-                colElem.Min = tempMinColumnIndex
+                colElem.Max = newMaxColumnIndex
+                colElem.Min = newMinColumnIndex
 
             End If
 
@@ -139,7 +139,7 @@ Partial Module XMLExcel
         ' Update and shift the columns which cloned in the step 1.
         For i = 0 To count - 1
 
-            For Each colElem In cloneColumnElemsFl
+            For Each colElem In sourceColumns
 
                 If colElem.Min.Value >= sourceBeginColumnIndex And colElem.Max.Value <= sourceEndColumnIndex Then
 
@@ -168,7 +168,7 @@ Partial Module XMLExcel
                     newColumnElem.Min = CUInt(IIf(colElem.Min.Value + destBeginColumnIndex - sourceBeginColumnIndex + sourceRange.Width * i < XLMaxColumnNumber, _
                                                   colElem.Min.Value + destBeginColumnIndex - sourceBeginColumnIndex + sourceRange.Width * i, _
                                                   XLMaxColumnNumber))
-                    newColumnElem.Max = tempColIndex1 + sourceRange.Width * i
+                    newColumnElem.Max = firstCopyEndColumnIndex + sourceRange.Width * i
                     columnsElem.InsertBefore(newColumnElem, insertBeforeColumn)
 
                 ElseIf (colElem.Min.Value >= sourceBeginColumnIndex And colElem.Max.Value < sourceEndColumnIndex) _
@@ -176,7 +176,7 @@ Partial Module XMLExcel
 
                     Dim newColumnElem As Column = colElem.Clone()
                     newColumnElem.Min = destBeginColumnIndex + sourceRange.Width * i
-                    newColumnElem.Max = tempColIndex1 + sourceRange.Width * i
+                    newColumnElem.Max = firstCopyEndColumnIndex + sourceRange.Width * i
                     columnsElem.InsertBefore(newColumnElem, insertBeforeColumn)
 
                 End If
@@ -201,13 +201,13 @@ Partial Module XMLExcel
         ' Clone, move and insert the cells of each row.
         For Each rowElem As Row In wsPart.Worksheet.Descendants(Of Row)()
 
-            Dim cloneCellElemsFl As New List(Of Cell)
+            Dim sourceCells As New List(Of Cell)
 
             ' Source cells are cloned before MoveEndCellsToRight, because that shift also moves
             ' source cells at or after the destination.
-            CloneCells(rowElem, sourceRange, copy, cloneCellElemsFl)
+            CloneCells(rowElem, sourceRange, copy, sourceCells)
             MoveEndCellsToRight(rowElem, destBeginColumnIndex, sourceRange.Width * count)
-            InsertSourceCellsInRow(sourceSheetName, rowElem, cloneCellElemsFl, sourceBeginColumnIndex, destBeginColumnIndex, sourceRange.Width, count)
+            InsertSourceCellsInRow(sourceSheetName, rowElem, sourceCells, sourceBeginColumnIndex, destBeginColumnIndex, sourceRange.Width, count)
 
         Next
 
@@ -273,11 +273,11 @@ Partial Module XMLExcel
                                              End Function)
                                         )
 
-            Dim cloneCellElemsFl As New List(Of Cell)
+            Dim sourceCells As New List(Of Cell)
 
-            CloneCells(rowElem, sourceRange, copy, cloneCellElemsFl)
+            CloneCells(rowElem, sourceRange, copy, sourceCells)
             MoveEndCellsToRight(rowElem, beginColumnIndex, sourceRange.Width * count)
-            InsertSourceCellsInRow(sourceSheetName, rowElem, cloneCellElemsFl, sourceRange.BeginCell.ColumnIndex, beginColumnIndex, sourceRange.Width, count)
+            InsertSourceCellsInRow(sourceSheetName, rowElem, sourceCells, sourceRange.BeginCell.ColumnIndex, beginColumnIndex, sourceRange.Width, count)
 
         Next
 
@@ -306,53 +306,53 @@ Partial Module XMLExcel
         End If
 
         Dim deleteRowsCount As UInteger = endRowIndex - beginRowIndex + 1
-        Dim tempRangeA As RangeStruct
-        Dim tempRangeB As RangeStruct
+        Dim oldCellRange As RangeStruct
+        Dim newCellRange As RangeStruct
 
         ' ToArray because merge cells are removed while looping.
         For Each mergeCell As MergeCell In mergeCells.Elements(Of MergeCell)().ToArray()
 
-            tempRangeA = XLGetRange(mergeCell.Reference)
-            tempRangeB = tempRangeA.Clone()
+            oldCellRange = XLGetRange(mergeCell.Reference)
+            newCellRange = oldCellRange.Clone()
 
-            If beginRowIndex <= tempRangeA.BeginCell.RowIndex And tempRangeA.EndCell.RowIndex <= endRowIndex Then
+            If beginRowIndex <= oldCellRange.BeginCell.RowIndex And oldCellRange.EndCell.RowIndex <= endRowIndex Then
 
                 mergeCell.Remove()
                 mergeCells.Count.Value = mergeCells.Count.Value - 1
 
-            ElseIf beginRowIndex < tempRangeA.BeginCell.RowIndex And tempRangeA.BeginCell.RowIndex <= endRowIndex _
-                    And endRowIndex < tempRangeA.EndCell.RowIndex Then
+            ElseIf beginRowIndex < oldCellRange.BeginCell.RowIndex And oldCellRange.BeginCell.RowIndex <= endRowIndex _
+                    And endRowIndex < oldCellRange.EndCell.RowIndex Then
 
                 ' The deleted rows cover the top of the merge, so its surviving rows slide up to
                 ' start at beginRowIndex. A merge on 5..10 with rows 3..6 deleted becomes 3..6.
-                tempRangeB.BeginCell.RowIndex = beginRowIndex
-                tempRangeB.EndCell.RowIndex = tempRangeA.EndCell.RowIndex - deleteRowsCount
-                mergeCell.Reference.Value = XLRangeToString(tempRangeB)
+                newCellRange.BeginCell.RowIndex = beginRowIndex
+                newCellRange.EndCell.RowIndex = oldCellRange.EndCell.RowIndex - deleteRowsCount
+                mergeCell.Reference.Value = XLRangeToString(newCellRange)
 
-            ElseIf tempRangeA.BeginCell.RowIndex < beginRowIndex And beginRowIndex <= tempRangeA.EndCell.RowIndex _
-                    And tempRangeA.EndCell.RowIndex <= endRowIndex Then
+            ElseIf oldCellRange.BeginCell.RowIndex < beginRowIndex And beginRowIndex <= oldCellRange.EndCell.RowIndex _
+                    And oldCellRange.EndCell.RowIndex <= endRowIndex Then
 
                 ' The deleted rows cover the bottom of the merge, so it now ends just above them.
-                tempRangeB.EndCell.RowIndex = beginRowIndex - 1
-                mergeCell.Reference.Value = XLRangeToString(tempRangeB)
+                newCellRange.EndCell.RowIndex = beginRowIndex - 1
+                mergeCell.Reference.Value = XLRangeToString(newCellRange)
 
-            ElseIf (tempRangeA.BeginCell.RowIndex <= beginRowIndex And endRowIndex < tempRangeA.EndCell.RowIndex) _
-                    Or (tempRangeA.BeginCell.RowIndex < beginRowIndex And endRowIndex <= tempRangeA.EndCell.RowIndex) Then
+            ElseIf (oldCellRange.BeginCell.RowIndex <= beginRowIndex And endRowIndex < oldCellRange.EndCell.RowIndex) _
+                    Or (oldCellRange.BeginCell.RowIndex < beginRowIndex And endRowIndex <= oldCellRange.EndCell.RowIndex) Then
 
                 ' The deleted rows lie inside the merge, which shrinks by their count. The second
                 ' test catches a deletion that starts at the merge's first row, which the top-trim
                 ' test excludes.
-                tempRangeB.EndCell.RowIndex = tempRangeA.EndCell.RowIndex - deleteRowsCount
-                mergeCell.Reference.Value = XLRangeToString(tempRangeB)
+                newCellRange.EndCell.RowIndex = oldCellRange.EndCell.RowIndex - deleteRowsCount
+                mergeCell.Reference.Value = XLRangeToString(newCellRange)
 
-            ElseIf tempRangeA.EndCell.RowIndex > endRowIndex Then
+            ElseIf oldCellRange.EndCell.RowIndex > endRowIndex Then
 
                 ' This test must stay last, because EndCell.RowIndex > endRowIndex also holds for
                 ' the top-trim and inner cases. Merges wholly above the deleted rows match no
                 ' branch and stay as they are.
-                tempRangeB.BeginCell.RowIndex = tempRangeA.BeginCell.RowIndex - deleteRowsCount
-                tempRangeB.EndCell.RowIndex = tempRangeA.EndCell.RowIndex - deleteRowsCount
-                mergeCell.Reference.Value = XLRangeToString(tempRangeB)
+                newCellRange.BeginCell.RowIndex = oldCellRange.BeginCell.RowIndex - deleteRowsCount
+                newCellRange.EndCell.RowIndex = oldCellRange.EndCell.RowIndex - deleteRowsCount
+                mergeCell.Reference.Value = XLRangeToString(newCellRange)
 
             End If
 
@@ -376,28 +376,28 @@ Partial Module XMLExcel
             Return
         End If
 
-        Dim tempRangeA As RangeStruct
-        Dim tempRangeB As RangeStruct
+        Dim oldCellRange As RangeStruct
+        Dim newCellRange As RangeStruct
 
         For Each mergeCell As MergeCell In mergeCells.Elements(Of MergeCell)().ToArray()
 
-            tempRangeA = XLGetRange(mergeCell.Reference)
-            tempRangeB = tempRangeA.Clone()
+            oldCellRange = XLGetRange(mergeCell.Reference)
+            newCellRange = oldCellRange.Clone()
 
-            If endRowIndex < tempRangeA.BeginCell.RowIndex _
-                    And beginColumnIndex <= tempRangeA.BeginCell.ColumnIndex _
-                    And tempRangeA.EndCell.ColumnIndex <= endColumnIndex Then
+            If endRowIndex < oldCellRange.BeginCell.RowIndex _
+                    And beginColumnIndex <= oldCellRange.BeginCell.ColumnIndex _
+                    And oldCellRange.EndCell.ColumnIndex <= endColumnIndex Then
 
                 ' Merges below the block and within its columns move up with those cells.
-                tempRangeB.BeginCell.RowIndex = tempRangeA.BeginCell.RowIndex - (endRowIndex - beginRowIndex + 1)
-                tempRangeB.EndCell.RowIndex = tempRangeA.EndCell.RowIndex - (endRowIndex - beginRowIndex + 1)
-                mergeCell.Reference.Value = XLRangeToString(tempRangeB)
+                newCellRange.BeginCell.RowIndex = oldCellRange.BeginCell.RowIndex - (endRowIndex - beginRowIndex + 1)
+                newCellRange.EndCell.RowIndex = oldCellRange.EndCell.RowIndex - (endRowIndex - beginRowIndex + 1)
+                mergeCell.Reference.Value = XLRangeToString(newCellRange)
 
             ElseIf IsRectangleIntersecting(beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex, _
-                                           tempRangeA.BeginCell.RowIndex, tempRangeA.BeginCell.ColumnIndex, _
-                                           tempRangeA.EndCell.RowIndex, tempRangeA.EndCell.ColumnIndex) _
-                    Or (endRowIndex < tempRangeA.BeginCell.RowIndex And tempRangeA.BeginCell.ColumnIndex < beginColumnIndex And beginColumnIndex <= tempRangeA.EndCell.ColumnIndex) _
-                    Or (endRowIndex < tempRangeA.BeginCell.RowIndex And tempRangeA.BeginCell.ColumnIndex <= endColumnIndex And endColumnIndex < tempRangeA.EndCell.ColumnIndex) Then
+                                           oldCellRange.BeginCell.RowIndex, oldCellRange.BeginCell.ColumnIndex, _
+                                           oldCellRange.EndCell.RowIndex, oldCellRange.EndCell.ColumnIndex) _
+                    Or (endRowIndex < oldCellRange.BeginCell.RowIndex And oldCellRange.BeginCell.ColumnIndex < beginColumnIndex And beginColumnIndex <= oldCellRange.EndCell.ColumnIndex) _
+                    Or (endRowIndex < oldCellRange.BeginCell.RowIndex And oldCellRange.BeginCell.ColumnIndex <= endColumnIndex And endColumnIndex < oldCellRange.EndCell.ColumnIndex) Then
 
                 ' Merges that touch the deleted block, or lie below it across its left or right
                 ' edge, would be torn by the partial shift and are removed.
@@ -425,46 +425,46 @@ Partial Module XMLExcel
         End If
 
         Dim deleteColumnsCount As UInteger = endColumnIndex - beginColumnIndex + 1
-        Dim tempRangeA As RangeStruct
-        Dim tempRangeB As RangeStruct
+        Dim oldCellRange As RangeStruct
+        Dim newCellRange As RangeStruct
 
         For Each mergeCell As MergeCell In mergeCells.Elements(Of MergeCell)().ToArray()
 
-            tempRangeA = XLGetRange(mergeCell.Reference)
-            tempRangeB = tempRangeA.Clone()
+            oldCellRange = XLGetRange(mergeCell.Reference)
+            newCellRange = oldCellRange.Clone()
 
-            If beginColumnIndex <= tempRangeA.BeginCell.ColumnIndex And tempRangeA.EndCell.ColumnIndex <= endColumnIndex Then
+            If beginColumnIndex <= oldCellRange.BeginCell.ColumnIndex And oldCellRange.EndCell.ColumnIndex <= endColumnIndex Then
 
                 mergeCell.Remove()
                 mergeCells.Count.Value = mergeCells.Count.Value - 1
 
-            ElseIf beginColumnIndex < tempRangeA.BeginCell.ColumnIndex And tempRangeA.BeginCell.ColumnIndex <= endColumnIndex _
-                    And endColumnIndex < tempRangeA.EndCell.ColumnIndex Then
+            ElseIf beginColumnIndex < oldCellRange.BeginCell.ColumnIndex And oldCellRange.BeginCell.ColumnIndex <= endColumnIndex _
+                    And endColumnIndex < oldCellRange.EndCell.ColumnIndex Then
 
                 ' For a merge on 3..8 with columns 2..4 deleted, the merge becomes 2..5.
-                tempRangeB.BeginCell.ColumnIndex = beginColumnIndex
-                tempRangeB.EndCell.ColumnIndex = tempRangeA.EndCell.ColumnIndex - deleteColumnsCount
-                mergeCell.Reference.Value = XLRangeToString(tempRangeB)
+                newCellRange.BeginCell.ColumnIndex = beginColumnIndex
+                newCellRange.EndCell.ColumnIndex = oldCellRange.EndCell.ColumnIndex - deleteColumnsCount
+                mergeCell.Reference.Value = XLRangeToString(newCellRange)
 
-            ElseIf tempRangeA.BeginCell.ColumnIndex < beginColumnIndex And beginColumnIndex <= tempRangeA.EndCell.ColumnIndex _
-                    And tempRangeA.EndCell.ColumnIndex <= endColumnIndex Then
+            ElseIf oldCellRange.BeginCell.ColumnIndex < beginColumnIndex And beginColumnIndex <= oldCellRange.EndCell.ColumnIndex _
+                    And oldCellRange.EndCell.ColumnIndex <= endColumnIndex Then
 
-                tempRangeB.EndCell.ColumnIndex = beginColumnIndex - 1
-                mergeCell.Reference.Value = XLRangeToString(tempRangeB)
+                newCellRange.EndCell.ColumnIndex = beginColumnIndex - 1
+                mergeCell.Reference.Value = XLRangeToString(newCellRange)
 
-            ElseIf (tempRangeA.BeginCell.ColumnIndex <= beginColumnIndex And endColumnIndex < tempRangeA.EndCell.ColumnIndex) _
-                    Or (tempRangeA.BeginCell.ColumnIndex < beginColumnIndex And endColumnIndex <= tempRangeA.EndCell.ColumnIndex) Then
+            ElseIf (oldCellRange.BeginCell.ColumnIndex <= beginColumnIndex And endColumnIndex < oldCellRange.EndCell.ColumnIndex) _
+                    Or (oldCellRange.BeginCell.ColumnIndex < beginColumnIndex And endColumnIndex <= oldCellRange.EndCell.ColumnIndex) Then
 
-                tempRangeB.EndCell.ColumnIndex = tempRangeA.EndCell.ColumnIndex - deleteColumnsCount
-                mergeCell.Reference.Value = XLRangeToString(tempRangeB)
+                newCellRange.EndCell.ColumnIndex = oldCellRange.EndCell.ColumnIndex - deleteColumnsCount
+                mergeCell.Reference.Value = XLRangeToString(newCellRange)
 
-            ElseIf tempRangeA.EndCell.ColumnIndex > endColumnIndex Then
+            ElseIf oldCellRange.EndCell.ColumnIndex > endColumnIndex Then
 
                 ' As with rows, this test must stay last, and merges wholly left of the deleted
                 ' columns are left unchanged.
-                tempRangeB.BeginCell.ColumnIndex = tempRangeA.BeginCell.ColumnIndex - deleteColumnsCount
-                tempRangeB.EndCell.ColumnIndex = tempRangeA.EndCell.ColumnIndex - deleteColumnsCount
-                mergeCell.Reference.Value = XLRangeToString(tempRangeB)
+                newCellRange.BeginCell.ColumnIndex = oldCellRange.BeginCell.ColumnIndex - deleteColumnsCount
+                newCellRange.EndCell.ColumnIndex = oldCellRange.EndCell.ColumnIndex - deleteColumnsCount
+                mergeCell.Reference.Value = XLRangeToString(newCellRange)
 
             End If
 

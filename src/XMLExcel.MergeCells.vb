@@ -7,11 +7,6 @@ Imports DocumentFormat.OpenXml.Spreadsheet
 Partial Module XMLExcel
 
     ''' <summary>
-    ''' A source range ending at one of these limits marks a whole-row or whole-column copy. That
-    ''' switches the copy routines to a looser removal rule.
-    ''' </summary>
-
-    ''' <summary>
     ''' Deletes the cells in the given rectangle and shifts the cells to their right leftwards.
     ''' Merges in the same rows to the right move left; merges the shift would tear apart are
     ''' dropped.
@@ -22,33 +17,33 @@ Partial Module XMLExcel
 
         ' This is the width of the deleted block, not a column index. E.g. deleting C:E (3..5)
         ' gives 3, so a merge at G2:H3 becomes D2:E3.
-        Dim beginColumnIndex2 = endColumnIndex - beginColumnIndex + 1
+        Dim deleteColumnsCount = endColumnIndex - beginColumnIndex + 1
 
         ' ToArray takes a snapshot of the list, so removing or appending merge elements inside the
         ' loop does not disturb the enumeration.
-        For Each _MergeCell As MergeCell In MergeCells.Elements(Of MergeCell)().ToArray
-            Dim xlRange = XLGetRange(_MergeCell.Reference)
-            Dim xlRange2 = xlRange.Clone()
+        For Each mergeCell As MergeCell In MergeCells.Elements(Of MergeCell)().ToArray
+            Dim oldCellRange = XLGetRange(mergeCell.Reference)
+            Dim newCellRange = oldCellRange.Clone()
             ' Only a merge wholly inside the deleted row band can move as one piece. Its start
             ' column is past endColumnIndex, so after subtracting the width it lands at or after
             ' beginColumnIndex and cannot go below zero.
-            If endColumnIndex < xlRange.BeginCell.ColumnIndex And
-               beginRowIndex <= xlRange.BeginCell.RowIndex And
-               xlRange.EndCell.RowIndex <= endRowIndex Then
-                xlRange2.BeginCell.ColumnIndex = xlRange.BeginCell.ColumnIndex - beginColumnIndex2
-                xlRange2.EndCell.ColumnIndex = xlRange.EndCell.ColumnIndex - beginColumnIndex2
-                _MergeCell.Reference.Value = XLRangeToString(xlRange2)
+            If endColumnIndex < oldCellRange.BeginCell.ColumnIndex And
+               beginRowIndex <= oldCellRange.BeginCell.RowIndex And
+               oldCellRange.EndCell.RowIndex <= endRowIndex Then
+                newCellRange.BeginCell.ColumnIndex = oldCellRange.BeginCell.ColumnIndex - deleteColumnsCount
+                newCellRange.EndCell.ColumnIndex = oldCellRange.EndCell.ColumnIndex - deleteColumnsCount
+                mergeCell.Reference.Value = XLRangeToString(newCellRange)
             ElseIf IsRectangleIntersecting(beginRowIndex,
                                            beginColumnIndex,
                                            endRowIndex,
                                            endColumnIndex,
-                                           xlRange.BeginCell.RowIndex,
-                                           xlRange.BeginCell.ColumnIndex,
-                                           xlRange.EndCell.RowIndex,
-                                           xlRange.EndCell.ColumnIndex) Or
-                   ((endColumnIndex < xlRange.BeginCell.ColumnIndex) And (xlRange.BeginCell.RowIndex < beginRowIndex) And (beginRowIndex <= xlRange.EndCell.RowIndex)) Or
-                   ((endColumnIndex < xlRange.BeginCell.ColumnIndex) And (xlRange.BeginCell.RowIndex <= endRowIndex) And (endRowIndex < xlRange.EndCell.RowIndex)) Then
-                _MergeCell.Remove()
+                                           oldCellRange.BeginCell.RowIndex,
+                                           oldCellRange.BeginCell.ColumnIndex,
+                                           oldCellRange.EndCell.RowIndex,
+                                           oldCellRange.EndCell.ColumnIndex) Or
+                   ((endColumnIndex < oldCellRange.BeginCell.ColumnIndex) And (oldCellRange.BeginCell.RowIndex < beginRowIndex) And (beginRowIndex <= oldCellRange.EndCell.RowIndex)) Or
+                   ((endColumnIndex < oldCellRange.BeginCell.ColumnIndex) And (oldCellRange.BeginCell.RowIndex <= endRowIndex) And (endRowIndex < oldCellRange.EndCell.RowIndex)) Then
+                mergeCell.Remove()
                 MergeCells.Count.Value -= 1
             End If
         Next
@@ -71,28 +66,27 @@ Partial Module XMLExcel
         Dim MergeCells = wsPart.Worksheet.GetFirstChild(Of MergeCells)()
         If (MergeCells Is Nothing) Then Exit Sub
         Dim sourceRangeHeight = sourceEndRowIndex - sourceBeginRowIndex + 1
-        Dim endRowIndex2 = destBeginRowIndex + sourceEndRowIndex - sourceBeginRowIndex
-        Dim beginColumnIndex2 = destBeginColumnIndex + sourceEndColumnIndex - sourceBeginColumnIndex
+        Dim destEndColumnIndex = destBeginColumnIndex + sourceEndColumnIndex - sourceBeginColumnIndex
         ' Last row covered by all copies. E.g. source rows 2..4 (height 3), destination row 10 and
         ' count 2 give 15.
         Dim endDestRowIndex = destBeginRowIndex + sourceRangeHeight * count - 1
-        Dim beginRowIndex3 As UInt32
-        Dim endRowIndex3 As UInt32
+        Dim newBeginRowIndex As UInt32
+        Dim newEndRowIndex As UInt32
 
         ' Clones appended below are not in the snapshot, so the removal test never sees them.
-        For Each _MergeCell As MergeCell In MergeCells.Elements(Of MergeCell)().ToArray
-            Dim xlRange = XLGetRange(_MergeCell.Reference)
-            If (sourceBeginRowIndex <= xlRange.BeginCell.RowIndex And xlRange.EndCell.RowIndex <= sourceEndRowIndex) And
-               (sourceBeginColumnIndex <= xlRange.BeginCell.ColumnIndex And xlRange.EndCell.ColumnIndex <= sourceEndColumnIndex) Then
+        For Each mergeCell As MergeCell In MergeCells.Elements(Of MergeCell)().ToArray
+            Dim oldCellRange = XLGetRange(mergeCell.Reference)
+            If (sourceBeginRowIndex <= oldCellRange.BeginCell.RowIndex And oldCellRange.EndCell.RowIndex <= sourceEndRowIndex) And
+               (sourceBeginColumnIndex <= oldCellRange.BeginCell.ColumnIndex And oldCellRange.EndCell.ColumnIndex <= sourceEndColumnIndex) Then
                 For i = 0 To count - 1
-                    Dim _MergeCell2 = CType(_MergeCell.CloneNode(True), MergeCell)
+                    Dim cloneMergeCell = CType(mergeCell.CloneNode(True), MergeCell)
                     ' Each copy sits one source height below the previous one. With the numbers
                     ' above, a merge at B3:C4 becomes B11:C12 and B14:C15. The clone keeps the
                     ' source merge's columns.
-                    beginRowIndex3 = xlRange.BeginCell.RowIndex + destBeginRowIndex - sourceBeginRowIndex + sourceRangeHeight * i
-                    endRowIndex3 = xlRange.EndCell.RowIndex + destBeginRowIndex - sourceBeginRowIndex + sourceRangeHeight * i
-                    _MergeCell2.Reference.Value = CellIndexToAddress(beginRowIndex3, xlRange.BeginCell.ColumnIndex) + ":" + CellIndexToAddress(endRowIndex3, xlRange.EndCell.ColumnIndex)
-                    MergeCells.Append(New OpenXmlElement() {_MergeCell2})
+                    newBeginRowIndex = oldCellRange.BeginCell.RowIndex + destBeginRowIndex - sourceBeginRowIndex + sourceRangeHeight * i
+                    newEndRowIndex = oldCellRange.EndCell.RowIndex + destBeginRowIndex - sourceBeginRowIndex + sourceRangeHeight * i
+                    cloneMergeCell.Reference.Value = CellIndexToAddress(newBeginRowIndex, oldCellRange.BeginCell.ColumnIndex) + ":" + CellIndexToAddress(newEndRowIndex, oldCellRange.EndCell.ColumnIndex)
+                    MergeCells.Append(New OpenXmlElement() {cloneMergeCell})
                     MergeCells.Count.Value += 1
                 Next
             End If
@@ -101,13 +95,13 @@ Partial Module XMLExcel
             ' overwrites is still copied first. For whole-row copies, only merges lying entirely
             ' within the destination rows are removed, whatever their columns.
             If sourceEndColumnIndex = XLMaxColumnNumber Then ' Fix vertical merge does not disappear
-                If destBeginRowIndex <= xlRange.BeginCell.RowIndex And xlRange.EndCell.RowIndex <= endDestRowIndex Then
-                    _MergeCell.Remove()
+                If destBeginRowIndex <= oldCellRange.BeginCell.RowIndex And oldCellRange.EndCell.RowIndex <= endDestRowIndex Then
+                    mergeCell.Remove()
                     MergeCells.Count.Value -= 1
                 End If
-            ElseIf IsRectangleIntersecting(destBeginRowIndex, destBeginColumnIndex, endDestRowIndex, beginColumnIndex2,
-                                           xlRange.BeginCell.RowIndex, xlRange.BeginCell.ColumnIndex, xlRange.EndCell.RowIndex, xlRange.EndCell.ColumnIndex) Then
-                _MergeCell.Remove()
+            ElseIf IsRectangleIntersecting(destBeginRowIndex, destBeginColumnIndex, endDestRowIndex, destEndColumnIndex,
+                                           oldCellRange.BeginCell.RowIndex, oldCellRange.BeginCell.ColumnIndex, oldCellRange.EndCell.RowIndex, oldCellRange.EndCell.ColumnIndex) Then
+                mergeCell.Remove()
                 MergeCells.Count.Value -= 1
             End If
         Next
@@ -127,24 +121,23 @@ Partial Module XMLExcel
         Dim MergeCells = wsPart.Worksheet.GetFirstChild(Of MergeCells)()
         If (MergeCells Is Nothing) Then Exit Sub
         Dim sourceRangeWidth = sourceEndColumnIndex - sourceBeginColumnIndex + 1
-        Dim endRowIndex2 = destBeginRowIndex + sourceEndRowIndex - sourceBeginRowIndex
-        Dim beginColumnIndex2 = destBeginColumnIndex + sourceEndColumnIndex - sourceBeginColumnIndex
-        Dim beginColumnIndex3 As UInt32
-        Dim endColumnIndex3 As UInt32
+        Dim destEndRowIndex = destBeginRowIndex + sourceEndRowIndex - sourceBeginRowIndex
+        Dim newBeginColumnIndex As UInt32
+        Dim newEndColumnIndex As UInt32
         ' Last column covered by all copies. E.g. source columns 2..3 (width 2), destination
         ' column 6 and count 3 give 11.
-        Dim beginColumnIndex4 = destBeginColumnIndex + sourceRangeWidth * count - 1
+        Dim endDestColumnIndex = destBeginColumnIndex + sourceRangeWidth * count - 1
 
-        For Each _MergeCell As MergeCell In MergeCells.Elements(Of MergeCell)().ToArray
-            Dim xlRange = XLGetRange(_MergeCell.Reference)
-            If (sourceBeginRowIndex <= xlRange.BeginCell.RowIndex And xlRange.EndCell.RowIndex <= sourceEndRowIndex) And
-               (sourceBeginColumnIndex <= xlRange.BeginCell.ColumnIndex And xlRange.EndCell.ColumnIndex <= sourceEndColumnIndex) Then
+        For Each mergeCell As MergeCell In MergeCells.Elements(Of MergeCell)().ToArray
+            Dim oldCellRange = XLGetRange(mergeCell.Reference)
+            If (sourceBeginRowIndex <= oldCellRange.BeginCell.RowIndex And oldCellRange.EndCell.RowIndex <= sourceEndRowIndex) And
+               (sourceBeginColumnIndex <= oldCellRange.BeginCell.ColumnIndex And oldCellRange.EndCell.ColumnIndex <= sourceEndColumnIndex) Then
                 For i = 0 To count - 1
-                    Dim _MergeCell2 = CType(_MergeCell.CloneNode(True), MergeCell)
-                    beginColumnIndex3 = xlRange.BeginCell.ColumnIndex + destBeginColumnIndex - sourceBeginColumnIndex + sourceRangeWidth * i
-                    endColumnIndex3 = xlRange.EndCell.ColumnIndex + destBeginColumnIndex - sourceBeginColumnIndex + sourceRangeWidth * i
-                    _MergeCell2.Reference.Value = CellIndexToAddress(xlRange.BeginCell.RowIndex, beginColumnIndex3) + ":" + CellIndexToAddress(xlRange.EndCell.RowIndex, endColumnIndex3)
-                    MergeCells.Append(New OpenXmlElement() {_MergeCell2})
+                    Dim cloneMergeCell = CType(mergeCell.CloneNode(True), MergeCell)
+                    newBeginColumnIndex = oldCellRange.BeginCell.ColumnIndex + destBeginColumnIndex - sourceBeginColumnIndex + sourceRangeWidth * i
+                    newEndColumnIndex = oldCellRange.EndCell.ColumnIndex + destBeginColumnIndex - sourceBeginColumnIndex + sourceRangeWidth * i
+                    cloneMergeCell.Reference.Value = CellIndexToAddress(oldCellRange.BeginCell.RowIndex, newBeginColumnIndex) + ":" + CellIndexToAddress(oldCellRange.EndCell.RowIndex, newEndColumnIndex)
+                    MergeCells.Append(New OpenXmlElement() {cloneMergeCell})
                     MergeCells.Count.Value += 1
                 Next
             End If
@@ -152,13 +145,13 @@ Partial Module XMLExcel
             ' For whole-column copies, only merges lying entirely within the destination columns
             ' are removed, whatever their rows.
             If sourceEndRowIndex = XLMaxRowNumber Then ' Fix horizontal merge does not disappear
-                If destBeginColumnIndex <= xlRange.BeginCell.ColumnIndex And xlRange.EndCell.ColumnIndex <= beginColumnIndex4 Then
-                    _MergeCell.Remove()
+                If destBeginColumnIndex <= oldCellRange.BeginCell.ColumnIndex And oldCellRange.EndCell.ColumnIndex <= endDestColumnIndex Then
+                    mergeCell.Remove()
                     MergeCells.Count.Value -= 1
                 End If
-            ElseIf IsRectangleIntersecting(destBeginRowIndex, destBeginColumnIndex, endRowIndex2, beginColumnIndex4,
-                                           xlRange.BeginCell.RowIndex, xlRange.BeginCell.ColumnIndex, xlRange.EndCell.RowIndex, xlRange.EndCell.ColumnIndex) Then
-                _MergeCell.Remove()
+            ElseIf IsRectangleIntersecting(destBeginRowIndex, destBeginColumnIndex, destEndRowIndex, endDestColumnIndex,
+                                           oldCellRange.BeginCell.RowIndex, oldCellRange.BeginCell.ColumnIndex, oldCellRange.EndCell.RowIndex, oldCellRange.EndCell.ColumnIndex) Then
+                mergeCell.Remove()
                 MergeCells.Count.Value -= 1
             End If
         Next
@@ -171,28 +164,28 @@ Partial Module XMLExcel
     ''' With copy set, merges within the source rows are also cloned into each block, whatever their
     ''' columns. The merge count only grows here, so the container is never emptied.
     ''' </summary>
-    Private Sub UpdateMergeCellsWhenInsertRows(ByVal wsPart As WorksheetPart, ByVal sourceBeginRowIndex As UInt32, ByVal sourceEndRowIndex As UInt32, ByVal destBeginRowIndex As UInt32, Optional ByVal count As Integer = 1, Optional ByVal copy As Boolean = 0)
+    Private Sub UpdateMergeCellsWhenInsertRows(ByVal wsPart As WorksheetPart, ByVal sourceBeginRowIndex As UInt32, ByVal sourceEndRowIndex As UInt32, ByVal destBeginRowIndex As UInt32, Optional ByVal count As Integer = 1, Optional ByVal copy As Boolean = False)
         Dim MergeCells = wsPart.Worksheet.GetFirstChild(Of MergeCells)()
         If (MergeCells Is Nothing) Then Exit Sub
 
         Dim sourceRangeHeight = sourceEndRowIndex - sourceBeginRowIndex + 1
         Dim endDestRowIndex = destBeginRowIndex + sourceEndRowIndex - sourceBeginRowIndex
-        Dim beginRowIndex3 As UInt32
-        Dim endRowIndex3 As UInt32
+        Dim newBeginRowIndex As UInt32
+        Dim newEndRowIndex As UInt32
 
-        For Each _MergeCell As MergeCell In MergeCells.Elements(Of MergeCell)().ToArray
-            Dim xlRange = XLGetRange(_MergeCell.Reference)
-            Dim xlRange2 = xlRange.Clone()
-            If (sourceBeginRowIndex <= xlRange.BeginCell.RowIndex And xlRange.EndCell.RowIndex <= sourceEndRowIndex) Then
+        For Each mergeCell As MergeCell In MergeCells.Elements(Of MergeCell)().ToArray
+            Dim oldCellRange = XLGetRange(mergeCell.Reference)
+            Dim newCellRange = oldCellRange.Clone()
+            If (sourceBeginRowIndex <= oldCellRange.BeginCell.RowIndex And oldCellRange.EndCell.RowIndex <= sourceEndRowIndex) Then
                 If copy Then
                     For i = 0 To count - 1
-                        Dim _MergeCell2 = CType(_MergeCell.CloneNode(True), MergeCell)
+                        Dim cloneMergeCell = CType(mergeCell.CloneNode(True), MergeCell)
                         ' Clone positions come from the coordinates before the shift. Clones are
                         ' not in the snapshot, so the shift below never moves them again.
-                        beginRowIndex3 = xlRange.BeginCell.RowIndex + destBeginRowIndex - sourceBeginRowIndex + sourceRangeHeight * i
-                        endRowIndex3 = xlRange.EndCell.RowIndex + destBeginRowIndex - sourceBeginRowIndex + sourceRangeHeight * i
-                        _MergeCell2.Reference.Value = CellIndexToAddress(beginRowIndex3, xlRange.BeginCell.ColumnIndex) + ":" + CellIndexToAddress(endRowIndex3, xlRange.EndCell.ColumnIndex)
-                        MergeCells.Append(New OpenXmlElement() {_MergeCell2})
+                        newBeginRowIndex = oldCellRange.BeginCell.RowIndex + destBeginRowIndex - sourceBeginRowIndex + sourceRangeHeight * i
+                        newEndRowIndex = oldCellRange.EndCell.RowIndex + destBeginRowIndex - sourceBeginRowIndex + sourceRangeHeight * i
+                        cloneMergeCell.Reference.Value = CellIndexToAddress(newBeginRowIndex, oldCellRange.BeginCell.ColumnIndex) + ":" + CellIndexToAddress(newEndRowIndex, oldCellRange.EndCell.ColumnIndex)
+                        MergeCells.Append(New OpenXmlElement() {cloneMergeCell})
                         MergeCells.Count.Value += 1
                     Next
                 End If
@@ -201,51 +194,51 @@ Partial Module XMLExcel
             ' A merge that starts above the insert point and reaches at least to endDestRowIndex
             ' is stretched over the inserted rows. E.g. source 5..6, destination 5, count 3
             ' inserts 6 rows: A3:A6 becomes A3:A12 and A8:B9 moves to A14:B15.
-            If xlRange.BeginCell.RowIndex < destBeginRowIndex And endDestRowIndex <= xlRange.EndCell.RowIndex Then
-                xlRange2.EndCell.RowIndex = xlRange.EndCell.RowIndex + sourceRangeHeight * count
-                _MergeCell.Reference.Value = XLRangeToString(xlRange2)
-            ElseIf xlRange.BeginCell.RowIndex >= destBeginRowIndex Then
-                xlRange2.BeginCell.RowIndex = xlRange.BeginCell.RowIndex + sourceRangeHeight * count
-                xlRange2.EndCell.RowIndex = xlRange.EndCell.RowIndex + sourceRangeHeight * count
-                _MergeCell.Reference.Value = XLRangeToString(xlRange2)
+            If oldCellRange.BeginCell.RowIndex < destBeginRowIndex And endDestRowIndex <= oldCellRange.EndCell.RowIndex Then
+                newCellRange.EndCell.RowIndex = oldCellRange.EndCell.RowIndex + sourceRangeHeight * count
+                mergeCell.Reference.Value = XLRangeToString(newCellRange)
+            ElseIf oldCellRange.BeginCell.RowIndex >= destBeginRowIndex Then
+                newCellRange.BeginCell.RowIndex = oldCellRange.BeginCell.RowIndex + sourceRangeHeight * count
+                newCellRange.EndCell.RowIndex = oldCellRange.EndCell.RowIndex + sourceRangeHeight * count
+                mergeCell.Reference.Value = XLRangeToString(newCellRange)
             End If
         Next
     End Sub
 
     ''' <summary>
-    ''' Column counterpart of UpdateMergeCellsWhenInsertRows. Here endColumnIndex2 -
+    ''' Column counterpart of UpdateMergeCellsWhenInsertRows. Here endDestColumnIndex -
     ''' destBeginColumnIndex + 1 is the source width.
     ''' </summary>
-    Private Sub UpdateMergeCellsWhenInsertColumns(ByVal wsPart As WorksheetPart, ByVal sourceBeginColumnIndex As UInt32, ByVal sourceEndColumnIndex As UInt32, ByVal destBeginColumnIndex As UInt32, Optional ByVal count As Integer = 1, Optional ByVal copy As Boolean = 0)
-        Dim endColumnIndex2 = destBeginColumnIndex + sourceEndColumnIndex - sourceBeginColumnIndex
+    Private Sub UpdateMergeCellsWhenInsertColumns(ByVal wsPart As WorksheetPart, ByVal sourceBeginColumnIndex As UInt32, ByVal sourceEndColumnIndex As UInt32, ByVal destBeginColumnIndex As UInt32, Optional ByVal count As Integer = 1, Optional ByVal copy As Boolean = False)
+        Dim endDestColumnIndex = destBeginColumnIndex + sourceEndColumnIndex - sourceBeginColumnIndex
         Dim MergeCells = wsPart.Worksheet.GetFirstChild(Of MergeCells)()
         If (MergeCells Is Nothing) Then Exit Sub
-        Dim beginColumnIndex3 As UInt32
-        Dim endColumnIndex3 As UInt32
+        Dim newBeginColumnIndex As UInt32
+        Dim newEndColumnIndex As UInt32
 
-        For Each _MergeCell As MergeCell In MergeCells.Elements(Of MergeCell)().ToArray
-            Dim xlRange = XLGetRange(_MergeCell.Reference)
-            Dim xlRange2 = xlRange.Clone()
-            If (sourceBeginColumnIndex <= xlRange.BeginCell.ColumnIndex And xlRange.EndCell.ColumnIndex <= sourceEndColumnIndex) Then
+        For Each mergeCell As MergeCell In MergeCells.Elements(Of MergeCell)().ToArray
+            Dim oldCellRange = XLGetRange(mergeCell.Reference)
+            Dim newCellRange = oldCellRange.Clone()
+            If (sourceBeginColumnIndex <= oldCellRange.BeginCell.ColumnIndex And oldCellRange.EndCell.ColumnIndex <= sourceEndColumnIndex) Then
                 If copy Then
                     For i = 0 To count - 1
-                        Dim _MergeCell2 = CType(_MergeCell.CloneNode(True), MergeCell)
-                        beginColumnIndex3 = xlRange.BeginCell.ColumnIndex + destBeginColumnIndex - sourceBeginColumnIndex + (endColumnIndex2 - destBeginColumnIndex + 1) * i
-                        endColumnIndex3 = xlRange.EndCell.ColumnIndex + destBeginColumnIndex - sourceBeginColumnIndex + (endColumnIndex2 - destBeginColumnIndex + 1) * i
-                        _MergeCell2.Reference.Value = CellIndexToAddress(xlRange.BeginCell.RowIndex, beginColumnIndex3) + ":" + CellIndexToAddress(xlRange.EndCell.RowIndex, endColumnIndex3)
-                        MergeCells.Append(New OpenXmlElement() {_MergeCell2})
+                        Dim cloneMergeCell = CType(mergeCell.CloneNode(True), MergeCell)
+                        newBeginColumnIndex = oldCellRange.BeginCell.ColumnIndex + destBeginColumnIndex - sourceBeginColumnIndex + (endDestColumnIndex - destBeginColumnIndex + 1) * i
+                        newEndColumnIndex = oldCellRange.EndCell.ColumnIndex + destBeginColumnIndex - sourceBeginColumnIndex + (endDestColumnIndex - destBeginColumnIndex + 1) * i
+                        cloneMergeCell.Reference.Value = CellIndexToAddress(oldCellRange.BeginCell.RowIndex, newBeginColumnIndex) + ":" + CellIndexToAddress(oldCellRange.EndCell.RowIndex, newEndColumnIndex)
+                        MergeCells.Append(New OpenXmlElement() {cloneMergeCell})
                         MergeCells.Count.Value += 1
                     Next
                 End If
             End If
 
-            If xlRange.BeginCell.ColumnIndex < destBeginColumnIndex And endColumnIndex2 <= xlRange.EndCell.ColumnIndex Then
-                xlRange2.EndCell.ColumnIndex = xlRange.EndCell.ColumnIndex + (endColumnIndex2 - destBeginColumnIndex + 1) * count
-                _MergeCell.Reference.Value = XLRangeToString(xlRange2)
-            ElseIf xlRange.BeginCell.ColumnIndex >= destBeginColumnIndex Then
-                xlRange2.BeginCell.ColumnIndex = xlRange.BeginCell.ColumnIndex + (endColumnIndex2 - destBeginColumnIndex + 1) * count
-                xlRange2.EndCell.ColumnIndex = xlRange.EndCell.ColumnIndex + (endColumnIndex2 - destBeginColumnIndex + 1) * count
-                _MergeCell.Reference.Value = XLRangeToString(xlRange2)
+            If oldCellRange.BeginCell.ColumnIndex < destBeginColumnIndex And endDestColumnIndex <= oldCellRange.EndCell.ColumnIndex Then
+                newCellRange.EndCell.ColumnIndex = oldCellRange.EndCell.ColumnIndex + (endDestColumnIndex - destBeginColumnIndex + 1) * count
+                mergeCell.Reference.Value = XLRangeToString(newCellRange)
+            ElseIf oldCellRange.BeginCell.ColumnIndex >= destBeginColumnIndex Then
+                newCellRange.BeginCell.ColumnIndex = oldCellRange.BeginCell.ColumnIndex + (endDestColumnIndex - destBeginColumnIndex + 1) * count
+                newCellRange.EndCell.ColumnIndex = oldCellRange.EndCell.ColumnIndex + (endDestColumnIndex - destBeginColumnIndex + 1) * count
+                mergeCell.Reference.Value = XLRangeToString(newCellRange)
             End If
         Next
     End Sub
@@ -259,27 +252,26 @@ Partial Module XMLExcel
                                                      ByVal sourceBeginRowIndex As UInt32, ByVal sourceBeginColumnIndex As UInt32,
                                                      ByVal sourceEndRowIndex As UInt32, ByVal sourceEndColumnIndex As UInt32,
                                                      ByVal destBeginRowIndex As UInt32, ByVal destBeginColumnIndex As UInt32,
-                                                     Optional ByVal count As Integer = 1, Optional ByVal copy As Boolean = 0)
+                                                     Optional ByVal count As Integer = 1, Optional ByVal copy As Boolean = False)
         Dim MergeCells = wsPart.Worksheet.GetFirstChild(Of MergeCells)()
         If (MergeCells Is Nothing) Then Exit Sub
         Dim sourceRangeHeight = sourceEndRowIndex - sourceBeginRowIndex + 1
-        Dim endRowIndex2 = destBeginRowIndex + sourceEndRowIndex - sourceBeginRowIndex
-        Dim endColumnIndex2 = destBeginColumnIndex + sourceEndColumnIndex - sourceBeginColumnIndex
+        Dim destEndColumnIndex = destBeginColumnIndex + sourceEndColumnIndex - sourceBeginColumnIndex
 
-        For Each _MergeCell As MergeCell In MergeCells.Elements(Of MergeCell)().ToArray
-            Dim xlRange = XLGetRange(_MergeCell.Reference)
-            Dim xlRange2 = xlRange.Clone()
-            If (sourceBeginRowIndex <= xlRange.BeginCell.RowIndex And xlRange.EndCell.RowIndex <= sourceEndRowIndex) And
-               (sourceBeginColumnIndex <= xlRange.BeginCell.ColumnIndex And xlRange.EndCell.ColumnIndex <= sourceEndColumnIndex) Then
+        For Each mergeCell As MergeCell In MergeCells.Elements(Of MergeCell)().ToArray
+            Dim oldCellRange = XLGetRange(mergeCell.Reference)
+            Dim newCellRange = oldCellRange.Clone()
+            If (sourceBeginRowIndex <= oldCellRange.BeginCell.RowIndex And oldCellRange.EndCell.RowIndex <= sourceEndRowIndex) And
+               (sourceBeginColumnIndex <= oldCellRange.BeginCell.ColumnIndex And oldCellRange.EndCell.ColumnIndex <= sourceEndColumnIndex) Then
                 If copy Then
                     For i = 0 To count - 1
-                        Dim _MergeCell2 = CType(_MergeCell.CloneNode(True), MergeCell)
-                        Dim beginRowIndex3 As UInt32 = xlRange.BeginCell.RowIndex + destBeginRowIndex - sourceBeginRowIndex + sourceRangeHeight * i
-                        Dim beginColumnIndex3 As UInt32 = xlRange.BeginCell.ColumnIndex + destBeginColumnIndex - sourceBeginColumnIndex
-                        Dim endRowIndex3 As UInt32 = xlRange.EndCell.RowIndex + destBeginRowIndex - sourceBeginRowIndex + sourceRangeHeight * i
-                        Dim endColumnIndex3 As UInt32 = xlRange.EndCell.ColumnIndex + destBeginColumnIndex - sourceBeginColumnIndex
-                        _MergeCell2.Reference.Value = CellIndexToAddress(beginRowIndex3, beginColumnIndex3) + ":" + CellIndexToAddress(endRowIndex3, endColumnIndex3)
-                        MergeCells.Append(New OpenXmlElement() {_MergeCell2})
+                        Dim cloneMergeCell = CType(mergeCell.CloneNode(True), MergeCell)
+                        Dim newBeginRowIndex As UInt32 = oldCellRange.BeginCell.RowIndex + destBeginRowIndex - sourceBeginRowIndex + sourceRangeHeight * i
+                        Dim newBeginColumnIndex As UInt32 = oldCellRange.BeginCell.ColumnIndex + destBeginColumnIndex - sourceBeginColumnIndex
+                        Dim newEndRowIndex As UInt32 = oldCellRange.EndCell.RowIndex + destBeginRowIndex - sourceBeginRowIndex + sourceRangeHeight * i
+                        Dim newEndColumnIndex As UInt32 = oldCellRange.EndCell.ColumnIndex + destBeginColumnIndex - sourceBeginColumnIndex
+                        cloneMergeCell.Reference.Value = CellIndexToAddress(newBeginRowIndex, newBeginColumnIndex) + ":" + CellIndexToAddress(newEndRowIndex, newEndColumnIndex)
+                        MergeCells.Append(New OpenXmlElement() {cloneMergeCell})
                         MergeCells.Count.Value += 1
                     Next
                 End If
@@ -288,19 +280,19 @@ Partial Module XMLExcel
             ' Merges at or below the insert row move down only if they lie wholly inside the
             ' shifted columns. One that overlaps those columns only partly would be split by the
             ' shift, so it is removed.
-            If destBeginRowIndex <= xlRange.BeginCell.RowIndex Then
-                If destBeginColumnIndex <= xlRange.BeginCell.ColumnIndex And xlRange.EndCell.ColumnIndex <= endColumnIndex2 Then
-                    xlRange2.BeginCell.RowIndex = xlRange.BeginCell.RowIndex + sourceRangeHeight * count
-                    xlRange2.EndCell.RowIndex = xlRange.EndCell.RowIndex + sourceRangeHeight * count
-                    _MergeCell.Reference.Value = XLRangeToString(xlRange2)
-                ElseIf (endColumnIndex2 >= xlRange.BeginCell.ColumnIndex And endColumnIndex2 < xlRange.EndCell.ColumnIndex) Or
-                       (destBeginColumnIndex > xlRange.BeginCell.ColumnIndex And destBeginColumnIndex <= xlRange.EndCell.ColumnIndex) Then
-                    _MergeCell.Remove()
+            If destBeginRowIndex <= oldCellRange.BeginCell.RowIndex Then
+                If destBeginColumnIndex <= oldCellRange.BeginCell.ColumnIndex And oldCellRange.EndCell.ColumnIndex <= destEndColumnIndex Then
+                    newCellRange.BeginCell.RowIndex = oldCellRange.BeginCell.RowIndex + sourceRangeHeight * count
+                    newCellRange.EndCell.RowIndex = oldCellRange.EndCell.RowIndex + sourceRangeHeight * count
+                    mergeCell.Reference.Value = XLRangeToString(newCellRange)
+                ElseIf (destEndColumnIndex >= oldCellRange.BeginCell.ColumnIndex And destEndColumnIndex < oldCellRange.EndCell.ColumnIndex) Or
+                       (destBeginColumnIndex > oldCellRange.BeginCell.ColumnIndex And destBeginColumnIndex <= oldCellRange.EndCell.ColumnIndex) Then
+                    mergeCell.Remove()
                     MergeCells.Count.Value -= 1
                 End If
-            ElseIf (destBeginRowIndex > xlRange.BeginCell.RowIndex And destBeginRowIndex <= xlRange.EndCell.RowIndex) Then
-                If (destBeginColumnIndex <= xlRange.EndCell.ColumnIndex And endColumnIndex2 >= xlRange.BeginCell.ColumnIndex) Then
-                    _MergeCell.Remove()
+            ElseIf (destBeginRowIndex > oldCellRange.BeginCell.RowIndex And destBeginRowIndex <= oldCellRange.EndCell.RowIndex) Then
+                If (destBeginColumnIndex <= oldCellRange.EndCell.ColumnIndex And destEndColumnIndex >= oldCellRange.BeginCell.ColumnIndex) Then
+                    mergeCell.Remove()
                     MergeCells.Count.Value -= 1
                 End If
             End If
