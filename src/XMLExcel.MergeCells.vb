@@ -22,27 +22,27 @@ Partial Module XMLExcel
         ' ToArray takes a snapshot of the list, so removing or appending merge elements inside the
         ' loop does not disturb the enumeration.
         For Each mergeCell As MergeCell In MergeCells.Elements(Of MergeCell)().ToArray
-            Dim oldCellRange = XLGetRange(mergeCell.Reference)
-            Dim newCellRange = oldCellRange.Clone()
+            Dim xlRange = XLGetRange(mergeCell.Reference)
+            Dim newRange = xlRange.Clone()
             ' Only a merge wholly inside the deleted row band can move as one piece. Its start
             ' column is past endColumnIndex, so after subtracting the width it lands at or after
             ' beginColumnIndex and cannot go below zero.
-            If endColumnIndex < oldCellRange.BeginCell.ColumnIndex And
-               beginRowIndex <= oldCellRange.BeginCell.RowIndex And
-               oldCellRange.EndCell.RowIndex <= endRowIndex Then
-                newCellRange.BeginCell.ColumnIndex = oldCellRange.BeginCell.ColumnIndex - deleteColumnsCount
-                newCellRange.EndCell.ColumnIndex = oldCellRange.EndCell.ColumnIndex - deleteColumnsCount
-                mergeCell.Reference.Value = XLRangeToString(newCellRange)
+            If endColumnIndex < xlRange.BeginCell.ColumnIndex And
+               beginRowIndex <= xlRange.BeginCell.RowIndex And
+               xlRange.EndCell.RowIndex <= endRowIndex Then
+                newRange.BeginCell.ColumnIndex = xlRange.BeginCell.ColumnIndex - deleteColumnsCount
+                newRange.EndCell.ColumnIndex = xlRange.EndCell.ColumnIndex - deleteColumnsCount
+                mergeCell.Reference.Value = XLRangeToString(newRange)
             ElseIf IsRectangleIntersecting(beginRowIndex,
                                            beginColumnIndex,
                                            endRowIndex,
                                            endColumnIndex,
-                                           oldCellRange.BeginCell.RowIndex,
-                                           oldCellRange.BeginCell.ColumnIndex,
-                                           oldCellRange.EndCell.RowIndex,
-                                           oldCellRange.EndCell.ColumnIndex) Or
-                   ((endColumnIndex < oldCellRange.BeginCell.ColumnIndex) And (oldCellRange.BeginCell.RowIndex < beginRowIndex) And (beginRowIndex <= oldCellRange.EndCell.RowIndex)) Or
-                   ((endColumnIndex < oldCellRange.BeginCell.ColumnIndex) And (oldCellRange.BeginCell.RowIndex <= endRowIndex) And (endRowIndex < oldCellRange.EndCell.RowIndex)) Then
+                                           xlRange.BeginCell.RowIndex,
+                                           xlRange.BeginCell.ColumnIndex,
+                                           xlRange.EndCell.RowIndex,
+                                           xlRange.EndCell.ColumnIndex) Or
+                   ((endColumnIndex < xlRange.BeginCell.ColumnIndex) And (xlRange.BeginCell.RowIndex < beginRowIndex) And (beginRowIndex <= xlRange.EndCell.RowIndex)) Or
+                   ((endColumnIndex < xlRange.BeginCell.ColumnIndex) And (xlRange.BeginCell.RowIndex <= endRowIndex) And (endRowIndex < xlRange.EndCell.RowIndex)) Then
                 mergeCell.Remove()
                 MergeCells.Count.Value -= 1
             End If
@@ -75,17 +75,17 @@ Partial Module XMLExcel
 
         ' Clones appended below are not in the snapshot, so the removal test never sees them.
         For Each mergeCell As MergeCell In MergeCells.Elements(Of MergeCell)().ToArray
-            Dim oldCellRange = XLGetRange(mergeCell.Reference)
-            If (sourceBeginRowIndex <= oldCellRange.BeginCell.RowIndex And oldCellRange.EndCell.RowIndex <= sourceEndRowIndex) And
-               (sourceBeginColumnIndex <= oldCellRange.BeginCell.ColumnIndex And oldCellRange.EndCell.ColumnIndex <= sourceEndColumnIndex) Then
+            Dim xlRange = XLGetRange(mergeCell.Reference)
+            If (sourceBeginRowIndex <= xlRange.BeginCell.RowIndex And xlRange.EndCell.RowIndex <= sourceEndRowIndex) And
+               (sourceBeginColumnIndex <= xlRange.BeginCell.ColumnIndex And xlRange.EndCell.ColumnIndex <= sourceEndColumnIndex) Then
                 For i = 0 To count - 1
                     Dim cloneMergeCell = CType(mergeCell.CloneNode(True), MergeCell)
                     ' Each copy sits one source height below the previous one. With the numbers
                     ' above, a merge at B3:C4 becomes B11:C12 and B14:C15. The clone keeps the
                     ' source merge's columns.
-                    newBeginRowIndex = oldCellRange.BeginCell.RowIndex + destBeginRowIndex - sourceBeginRowIndex + sourceRangeHeight * i
-                    newEndRowIndex = oldCellRange.EndCell.RowIndex + destBeginRowIndex - sourceBeginRowIndex + sourceRangeHeight * i
-                    cloneMergeCell.Reference.Value = CellIndexToAddress(newBeginRowIndex, oldCellRange.BeginCell.ColumnIndex) + ":" + CellIndexToAddress(newEndRowIndex, oldCellRange.EndCell.ColumnIndex)
+                    newBeginRowIndex = xlRange.BeginCell.RowIndex + destBeginRowIndex - sourceBeginRowIndex + sourceRangeHeight * i
+                    newEndRowIndex = xlRange.EndCell.RowIndex + destBeginRowIndex - sourceBeginRowIndex + sourceRangeHeight * i
+                    cloneMergeCell.Reference.Value = CellIndexToAddress(newBeginRowIndex, xlRange.BeginCell.ColumnIndex) + ":" + CellIndexToAddress(newEndRowIndex, xlRange.EndCell.ColumnIndex)
                     MergeCells.Append(New OpenXmlElement() {cloneMergeCell})
                     MergeCells.Count.Value += 1
                 Next
@@ -95,12 +95,12 @@ Partial Module XMLExcel
             ' overwrites is still copied first. For whole-row copies, only merges lying entirely
             ' within the destination rows are removed, whatever their columns.
             If sourceEndColumnIndex = XLMaxColumnNumber Then ' Fix vertical merge does not disappear
-                If destBeginRowIndex <= oldCellRange.BeginCell.RowIndex And oldCellRange.EndCell.RowIndex <= endDestRowIndex Then
+                If destBeginRowIndex <= xlRange.BeginCell.RowIndex And xlRange.EndCell.RowIndex <= endDestRowIndex Then
                     mergeCell.Remove()
                     MergeCells.Count.Value -= 1
                 End If
             ElseIf IsRectangleIntersecting(destBeginRowIndex, destBeginColumnIndex, endDestRowIndex, destEndColumnIndex,
-                                           oldCellRange.BeginCell.RowIndex, oldCellRange.BeginCell.ColumnIndex, oldCellRange.EndCell.RowIndex, oldCellRange.EndCell.ColumnIndex) Then
+                                           xlRange.BeginCell.RowIndex, xlRange.BeginCell.ColumnIndex, xlRange.EndCell.RowIndex, xlRange.EndCell.ColumnIndex) Then
                 mergeCell.Remove()
                 MergeCells.Count.Value -= 1
             End If
@@ -129,14 +129,14 @@ Partial Module XMLExcel
         Dim endDestColumnIndex = destBeginColumnIndex + sourceRangeWidth * count - 1
 
         For Each mergeCell As MergeCell In MergeCells.Elements(Of MergeCell)().ToArray
-            Dim oldCellRange = XLGetRange(mergeCell.Reference)
-            If (sourceBeginRowIndex <= oldCellRange.BeginCell.RowIndex And oldCellRange.EndCell.RowIndex <= sourceEndRowIndex) And
-               (sourceBeginColumnIndex <= oldCellRange.BeginCell.ColumnIndex And oldCellRange.EndCell.ColumnIndex <= sourceEndColumnIndex) Then
+            Dim xlRange = XLGetRange(mergeCell.Reference)
+            If (sourceBeginRowIndex <= xlRange.BeginCell.RowIndex And xlRange.EndCell.RowIndex <= sourceEndRowIndex) And
+               (sourceBeginColumnIndex <= xlRange.BeginCell.ColumnIndex And xlRange.EndCell.ColumnIndex <= sourceEndColumnIndex) Then
                 For i = 0 To count - 1
                     Dim cloneMergeCell = CType(mergeCell.CloneNode(True), MergeCell)
-                    newBeginColumnIndex = oldCellRange.BeginCell.ColumnIndex + destBeginColumnIndex - sourceBeginColumnIndex + sourceRangeWidth * i
-                    newEndColumnIndex = oldCellRange.EndCell.ColumnIndex + destBeginColumnIndex - sourceBeginColumnIndex + sourceRangeWidth * i
-                    cloneMergeCell.Reference.Value = CellIndexToAddress(oldCellRange.BeginCell.RowIndex, newBeginColumnIndex) + ":" + CellIndexToAddress(oldCellRange.EndCell.RowIndex, newEndColumnIndex)
+                    newBeginColumnIndex = xlRange.BeginCell.ColumnIndex + destBeginColumnIndex - sourceBeginColumnIndex + sourceRangeWidth * i
+                    newEndColumnIndex = xlRange.EndCell.ColumnIndex + destBeginColumnIndex - sourceBeginColumnIndex + sourceRangeWidth * i
+                    cloneMergeCell.Reference.Value = CellIndexToAddress(xlRange.BeginCell.RowIndex, newBeginColumnIndex) + ":" + CellIndexToAddress(xlRange.EndCell.RowIndex, newEndColumnIndex)
                     MergeCells.Append(New OpenXmlElement() {cloneMergeCell})
                     MergeCells.Count.Value += 1
                 Next
@@ -145,12 +145,12 @@ Partial Module XMLExcel
             ' For whole-column copies, only merges lying entirely within the destination columns
             ' are removed, whatever their rows.
             If sourceEndRowIndex = XLMaxRowNumber Then ' Fix horizontal merge does not disappear
-                If destBeginColumnIndex <= oldCellRange.BeginCell.ColumnIndex And oldCellRange.EndCell.ColumnIndex <= endDestColumnIndex Then
+                If destBeginColumnIndex <= xlRange.BeginCell.ColumnIndex And xlRange.EndCell.ColumnIndex <= endDestColumnIndex Then
                     mergeCell.Remove()
                     MergeCells.Count.Value -= 1
                 End If
             ElseIf IsRectangleIntersecting(destBeginRowIndex, destBeginColumnIndex, destEndRowIndex, endDestColumnIndex,
-                                           oldCellRange.BeginCell.RowIndex, oldCellRange.BeginCell.ColumnIndex, oldCellRange.EndCell.RowIndex, oldCellRange.EndCell.ColumnIndex) Then
+                                           xlRange.BeginCell.RowIndex, xlRange.BeginCell.ColumnIndex, xlRange.EndCell.RowIndex, xlRange.EndCell.ColumnIndex) Then
                 mergeCell.Remove()
                 MergeCells.Count.Value -= 1
             End If
@@ -174,17 +174,17 @@ Partial Module XMLExcel
         Dim newEndRowIndex As UInt32
 
         For Each mergeCell As MergeCell In MergeCells.Elements(Of MergeCell)().ToArray
-            Dim oldCellRange = XLGetRange(mergeCell.Reference)
-            Dim newCellRange = oldCellRange.Clone()
-            If (sourceBeginRowIndex <= oldCellRange.BeginCell.RowIndex And oldCellRange.EndCell.RowIndex <= sourceEndRowIndex) Then
+            Dim xlRange = XLGetRange(mergeCell.Reference)
+            Dim newRange = xlRange.Clone()
+            If (sourceBeginRowIndex <= xlRange.BeginCell.RowIndex And xlRange.EndCell.RowIndex <= sourceEndRowIndex) Then
                 If copy Then
                     For i = 0 To count - 1
                         Dim cloneMergeCell = CType(mergeCell.CloneNode(True), MergeCell)
                         ' Clone positions come from the coordinates before the shift. Clones are
                         ' not in the snapshot, so the shift below never moves them again.
-                        newBeginRowIndex = oldCellRange.BeginCell.RowIndex + destBeginRowIndex - sourceBeginRowIndex + sourceRangeHeight * i
-                        newEndRowIndex = oldCellRange.EndCell.RowIndex + destBeginRowIndex - sourceBeginRowIndex + sourceRangeHeight * i
-                        cloneMergeCell.Reference.Value = CellIndexToAddress(newBeginRowIndex, oldCellRange.BeginCell.ColumnIndex) + ":" + CellIndexToAddress(newEndRowIndex, oldCellRange.EndCell.ColumnIndex)
+                        newBeginRowIndex = xlRange.BeginCell.RowIndex + destBeginRowIndex - sourceBeginRowIndex + sourceRangeHeight * i
+                        newEndRowIndex = xlRange.EndCell.RowIndex + destBeginRowIndex - sourceBeginRowIndex + sourceRangeHeight * i
+                        cloneMergeCell.Reference.Value = CellIndexToAddress(newBeginRowIndex, xlRange.BeginCell.ColumnIndex) + ":" + CellIndexToAddress(newEndRowIndex, xlRange.EndCell.ColumnIndex)
                         MergeCells.Append(New OpenXmlElement() {cloneMergeCell})
                         MergeCells.Count.Value += 1
                     Next
@@ -194,13 +194,13 @@ Partial Module XMLExcel
             ' A merge that starts above the insert point and reaches at least to endDestRowIndex
             ' is stretched over the inserted rows. E.g. source 5..6, destination 5, count 3
             ' inserts 6 rows: A3:A6 becomes A3:A12 and A8:B9 moves to A14:B15.
-            If oldCellRange.BeginCell.RowIndex < destBeginRowIndex And endDestRowIndex <= oldCellRange.EndCell.RowIndex Then
-                newCellRange.EndCell.RowIndex = oldCellRange.EndCell.RowIndex + sourceRangeHeight * count
-                mergeCell.Reference.Value = XLRangeToString(newCellRange)
-            ElseIf oldCellRange.BeginCell.RowIndex >= destBeginRowIndex Then
-                newCellRange.BeginCell.RowIndex = oldCellRange.BeginCell.RowIndex + sourceRangeHeight * count
-                newCellRange.EndCell.RowIndex = oldCellRange.EndCell.RowIndex + sourceRangeHeight * count
-                mergeCell.Reference.Value = XLRangeToString(newCellRange)
+            If xlRange.BeginCell.RowIndex < destBeginRowIndex And endDestRowIndex <= xlRange.EndCell.RowIndex Then
+                newRange.EndCell.RowIndex = xlRange.EndCell.RowIndex + sourceRangeHeight * count
+                mergeCell.Reference.Value = XLRangeToString(newRange)
+            ElseIf xlRange.BeginCell.RowIndex >= destBeginRowIndex Then
+                newRange.BeginCell.RowIndex = xlRange.BeginCell.RowIndex + sourceRangeHeight * count
+                newRange.EndCell.RowIndex = xlRange.EndCell.RowIndex + sourceRangeHeight * count
+                mergeCell.Reference.Value = XLRangeToString(newRange)
             End If
         Next
     End Sub
@@ -217,28 +217,28 @@ Partial Module XMLExcel
         Dim newEndColumnIndex As UInt32
 
         For Each mergeCell As MergeCell In MergeCells.Elements(Of MergeCell)().ToArray
-            Dim oldCellRange = XLGetRange(mergeCell.Reference)
-            Dim newCellRange = oldCellRange.Clone()
-            If (sourceBeginColumnIndex <= oldCellRange.BeginCell.ColumnIndex And oldCellRange.EndCell.ColumnIndex <= sourceEndColumnIndex) Then
+            Dim xlRange = XLGetRange(mergeCell.Reference)
+            Dim newRange = xlRange.Clone()
+            If (sourceBeginColumnIndex <= xlRange.BeginCell.ColumnIndex And xlRange.EndCell.ColumnIndex <= sourceEndColumnIndex) Then
                 If copy Then
                     For i = 0 To count - 1
                         Dim cloneMergeCell = CType(mergeCell.CloneNode(True), MergeCell)
-                        newBeginColumnIndex = oldCellRange.BeginCell.ColumnIndex + destBeginColumnIndex - sourceBeginColumnIndex + (endDestColumnIndex - destBeginColumnIndex + 1) * i
-                        newEndColumnIndex = oldCellRange.EndCell.ColumnIndex + destBeginColumnIndex - sourceBeginColumnIndex + (endDestColumnIndex - destBeginColumnIndex + 1) * i
-                        cloneMergeCell.Reference.Value = CellIndexToAddress(oldCellRange.BeginCell.RowIndex, newBeginColumnIndex) + ":" + CellIndexToAddress(oldCellRange.EndCell.RowIndex, newEndColumnIndex)
+                        newBeginColumnIndex = xlRange.BeginCell.ColumnIndex + destBeginColumnIndex - sourceBeginColumnIndex + (endDestColumnIndex - destBeginColumnIndex + 1) * i
+                        newEndColumnIndex = xlRange.EndCell.ColumnIndex + destBeginColumnIndex - sourceBeginColumnIndex + (endDestColumnIndex - destBeginColumnIndex + 1) * i
+                        cloneMergeCell.Reference.Value = CellIndexToAddress(xlRange.BeginCell.RowIndex, newBeginColumnIndex) + ":" + CellIndexToAddress(xlRange.EndCell.RowIndex, newEndColumnIndex)
                         MergeCells.Append(New OpenXmlElement() {cloneMergeCell})
                         MergeCells.Count.Value += 1
                     Next
                 End If
             End If
 
-            If oldCellRange.BeginCell.ColumnIndex < destBeginColumnIndex And endDestColumnIndex <= oldCellRange.EndCell.ColumnIndex Then
-                newCellRange.EndCell.ColumnIndex = oldCellRange.EndCell.ColumnIndex + (endDestColumnIndex - destBeginColumnIndex + 1) * count
-                mergeCell.Reference.Value = XLRangeToString(newCellRange)
-            ElseIf oldCellRange.BeginCell.ColumnIndex >= destBeginColumnIndex Then
-                newCellRange.BeginCell.ColumnIndex = oldCellRange.BeginCell.ColumnIndex + (endDestColumnIndex - destBeginColumnIndex + 1) * count
-                newCellRange.EndCell.ColumnIndex = oldCellRange.EndCell.ColumnIndex + (endDestColumnIndex - destBeginColumnIndex + 1) * count
-                mergeCell.Reference.Value = XLRangeToString(newCellRange)
+            If xlRange.BeginCell.ColumnIndex < destBeginColumnIndex And endDestColumnIndex <= xlRange.EndCell.ColumnIndex Then
+                newRange.EndCell.ColumnIndex = xlRange.EndCell.ColumnIndex + (endDestColumnIndex - destBeginColumnIndex + 1) * count
+                mergeCell.Reference.Value = XLRangeToString(newRange)
+            ElseIf xlRange.BeginCell.ColumnIndex >= destBeginColumnIndex Then
+                newRange.BeginCell.ColumnIndex = xlRange.BeginCell.ColumnIndex + (endDestColumnIndex - destBeginColumnIndex + 1) * count
+                newRange.EndCell.ColumnIndex = xlRange.EndCell.ColumnIndex + (endDestColumnIndex - destBeginColumnIndex + 1) * count
+                mergeCell.Reference.Value = XLRangeToString(newRange)
             End If
         Next
     End Sub
@@ -259,17 +259,17 @@ Partial Module XMLExcel
         Dim destEndColumnIndex = destBeginColumnIndex + sourceEndColumnIndex - sourceBeginColumnIndex
 
         For Each mergeCell As MergeCell In MergeCells.Elements(Of MergeCell)().ToArray
-            Dim oldCellRange = XLGetRange(mergeCell.Reference)
-            Dim newCellRange = oldCellRange.Clone()
-            If (sourceBeginRowIndex <= oldCellRange.BeginCell.RowIndex And oldCellRange.EndCell.RowIndex <= sourceEndRowIndex) And
-               (sourceBeginColumnIndex <= oldCellRange.BeginCell.ColumnIndex And oldCellRange.EndCell.ColumnIndex <= sourceEndColumnIndex) Then
+            Dim xlRange = XLGetRange(mergeCell.Reference)
+            Dim newRange = xlRange.Clone()
+            If (sourceBeginRowIndex <= xlRange.BeginCell.RowIndex And xlRange.EndCell.RowIndex <= sourceEndRowIndex) And
+               (sourceBeginColumnIndex <= xlRange.BeginCell.ColumnIndex And xlRange.EndCell.ColumnIndex <= sourceEndColumnIndex) Then
                 If copy Then
                     For i = 0 To count - 1
                         Dim cloneMergeCell = CType(mergeCell.CloneNode(True), MergeCell)
-                        Dim newBeginRowIndex As UInt32 = oldCellRange.BeginCell.RowIndex + destBeginRowIndex - sourceBeginRowIndex + sourceRangeHeight * i
-                        Dim newBeginColumnIndex As UInt32 = oldCellRange.BeginCell.ColumnIndex + destBeginColumnIndex - sourceBeginColumnIndex
-                        Dim newEndRowIndex As UInt32 = oldCellRange.EndCell.RowIndex + destBeginRowIndex - sourceBeginRowIndex + sourceRangeHeight * i
-                        Dim newEndColumnIndex As UInt32 = oldCellRange.EndCell.ColumnIndex + destBeginColumnIndex - sourceBeginColumnIndex
+                        Dim newBeginRowIndex As UInt32 = xlRange.BeginCell.RowIndex + destBeginRowIndex - sourceBeginRowIndex + sourceRangeHeight * i
+                        Dim newBeginColumnIndex As UInt32 = xlRange.BeginCell.ColumnIndex + destBeginColumnIndex - sourceBeginColumnIndex
+                        Dim newEndRowIndex As UInt32 = xlRange.EndCell.RowIndex + destBeginRowIndex - sourceBeginRowIndex + sourceRangeHeight * i
+                        Dim newEndColumnIndex As UInt32 = xlRange.EndCell.ColumnIndex + destBeginColumnIndex - sourceBeginColumnIndex
                         cloneMergeCell.Reference.Value = CellIndexToAddress(newBeginRowIndex, newBeginColumnIndex) + ":" + CellIndexToAddress(newEndRowIndex, newEndColumnIndex)
                         MergeCells.Append(New OpenXmlElement() {cloneMergeCell})
                         MergeCells.Count.Value += 1
@@ -280,18 +280,18 @@ Partial Module XMLExcel
             ' Merges at or below the insert row move down only if they lie wholly inside the
             ' shifted columns. One that overlaps those columns only partly would be split by the
             ' shift, so it is removed.
-            If destBeginRowIndex <= oldCellRange.BeginCell.RowIndex Then
-                If destBeginColumnIndex <= oldCellRange.BeginCell.ColumnIndex And oldCellRange.EndCell.ColumnIndex <= destEndColumnIndex Then
-                    newCellRange.BeginCell.RowIndex = oldCellRange.BeginCell.RowIndex + sourceRangeHeight * count
-                    newCellRange.EndCell.RowIndex = oldCellRange.EndCell.RowIndex + sourceRangeHeight * count
-                    mergeCell.Reference.Value = XLRangeToString(newCellRange)
-                ElseIf (destEndColumnIndex >= oldCellRange.BeginCell.ColumnIndex And destEndColumnIndex < oldCellRange.EndCell.ColumnIndex) Or
-                       (destBeginColumnIndex > oldCellRange.BeginCell.ColumnIndex And destBeginColumnIndex <= oldCellRange.EndCell.ColumnIndex) Then
+            If destBeginRowIndex <= xlRange.BeginCell.RowIndex Then
+                If destBeginColumnIndex <= xlRange.BeginCell.ColumnIndex And xlRange.EndCell.ColumnIndex <= destEndColumnIndex Then
+                    newRange.BeginCell.RowIndex = xlRange.BeginCell.RowIndex + sourceRangeHeight * count
+                    newRange.EndCell.RowIndex = xlRange.EndCell.RowIndex + sourceRangeHeight * count
+                    mergeCell.Reference.Value = XLRangeToString(newRange)
+                ElseIf (destEndColumnIndex >= xlRange.BeginCell.ColumnIndex And destEndColumnIndex < xlRange.EndCell.ColumnIndex) Or
+                       (destBeginColumnIndex > xlRange.BeginCell.ColumnIndex And destBeginColumnIndex <= xlRange.EndCell.ColumnIndex) Then
                     mergeCell.Remove()
                     MergeCells.Count.Value -= 1
                 End If
-            ElseIf (destBeginRowIndex > oldCellRange.BeginCell.RowIndex And destBeginRowIndex <= oldCellRange.EndCell.RowIndex) Then
-                If (destBeginColumnIndex <= oldCellRange.EndCell.ColumnIndex And destEndColumnIndex >= oldCellRange.BeginCell.ColumnIndex) Then
+            ElseIf (destBeginRowIndex > xlRange.BeginCell.RowIndex And destBeginRowIndex <= xlRange.EndCell.RowIndex) Then
+                If (destBeginColumnIndex <= xlRange.EndCell.ColumnIndex And destEndColumnIndex >= xlRange.BeginCell.ColumnIndex) Then
                     mergeCell.Remove()
                     MergeCells.Count.Value -= 1
                 End If
