@@ -17,11 +17,11 @@ Partial Module XMLExcel
                                                     ByVal beginColumnIndex As UInt32, ByVal endColumnIndex As UInt32,
                                                     Optional ByVal beginRowIndex As UInt32 = 1,
                                                     Optional ByVal endRowIndex As UInt32 = XMLExcel.XLMaxRowNumber)
-        Dim wsDrawingPart As DV.WorksheetDrawing = Nothing
+        Dim wsDrawing As DV.WorksheetDrawing = Nothing
         If wsPart.DrawingsPart IsNot Nothing Then
-            wsDrawingPart = wsPart.DrawingsPart.WorksheetDrawing
+            wsDrawing = wsPart.DrawingsPart.WorksheetDrawing
         End If
-        If wsDrawingPart Is Nothing Then
+        If wsDrawing Is Nothing Then
             Return
         End If
 
@@ -32,17 +32,17 @@ Partial Module XMLExcel
         Dim maxDigitWidth As Single = 9
         Dim verticalResolution As Single = 96
 
-        Dim iptFirstImagePart As ImagePart
-        If wsDrawingPart.DrawingsPart IsNot Nothing AndAlso wsDrawingPart.DrawingsPart.ImageParts IsNot Nothing Then
-            iptFirstImagePart = wsDrawingPart.DrawingsPart.ImageParts.FirstOrDefault()
-            If iptFirstImagePart IsNot Nothing Then
+        Dim firstImagePart As ImagePart
+        If wsDrawing.DrawingsPart IsNot Nothing AndAlso wsDrawing.DrawingsPart.ImageParts IsNot Nothing Then
+            firstImagePart = wsDrawing.DrawingsPart.ImageParts.FirstOrDefault()
+            If firstImagePart IsNot Nothing Then
 
                 ' The first image's vertical resolution and a Graphics on it are used for every
                 ' pixel and EMU conversion in this call. The Bitmap constructor throws if the
                 ' stream is not a readable image.
-                Using imageStream = iptFirstImagePart.GetStream(), first_bit As New System.Drawing.Bitmap(imageStream)
-                    verticalResolution = first_bit.VerticalResolution
-                    Using g As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(first_bit)
+                Using imageStream = firstImagePart.GetStream(), firstBitmap As New System.Drawing.Bitmap(imageStream)
+                    verticalResolution = firstBitmap.VerticalResolution
+                    Using g As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(firstBitmap)
                         maxDigitWidth = GetMaxDigitWidth(wsPart, g)
                     End Using
                 End Using
@@ -62,7 +62,7 @@ Partial Module XMLExcel
 
         ' ToArray takes a snapshot, because the loop removes anchors and appends clones to this
         ' same drawing while it runs.
-        For Each anchorElement As DV.TwoCellAnchor In wsDrawingPart.Descendants(Of DV.TwoCellAnchor)().ToArray()
+        For Each anchorElement As DV.TwoCellAnchor In wsDrawing.Descendants(Of DV.TwoCellAnchor)().ToArray()
             ' Marker ids are zero-based, and the +1 makes them 1-based like the parameters.
             ' Non-numeric marker text makes Parse throw.
             anchorBeginColumnIndex = Int32.Parse(anchorElement.FromMarker.ColumnId.Text) + 1
@@ -171,7 +171,7 @@ Partial Module XMLExcel
                             If (beginColumnIndex <= anchorBeginColumnIndex) And (anchorEndColumnIndex <= endColumnIndex) Then
                                 ' The picture lies entirely inside the deleted columns, so its
                                 ' anchor is dropped.
-                                RemoveTwoCellAnchor(wsDrawingPart, anchorElement)
+                                RemoveTwoCellAnchor(wsDrawing, anchorElement)
                             ElseIf (beginColumnIndex <= anchorBeginColumnIndex) And (anchorBeginColumnIndex <= endColumnIndex) And (endColumnIndex < anchorEndColumnIndex) Then
                                 ' ảnh nằm giữa phạm vi xóa
                                 ' để set vùng ảnh đưa vào phạm vi xóa, chép phần xóa thừa ra phía sau
@@ -225,19 +225,17 @@ Partial Module XMLExcel
                                              ByVal destBeginColumnIndex As UInt32,
                                              Optional ByVal count As Int32 = 1)
 
-        Dim wsDrawingPart As DV.WorksheetDrawing = Nothing
+        Dim wsDrawing As DV.WorksheetDrawing = Nothing
         If wsPart.DrawingsPart IsNot Nothing Then
-            wsDrawingPart = wsPart.DrawingsPart.WorksheetDrawing
+            wsDrawing = wsPart.DrawingsPart.WorksheetDrawing
         End If
-        If wsDrawingPart Is Nothing Then
+        If wsDrawing Is Nothing Then
             Return
         End If
 
         ' This is the height of the source block. For example, source rows 5-7 copied to row 20
-        ' three times give rowOfset 3, copies starting at rows 20, 23 and 26, and lastRow 28.
-        Dim rowOfset As UInt32 = sourceEndRowIndex - sourceBeginRowIndex + 1
-        Dim beginRowLast = destBeginRowIndex + sourceEndRowIndex - sourceBeginRowIndex
-        Dim lastRow As UInt32 = destBeginRowIndex + sourceEndRowIndex - sourceBeginRowIndex + rowOfset * (count - 1)
+        ' three times give sourceRangeHeight 3 and copies starting at rows 20, 23 and 26.
+        Dim sourceRangeHeight As UInt32 = sourceEndRowIndex - sourceBeginRowIndex + 1
         Dim lastColumn As UInt32 = destBeginColumnIndex + sourceEndColumnIndex - sourceBeginColumnIndex
 
         Dim anchorBeginRowIndex As UInt32 = 0
@@ -250,7 +248,7 @@ Partial Module XMLExcel
         Dim anchorBeginColumnOffset As Int64 = 0
         Dim anchorEndColumnOffset As Int64 = 0
 
-        For Each anchorElement As DV.TwoCellAnchor In wsDrawingPart.Descendants(Of DV.TwoCellAnchor)().ToArray()
+        For Each anchorElement As DV.TwoCellAnchor In wsDrawing.Descendants(Of DV.TwoCellAnchor)().ToArray()
             anchorBeginRowIndex = Int32.Parse(anchorElement.FromMarker.RowId.Text) + 1
             anchorEndRowIndex = Int32.Parse(anchorElement.ToMarker.RowId.Text) + 1
 
@@ -264,7 +262,7 @@ Partial Module XMLExcel
             anchorEndColumnOffset = Int64.Parse(anchorElement.ToMarker.ColumnOffset.Text)
             ' Keeps the raw 1-based end row before the offset-0 adjustment. The copied end marker
             ' must reuse the original id, not the last occupied row.
-            Dim truaAnchorEndRowIndex = anchorEndRowIndex
+            Dim trueAnchorEndRowIndex = anchorEndRowIndex
             If anchorEndRowOffset = 0 Then
                 anchorEndRowIndex = anchorEndRowIndex - 1
             End If
@@ -284,33 +282,33 @@ Partial Module XMLExcel
                     ' image relationship id, so no new image part is added.
                     Dim cloneTwoCellAnchor As DV.TwoCellAnchor = CType(anchorElement.Clone(), DV.TwoCellAnchor)
                     ''Ref: http://www.officeopenxml.com/drawingOverview-EditingExistingDrawings.php
-                    Dim newColumnBegin As UInt32 = anchorBeginRowIndex + destBeginRowIndex - sourceBeginRowIndex + rowOfset * index
-                    Dim newColumnEnd As UInt32 = truaAnchorEndRowIndex + destBeginRowIndex - sourceBeginRowIndex + rowOfset * index
+                    Dim newRowBegin As UInt32 = anchorBeginRowIndex + destBeginRowIndex - sourceBeginRowIndex + sourceRangeHeight * index
+                    Dim newRowEnd As UInt32 = trueAnchorEndRowIndex + destBeginRowIndex - sourceBeginRowIndex + sourceRangeHeight * index
 
                     If lastColumn < XMLExcel.XLMaxColumnNumber Then
                         ' The destination row can be shorter than the source row. When the offset
                         ' reaches the row height, the marker moves to the next row with offset 0
                         ' so that it stays inside a cell.
-                        If anchorBeginRowOffset >= PointsToEmu(GetRowsHeight(wsPart, newColumnBegin, newColumnBegin)) Then
+                        If anchorBeginRowOffset >= PointsToEmu(GetRowsHeight(wsPart, newRowBegin, newRowBegin)) Then
                             ' chia đôi, phần trôi ra được để vào ô mới
-                            newColumnBegin += 1
+                            newRowBegin += 1
                             cloneTwoCellAnchor.FromMarker.RowOffset.Text = "0"
                         End If
 
-                        If anchorEndRowOffset >= PointsToEmu(GetRowsHeight(wsPart, newColumnEnd, newColumnEnd)) Then
+                        If anchorEndRowOffset >= PointsToEmu(GetRowsHeight(wsPart, newRowEnd, newRowEnd)) Then
                             ' chia đôi, phần trôi ra được để vào ô mới
-                            newColumnEnd += 1
+                            newRowEnd += 1
                             cloneTwoCellAnchor.ToMarker.RowOffset.Text = "0"
                         End If
                     End If
 
                     ' Copies whose begin would fall after their end are not added.
-                    If newColumnBegin <= newColumnEnd Then
-                        cloneTwoCellAnchor.FromMarker.RowId.Text = (newColumnBegin - 1).ToString()
-                        cloneTwoCellAnchor.ToMarker.RowId.Text = (newColumnEnd - 1).ToString()
+                    If newRowBegin <= newRowEnd Then
+                        cloneTwoCellAnchor.FromMarker.RowId.Text = (newRowBegin - 1).ToString()
+                        cloneTwoCellAnchor.ToMarker.RowId.Text = (newRowEnd - 1).ToString()
 
                         ' Clones go to the end of the drawing, after all existing anchors.
-                        wsDrawingPart.Append(cloneTwoCellAnchor)
+                        wsDrawing.Append(cloneTwoCellAnchor)
                     End If
                 Next
 
@@ -331,29 +329,29 @@ Partial Module XMLExcel
                                                 ByVal destBeginRowIndex As UInt32,
                                                 ByVal destBeginColumnIndex As UInt32,
                                                 Optional ByVal count As Int32 = 1)
-        Dim wsDrawingPart As DV.WorksheetDrawing = Nothing
+        Dim wsDrawing As DV.WorksheetDrawing = Nothing
         If wsPart.DrawingsPart IsNot Nothing Then
-            wsDrawingPart = wsPart.DrawingsPart.WorksheetDrawing
+            wsDrawing = wsPart.DrawingsPart.WorksheetDrawing
         End If
-        If wsDrawingPart Is Nothing Then
+        If wsDrawing Is Nothing Then
             Return
         End If
 
         ' This is the width of the source block. For example, columns 2-4 copied to column 10
         ' twice give copies starting at columns 10 and 13.
-        Dim columnOfset As UInt32 = sourceEndColumnIndex - sourceBeginColumnIndex + 1
+        Dim sourceRangeWidth As UInt32 = sourceEndColumnIndex - sourceBeginColumnIndex + 1
 
         Dim maxDigitWidth As Single = 9
         Dim verticalResolution As Single = 96
 
-        Dim iptFirstImagePart As ImagePart
-        If wsDrawingPart.DrawingsPart IsNot Nothing AndAlso wsDrawingPart.DrawingsPart.ImageParts IsNot Nothing Then
-            iptFirstImagePart = wsDrawingPart.DrawingsPart.ImageParts.FirstOrDefault()
-            If iptFirstImagePart IsNot Nothing Then
+        Dim firstImagePart As ImagePart
+        If wsDrawing.DrawingsPart IsNot Nothing AndAlso wsDrawing.DrawingsPart.ImageParts IsNot Nothing Then
+            firstImagePart = wsDrawing.DrawingsPart.ImageParts.FirstOrDefault()
+            If firstImagePart IsNot Nothing Then
 
-                Using imageStream = iptFirstImagePart.GetStream(), first_bit As New System.Drawing.Bitmap(imageStream)
-                    verticalResolution = first_bit.VerticalResolution
-                    Using g As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(first_bit)
+                Using imageStream = firstImagePart.GetStream(), firstBitmap As New System.Drawing.Bitmap(imageStream)
+                    verticalResolution = firstBitmap.VerticalResolution
+                    Using g As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(firstBitmap)
                         maxDigitWidth = GetMaxDigitWidth(wsPart, g)
                     End Using
                 End Using
@@ -361,8 +359,6 @@ Partial Module XMLExcel
         End If
 
         Dim lastRow = destBeginRowIndex + sourceEndRowIndex - sourceBeginRowIndex
-        Dim lastColumn = destBeginColumnIndex + sourceEndColumnIndex - sourceBeginColumnIndex
-        Dim beginColumnLast As UInt32 = destBeginColumnIndex + sourceEndColumnIndex - sourceBeginColumnIndex + columnOfset * (count - 1)
 
         Dim anchorBeginRowIndex As UInt32 = 0
         Dim anchorEndRowIndex As UInt32 = 0
@@ -374,7 +370,7 @@ Partial Module XMLExcel
         Dim anchorBeginColumnOffset As Int64 = 0
         Dim anchorEndColumnOffset As Int64 = 0
 
-        For Each anchorElement As DV.TwoCellAnchor In wsDrawingPart.Descendants(Of DV.TwoCellAnchor)().ToArray()
+        For Each anchorElement As DV.TwoCellAnchor In wsDrawing.Descendants(Of DV.TwoCellAnchor)().ToArray()
 
             anchorBeginRowIndex = Int32.Parse(anchorElement.FromMarker.RowId.Text) + 1
             anchorEndRowIndex = Int32.Parse(anchorElement.ToMarker.RowId.Text) + 1
@@ -409,8 +405,8 @@ Partial Module XMLExcel
                     Dim cloneTwoCellAnchor As DV.TwoCellAnchor = CType(anchorElement.Clone(), DV.TwoCellAnchor)
                     ''Ref: http://www.officeopenxml.com/drawingOverview-EditingExistingDrawings.php
 
-                    Dim newColumnBegin As UInt32 = anchorBeginColumnIndex + destBeginColumnIndex - sourceBeginColumnIndex + columnOfset * index
-                    Dim newColumnEnd As UInt32 = trueAnchorEndColumnIndex + destBeginColumnIndex - sourceBeginColumnIndex + columnOfset * index
+                    Dim newColumnBegin As UInt32 = anchorBeginColumnIndex + destBeginColumnIndex - sourceBeginColumnIndex + sourceRangeWidth * index
+                    Dim newColumnEnd As UInt32 = trueAnchorEndColumnIndex + destBeginColumnIndex - sourceBeginColumnIndex + sourceRangeWidth * index
 
                     ' The offset adjustment runs only while the destination block ends before the
                     ' last row.
@@ -418,18 +414,18 @@ Partial Module XMLExcel
                         ' This is the pixel width of the destination begin column converted to
                         ' EMU, using the same formula as the width calculation in the delete
                         ' routine.
-                        Dim showImageWidth = PixelsToEmu(CInt(System.Math.Truncate((256 * GetColumnsWidth(wsPart, newColumnBegin, newColumnBegin) + System.Math.Truncate(128 / maxDigitWidth)) / 256 * maxDigitWidth)), verticalResolution)
-                        If anchorBeginColumnOffset >= showImageWidth Then
+                        Dim columnWidthInEmu = PixelsToEmu(CInt(System.Math.Truncate((256 * GetColumnsWidth(wsPart, newColumnBegin, newColumnBegin) + System.Math.Truncate(128 / maxDigitWidth)) / 256 * maxDigitWidth)), verticalResolution)
+                        If anchorBeginColumnOffset >= columnWidthInEmu Then
                             ' chia đôi, phần trôi ra được để vào ô mới
                             newColumnBegin += 1
                             cloneTwoCellAnchor.FromMarker.ColumnOffset.Text = "0"
                         End If
 
-                        showImageWidth = PixelsToEmu(CInt(System.Math.Truncate((256 * GetColumnsWidth(wsPart, newColumnEnd, newColumnEnd) + System.Math.Truncate(128 / maxDigitWidth)) / 256 * maxDigitWidth)), verticalResolution)
+                        columnWidthInEmu = PixelsToEmu(CInt(System.Math.Truncate((256 * GetColumnsWidth(wsPart, newColumnEnd, newColumnEnd) + System.Math.Truncate(128 / maxDigitWidth)) / 256 * maxDigitWidth)), verticalResolution)
 
                         ' When the end offset does not fit in the destination column, the end
                         ' moves to the next column with offset 0.
-                        If anchorEndColumnOffset >= showImageWidth Then
+                        If anchorEndColumnOffset >= columnWidthInEmu Then
                             ' chia đôi, phần trôi ra được để vào ô mới
                             newColumnEnd += 1
                             cloneTwoCellAnchor.ToMarker.ColumnOffset.Text = "0"
@@ -440,7 +436,7 @@ Partial Module XMLExcel
                         cloneTwoCellAnchor.FromMarker.ColumnId.Text = (newColumnBegin - 1).ToString()
                         cloneTwoCellAnchor.ToMarker.ColumnId.Text = (newColumnEnd - 1).ToString()
 
-                        wsDrawingPart.Append(cloneTwoCellAnchor)
+                        wsDrawing.Append(cloneTwoCellAnchor)
                     End If
                 Next
             End If

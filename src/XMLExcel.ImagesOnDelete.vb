@@ -7,11 +7,6 @@ Imports xdr = DocumentFormat.OpenXml.Drawing.Spreadsheet
 
 Partial Module XMLExcel
 
-    ''' <summary>
-    ''' Used as the default end column. An end column equal to this value means whole rows are being
-    ''' deleted.
-    ''' </summary>
-
     '************************************************************************
     '* Update merge cell range when insert range by column
     Private Sub UpdateMergeCellsWhenInsertRangeByColumn( _
@@ -31,10 +26,8 @@ Partial Module XMLExcel
         'Get merge cells
         Dim colCount As UInteger = sourceEndColumnIndex - sourceBeginColumnIndex + 1
 
-        ' destEndRowIndex, destEndColumnIndex: use for insert completely row/column and next multi row/column
+        ' destEndRowIndex: use for insert completely row/column and next multi row/column
         Dim destEndRowIndex As UInteger = destBeginRowIndex + sourceEndRowIndex - sourceBeginRowIndex
-        ' The destination block has the same height and width as the source block.
-        Dim destEndColumnIndex As UInteger = destBeginColumnIndex + sourceEndColumnIndex - sourceBeginColumnIndex
 
         ' caculate new range after insert
         For Each mergeCell As MergeCell In mergeCells.Elements(Of MergeCell)().ToArray()
