@@ -8,13 +8,6 @@ Imports X14 = DocumentFormat.OpenXml.Office2010.Excel
 Imports Xdr = DocumentFormat.OpenXml.Drawing.Spreadsheet
 
 Partial Module XMLExcel
-    ''' <summary>
-    ''' the max column No allowed in a EXCEL
-    ''' </summary>
-
-    ''' <summary>
-    ''' the max row No allowed in a Worksheet
-    ''' </summary>
 #Region "图片处理"
     Private Sub UpdateImagesWhenInsertRowRange(
            ByVal wsPart As WorksheetPart,
@@ -25,39 +18,35 @@ Partial Module XMLExcel
            ByVal destBeginRowIndex As UInteger,
            ByVal destBeginColumnIndex As UInteger,
            Optional ByVal count As Integer = 1, Optional ByVal copy As Boolean = False)
-        Dim wd As Xdr.WorksheetDrawing = Nothing
+        Dim wsDrawing As Xdr.WorksheetDrawing = Nothing
         If wsPart.DrawingsPart IsNot Nothing Then
-            wd = wsPart.DrawingsPart.WorksheetDrawing
+            wsDrawing = wsPart.DrawingsPart.WorksheetDrawing
         End If
-        If wd Is Nothing Then Exit Sub
-        Dim preColumnCount As UInteger
-        Dim destRange As UInteger
+        If wsDrawing Is Nothing Then Exit Sub
+        Dim destEndColumnIndex As UInteger
         Dim sourceRowCount = sourceEndRowIndex - sourceBeginRowIndex + 1UI 'get the source row count
-        'calculate the range of the destination
-        destRange = destBeginRowIndex + sourceEndRowIndex - sourceBeginRowIndex
-        Dim ExcludeImageBeginRow As UInteger = destBeginRowIndex + sourceEndRowIndex - sourceBeginRowIndex + sourceRowCount * (count - 1)
         ' This is the last destination column. It equals XLMaxColumnNumber only when the source
         ' spans columns up to that constant, and that case is treated as inserting whole rows.
-        preColumnCount = destBeginColumnIndex + sourceEndColumnIndex - sourceBeginColumnIndex
+        destEndColumnIndex = destBeginColumnIndex + sourceEndColumnIndex - sourceBeginColumnIndex
 
         Dim fromRow, toRow As UInteger
         fromRow = 0UI
         toRow = 0UI
-        Dim bakToRow As UInteger
+        Dim rawToRow As UInteger
         Dim fromRowOffset As Long, toRowOffset As Long
         fromRowOffset = 0L
         toRowOffset = 0L
         Dim fromColumn As UInteger, toColumn As UInteger
         fromColumn = 0UI
         toColumn = 0UI
-        Dim fromColumnOffset As Long, toColumnOffset As Long, newCellOffset As Long
+        Dim fromColumnOffset As Long, toColumnOffset As Long, newHeightInEmu As Long
         fromColumnOffset = 0L
         toColumnOffset = 0L
-        newCellOffset = 0L
+        newHeightInEmu = 0L
         Dim editAs As Xdr.EditAsValues
-        ' ToArray takes a snapshot because clones are appended to wd inside the loop, and they
+        ' ToArray takes a snapshot because clones are appended to wsDrawing inside the loop, and they
         ' must not be moved or cloned again in the same pass.
-        For Each cellAnchor In wd.Descendants(Of Xdr.TwoCellAnchor)().ToArray
+        For Each cellAnchor In wsDrawing.Descendants(Of Xdr.TwoCellAnchor)().ToArray
             'get the rowIndex and columnIndex by the image cell
             fromRow = CUInt(Integer.Parse(cellAnchor.FromMarker.RowId.Text) + 1)
             toRow = CUInt(Integer.Parse(cellAnchor.ToMarker.RowId.Text) + 1)
@@ -68,16 +57,16 @@ Partial Module XMLExcel
             toColumn = CUInt(Integer.Parse(cellAnchor.ToMarker.ColumnId.Text) + 1)
             fromColumnOffset = Long.Parse(cellAnchor.FromMarker.ColumnOffset.Text)
             toColumnOffset = Long.Parse(cellAnchor.ToMarker.ColumnOffset.Text)
-            bakToRow = toRow
+            rawToRow = toRow
             ' A zero end offset means the picture stops at the top edge of that row, so the row is
-            ' not covered. Containment tests use the last row actually covered, while bakToRow
+            ' not covered. Containment tests use the last row actually covered, while rawToRow
             ' keeps the raw end row for size sums.
             If toRowOffset = 0 Then toRow -= 1
             If toColumnOffset = 0 Then toColumn -= 1
             If fromRow > toRow Or fromColumn > toColumn Then Continue For
 
             '只处理被插入区域全部包含的情况或者包含选定区域宽但是高没有全部包含的情况
-            If (destBeginColumnIndex <= fromColumn And toColumn <= preColumnCount) = False Then Continue For
+            If (destBeginColumnIndex <= fromColumn And toColumn <= destEndColumnIndex) = False Then Continue For
 
             ' An anchor without editAs behaves as twoCell.
             If cellAnchor.EditAs Is Nothing Then
@@ -90,50 +79,50 @@ Partial Module XMLExcel
                 '内容不会改变大小
                 Case Xdr.EditAsValues.Absolute
                     '只处理插入列将选定行包含在里面的图片的移动
-                    If preColumnCount <> XLMaxColumnNumber Then Exit Select
+                    If destEndColumnIndex <> XLMaxColumnNumber Then Exit Select
 
                     '只处理目标列在图片起始列的左侧或相等的图片, 只处理纵向方向的移动
                     If destBeginRowIndex <= fromRow Then       '图片完全在目标行的右侧, 让其下移
                         ' This measures the picture's height over its rows after they have shifted
                         ' down by sourceRowCount * count, then adds toRowOffset and subtracts
                         ' fromRowOffset.
-                        newCellOffset = PointsToEmu(GetRowsHeight(wsPart, fromRow + sourceRowCount * count, bakToRow - 1 + sourceRowCount * count)) + toRowOffset - fromRowOffset
+                        newHeightInEmu = PointsToEmu(GetRowsHeight(wsPart, fromRow + sourceRowCount * count, rawToRow - 1 + sourceRowCount * count)) + toRowOffset - fromRowOffset
                         ' Absolute pictures are re-anchored at destBeginRowIndex, with the height
                         ' of the rows between there and the old start row added to the offset.
                         Dim startOffset As Long = PointsToEmu(GetRowsHeight(wsPart, destBeginRowIndex, fromRow - 1))
-                        SetImageRowPosition(wsPart, cellAnchor, newCellOffset, destBeginRowIndex, startOffset + fromRowOffset, 0UI, 0UI)
+                        SetImageRowPosition(wsPart, cellAnchor, newHeightInEmu, destBeginRowIndex, startOffset + fromRowOffset, 0UI, 0UI)
                     ElseIf fromRow < destBeginRowIndex And destBeginRowIndex <= toRow Then      '图片起始行在目标第一行左侧，结尾行行号大于等于目标左侧, 让其在此目标列向右移动一个目标列宽度
                         ' The picture straddles the insertion point, so its height is the rows
                         ' above the insert plus its remaining rows measured after the inserted
-                        ' block. With fromRow 3, destBeginRowIndex 5, bakToRow 7, two source rows
+                        ' block. With fromRow 3, destBeginRowIndex 5, rawToRow 7, two source rows
                         ' and count 1, this sums rows 3..4 and 7..8.
-                        Dim destWidth As Double = GetRowsHeight(wsPart, fromRow, destBeginRowIndex - 1) + GetRowsHeight(wsPart, destBeginRowIndex + sourceRowCount * count, destBeginRowIndex + sourceRowCount * count + bakToRow - destBeginRowIndex - 1)
-                        newCellOffset = PointsToEmu(destWidth) + toRowOffset - fromRowOffset
+                        Dim destHeight As Double = GetRowsHeight(wsPart, fromRow, destBeginRowIndex - 1) + GetRowsHeight(wsPart, destBeginRowIndex + sourceRowCount * count, destBeginRowIndex + sourceRowCount * count + rawToRow - destBeginRowIndex - 1)
+                        newHeightInEmu = PointsToEmu(destHeight) + toRowOffset - fromRowOffset
                         '设置开始位置
-                        SetImageRowPosition(wsPart, cellAnchor, newCellOffset, fromRow, fromRowOffset, 0UI, 0UI)
+                        SetImageRowPosition(wsPart, cellAnchor, newHeightInEmu, fromRow, fromRowOffset, 0UI, 0UI)
                     End If
                 '内容大小会改变
                 Case Xdr.EditAsValues.OneCell
                     If destBeginRowIndex <= fromRow Then       '图片完全在目标行的右侧, 让其下移
-                        If preColumnCount = XLMaxColumnNumber Then
-                            newCellOffset = PointsToEmu(GetRowsHeight(wsPart, fromRow + sourceRowCount * count, bakToRow - 1 + sourceRowCount * count)) + toRowOffset - fromRowOffset
+                        If destEndColumnIndex = XLMaxColumnNumber Then
+                            newHeightInEmu = PointsToEmu(GetRowsHeight(wsPart, fromRow + sourceRowCount * count, rawToRow - 1 + sourceRowCount * count)) + toRowOffset - fromRowOffset
                             '设置开始位置
-                            SetImageRowPosition(wsPart, cellAnchor, newCellOffset, fromRow + sourceRowCount * count, fromRowOffset, 0UI, 0UI)
+                            SetImageRowPosition(wsPart, cellAnchor, newHeightInEmu, fromRow + sourceRowCount * count, fromRowOffset, 0UI, 0UI)
                         Else
                             ' On partial-width inserts, the height is measured at the original
                             ' rows, and only the start row moves down.
-                            newCellOffset = PointsToEmu(GetRowsHeight(wsPart, fromRow, bakToRow - 1)) + toRowOffset - fromRowOffset
+                            newHeightInEmu = PointsToEmu(GetRowsHeight(wsPart, fromRow, rawToRow - 1)) + toRowOffset - fromRowOffset
                             '设置开始位置
-                            SetImageRowPosition(wsPart, cellAnchor, newCellOffset, fromRow + sourceRowCount * count, fromRowOffset, 0UI, 0UI)
+                            SetImageRowPosition(wsPart, cellAnchor, newHeightInEmu, fromRow + sourceRowCount * count, fromRowOffset, 0UI, 0UI)
                         End If
                     ElseIf fromRow < destBeginRowIndex And destBeginRowIndex <= toRow Then  '图片起始行在目标第一行左侧，截止行大于等于目标第一行, 让其在此目标列向右移动一个目标列宽度
                         ' Straddling OneCell pictures are resized only when whole rows are
                         ' inserted.
-                        If preColumnCount = XLMaxColumnNumber Then
-                            Dim destWidth As Double = GetRowsHeight(wsPart, fromRow, destBeginRowIndex - 1) + GetRowsHeight(wsPart, destBeginRowIndex + sourceRowCount * count, destBeginRowIndex + sourceRowCount * count + bakToRow - destBeginRowIndex - 1)
-                            newCellOffset = PointsToEmu(destWidth) + toRowOffset - fromRowOffset
+                        If destEndColumnIndex = XLMaxColumnNumber Then
+                            Dim destHeight As Double = GetRowsHeight(wsPart, fromRow, destBeginRowIndex - 1) + GetRowsHeight(wsPart, destBeginRowIndex + sourceRowCount * count, destBeginRowIndex + sourceRowCount * count + rawToRow - destBeginRowIndex - 1)
+                            newHeightInEmu = PointsToEmu(destHeight) + toRowOffset - fromRowOffset
                             '设置开始位置
-                            SetImageRowPosition(wsPart, cellAnchor, newCellOffset, fromRow, fromRowOffset, 0UI, 0UI)
+                            SetImageRowPosition(wsPart, cellAnchor, newHeightInEmu, fromRow, fromRowOffset, 0UI, 0UI)
                         End If
                     End If
                 '内容大小会改变, 且位置不跟随单元格位置发生变化
@@ -141,7 +130,7 @@ Partial Module XMLExcel
                     ' TwoCell anchors keep their offsets; only the marker row numbers move. A
                     ' picture lying wholly below moves by the inserted row count, and one that
                     ' straddles stretches by moving only its end marker.
-                    If preColumnCount = XLMaxColumnNumber Then '目标为整列
+                    If destEndColumnIndex = XLMaxColumnNumber Then '目标为整列
                         If destBeginRowIndex <= fromRow Then       '图片完全在目标行的右侧, 让其下移
                             '设置结束位置
                             cellAnchor.FromMarker.RowId.Text = (CInt(cellAnchor.FromMarker.RowId.Text) + sourceRowCount * count).ToString()
@@ -159,33 +148,33 @@ Partial Module XMLExcel
             If sourceBeginRowIndex <= fromRow And toRow <= sourceEndRowIndex Then
                 If copy Then
                     '生成克隆图片
-                    For ci As Integer = 0 To count - 1
+                    For copyIndex As Integer = 0 To count - 1
                         Dim newCellAnchor As Xdr.TwoCellAnchor = CType(cellAnchor.Clone(), Xdr.TwoCellAnchor)
                         '设置结束位置
-                        Dim newtoRow As UInteger = fromRow + destBeginRowIndex - sourceBeginRowIndex + sourceRowCount * ci
-                        ' newtoCol holds the end row here, taken from the raw bakToRow.
-                        Dim newtoCol As UInteger = bakToRow + destBeginRowIndex - sourceBeginRowIndex + sourceRowCount * ci
+                        Dim newFromRow As UInteger = fromRow + destBeginRowIndex - sourceBeginRowIndex + sourceRowCount * copyIndex
+                        ' The end row is taken from rawToRow, the raw end row.
+                        Dim newToRow As UInteger = rawToRow + destBeginRowIndex - sourceBeginRowIndex + sourceRowCount * copyIndex
 
                         ' On partial-width copies, an offset at or beyond the target row's height
                         ' is carried into the next row with the offset reset to 0, so a marker
                         ' never points below its own row.
-                        If preColumnCount < XLMaxColumnNumber Then
+                        If destEndColumnIndex < XLMaxColumnNumber Then
                             '判断如果开始偏移大于起始行尺寸，开始行+1，转移距离到下一行
-                            If fromRowOffset >= PointsToEmu(GetRowsHeight(wsPart, newtoRow, newtoRow)) Then
-                                newtoRow += 1
-                                CType(newCellAnchor.FromMarker.RowOffset, DocumentFormat.OpenXml.OpenXmlLeafTextElement).Text = "0"
+                            If fromRowOffset >= PointsToEmu(GetRowsHeight(wsPart, newFromRow, newFromRow)) Then
+                                newFromRow += 1
+                                newCellAnchor.FromMarker.RowOffset.Text = "0"
                             End If
                             '判断如果结束偏移大于起始行尺寸，结束行+1，转移距离到下一行
-                            If toRowOffset >= PointsToEmu(GetRowsHeight(wsPart, newtoCol, newtoCol)) Then
-                                newtoCol += 1
-                                CType(newCellAnchor.ToMarker.RowOffset, DocumentFormat.OpenXml.OpenXmlLeafTextElement).Text = "0"
+                            If toRowOffset >= PointsToEmu(GetRowsHeight(wsPart, newToRow, newToRow)) Then
+                                newToRow += 1
+                                newCellAnchor.ToMarker.RowOffset.Text = "0"
                             End If
                         End If
                         ' A copy whose start has been pushed past its end is dropped.
-                        If newtoRow <= newtoCol Then
-                            CType(newCellAnchor.FromMarker.RowId, DocumentFormat.OpenXml.OpenXmlLeafTextElement).Text = (newtoRow - 1).ToString()
-                            CType(newCellAnchor.ToMarker.RowId, DocumentFormat.OpenXml.OpenXmlLeafTextElement).Text = (newtoCol - 1).ToString()
-                            wd.Append(newCellAnchor)
+                        If newFromRow <= newToRow Then
+                            newCellAnchor.FromMarker.RowId.Text = (newFromRow - 1).ToString()
+                            newCellAnchor.ToMarker.RowId.Text = (newToRow - 1).ToString()
+                            wsDrawing.Append(newCellAnchor)
                         End If
                     Next
                 End If
@@ -202,35 +191,32 @@ Partial Module XMLExcel
        ByVal destBeginRowIndex As UInteger,
        ByVal destBeginColumnIndex As UInteger,
        Optional ByVal count As Integer = 1, Optional ByVal copy As Boolean = False)
-        Dim wd As Xdr.WorksheetDrawing = Nothing
+        Dim wsDrawing As Xdr.WorksheetDrawing = Nothing
         If wsPart.DrawingsPart IsNot Nothing Then
-            wd = wsPart.DrawingsPart.WorksheetDrawing
+            wsDrawing = wsPart.DrawingsPart.WorksheetDrawing
         End If
-        If wd Is Nothing Then Exit Sub
-        Dim preColumnCount As UInteger
-        Dim destRange As UInteger
+        If wsDrawing Is Nothing Then Exit Sub
+        Dim destEndRowIndex As UInteger
         Dim sourceColumnCount = sourceEndColumnIndex - sourceBeginColumnIndex + 1UI 'get the source column count
         ' These defaults (9 px digit width, 96 dpi) are used when the drawing has no image part.
-        Dim digitWith As Single = 9.0!, verPixPerInc As Single = 96.0!
+        Dim maxDigitWidth As Single = 9.0!, verticalResolution As Single = 96.0!
         '获取图片的分辨率
-        If wd.DrawingsPart IsNot Nothing AndAlso wd.DrawingsPart.ImageParts IsNot Nothing Then
+        If wsDrawing.DrawingsPart IsNot Nothing AndAlso wsDrawing.DrawingsPart.ImageParts IsNot Nothing Then
             ' The resolution and maximum digit width are taken from the first image only and
             ' applied to every anchor.
-            Dim img As ImagePart = wd.DrawingsPart.ImageParts.FirstOrDefault()
-            If img IsNot Nothing Then
-                Using imgStream = img.GetStream(), ipt As New Bitmap(imgStream)
-                    verPixPerInc = ipt.VerticalResolution
-                    Using gpt As Graphics = Graphics.FromImage(ipt)
-                        digitWith = GetMaxDigitWidth(wsPart, gpt)
+            Dim imagePart As ImagePart = wsDrawing.DrawingsPart.ImageParts.FirstOrDefault()
+            If imagePart IsNot Nothing Then
+                Using imgStream = imagePart.GetStream(), imageBitmap As New Bitmap(imgStream)
+                    verticalResolution = imageBitmap.VerticalResolution
+                    Using imageGraphics As Graphics = Graphics.FromImage(imageBitmap)
+                        maxDigitWidth = GetMaxDigitWidth(wsPart, imageGraphics)
                     End Using
                 End Using
             End If
         End If
 
         'calculate the range of the destination
-        destRange = destBeginRowIndex + sourceEndRowIndex - sourceBeginRowIndex
-        preColumnCount = destBeginColumnIndex + sourceEndColumnIndex - sourceBeginColumnIndex
-        Dim ExcludeImageBeginColumn As UInteger = destBeginColumnIndex + sourceEndColumnIndex - sourceBeginColumnIndex + sourceColumnCount * (count - 1)
+        destEndRowIndex = destBeginRowIndex + sourceEndRowIndex - sourceBeginRowIndex
 
         Dim fromRow, toRow As UInteger
         fromRow = 0UI
@@ -241,13 +227,13 @@ Partial Module XMLExcel
         Dim fromColumn As UInteger, toColumn As UInteger
         fromColumn = 0UI
         toColumn = 0UI
-        Dim bakToColumn As UInteger
-        Dim fromColumnOffset As Long, toColumnOffset As Long, newCellOffset As Long
+        Dim rawToColumn As UInteger
+        Dim fromColumnOffset As Long, toColumnOffset As Long, newWidthInEmu As Long
         fromColumnOffset = 0L
         toColumnOffset = 0L
-        newCellOffset = 0L
+        newWidthInEmu = 0L
         Dim editAs As Xdr.EditAsValues
-        For Each cellAnchor In wd.Descendants(Of Xdr.TwoCellAnchor)().ToArray
+        For Each cellAnchor In wsDrawing.Descendants(Of Xdr.TwoCellAnchor)().ToArray
             'get the rowIndex and columnIndex by the image cell
             fromRow = CUInt(Integer.Parse(cellAnchor.FromMarker.RowId.Text) + 1)
             toRow = CUInt(Integer.Parse(cellAnchor.ToMarker.RowId.Text) + 1)
@@ -259,13 +245,13 @@ Partial Module XMLExcel
             fromColumnOffset = Long.Parse(cellAnchor.FromMarker.ColumnOffset.Text)
             toColumnOffset = Long.Parse(cellAnchor.ToMarker.ColumnOffset.Text)
 
-            bakToColumn = toColumn
+            rawToColumn = toColumn
             If toRowOffset = 0 Then toRow -= 1
             If toColumnOffset = 0 Then toColumn -= 1
             If fromRow > toRow Or fromColumn > toColumn Then Continue For
             ' Only pictures whose covered rows fit inside the destination rows are handled.
-            ' destRange equals XLMaxRowNumber when whole columns are inserted.
-            If (destBeginRowIndex <= fromRow And toRow <= destRange) = False Then Continue For
+            ' destEndRowIndex equals XLMaxRowNumber when whole columns are inserted.
+            If (destBeginRowIndex <= fromRow And toRow <= destEndRowIndex) = False Then Continue For
 
             If cellAnchor.EditAs Is Nothing Then
                 editAs = Xdr.EditAsValues.TwoCell
@@ -277,42 +263,42 @@ Partial Module XMLExcel
                 '内容不会改变大小
                 Case Xdr.EditAsValues.Absolute
                     '只处理插入行将列的左侧包含在里面的图片的移动
-                    If destRange <> XLMaxRowNumber Then Exit Select
+                    If destEndRowIndex <> XLMaxRowNumber Then Exit Select
 
                     '只处理目标列在图片起始列的左侧或相等的图片, 只处理横向方向的移动
                     If destBeginColumnIndex <= fromColumn Then    '图片完全在目标列的右侧, 让其右移
                         ' Column widths are in character units, so they become pixels by
-                        ' Truncate((256 * width + Truncate(128 / digitWith)) / 256 * digitWith)
-                        ' before PixelsToEmu. With width 10 and digitWith 7: (2560 + 18) / 256 * 7
+                        ' Truncate((256 * width + Truncate(128 / maxDigitWidth)) / 256 * maxDigitWidth)
+                        ' before PixelsToEmu. With width 10 and maxDigitWidth 7: (2560 + 18) / 256 * 7
                         ' = 70.49, giving 70 px.
-                        newCellOffset = PixelsToEmu(CInt(System.Math.Truncate((256 * GetColumnsWidth(wsPart, fromColumn + sourceColumnCount * count, bakToColumn - 1 + sourceColumnCount * count) + System.Math.Truncate(128 / digitWith)) / 256 * digitWith)), verPixPerInc) + toColumnOffset - fromColumnOffset
-                        Dim startOffset As Long = PixelsToEmu(CInt(System.Math.Truncate((256 * GetColumnsWidth(wsPart, destBeginColumnIndex, fromColumn - 1) + System.Math.Truncate(128 / digitWith)) / 256 * digitWith)), verPixPerInc)
-                        SetImageColumnPosition(wsPart, cellAnchor, newCellOffset, destBeginColumnIndex, startOffset + fromColumnOffset, verPixPerInc, digitWith, 0UI, 0UI)
+                        newWidthInEmu = PixelsToEmu(CInt(System.Math.Truncate((256 * GetColumnsWidth(wsPart, fromColumn + sourceColumnCount * count, rawToColumn - 1 + sourceColumnCount * count) + System.Math.Truncate(128 / maxDigitWidth)) / 256 * maxDigitWidth)), verticalResolution) + toColumnOffset - fromColumnOffset
+                        Dim startOffset As Long = PixelsToEmu(CInt(System.Math.Truncate((256 * GetColumnsWidth(wsPart, destBeginColumnIndex, fromColumn - 1) + System.Math.Truncate(128 / maxDigitWidth)) / 256 * maxDigitWidth)), verticalResolution)
+                        SetImageColumnPosition(wsPart, cellAnchor, newWidthInEmu, destBeginColumnIndex, startOffset + fromColumnOffset, verticalResolution, maxDigitWidth, 0UI, 0UI)
                     ElseIf fromColumn < destBeginColumnIndex And destBeginColumnIndex <= toColumn Then  '图片起始列在目标第一列左侧，结尾列行号大于等于目标左侧, 让其在此目标列向右移动一个目标列宽度
-                        Dim destWidth As Double = GetColumnsWidth(wsPart, fromColumn, destBeginColumnIndex - 1) + GetColumnsWidth(wsPart, destBeginColumnIndex + sourceColumnCount * count, destBeginColumnIndex + sourceColumnCount * count + bakToColumn - destBeginColumnIndex - 1)
-                        newCellOffset = PixelsToEmu(CInt(System.Math.Truncate((256 * destWidth + System.Math.Truncate(128 / digitWith)) / 256 * digitWith)), verPixPerInc) + toColumnOffset - fromColumnOffset
+                        Dim destWidth As Double = GetColumnsWidth(wsPart, fromColumn, destBeginColumnIndex - 1) + GetColumnsWidth(wsPart, destBeginColumnIndex + sourceColumnCount * count, destBeginColumnIndex + sourceColumnCount * count + rawToColumn - destBeginColumnIndex - 1)
+                        newWidthInEmu = PixelsToEmu(CInt(System.Math.Truncate((256 * destWidth + System.Math.Truncate(128 / maxDigitWidth)) / 256 * maxDigitWidth)), verticalResolution) + toColumnOffset - fromColumnOffset
                         '设置开始位置
-                        SetImageColumnPosition(wsPart, cellAnchor, newCellOffset, fromColumn, fromColumnOffset, verPixPerInc, digitWith, 0UI, 0UI)
+                        SetImageColumnPosition(wsPart, cellAnchor, newWidthInEmu, fromColumn, fromColumnOffset, verticalResolution, maxDigitWidth, 0UI, 0UI)
                     End If
                 Case Xdr.EditAsValues.OneCell '内容大小会改变
                     If destBeginColumnIndex <= fromColumn Then     '图片完全在目标列的右侧, 让其右移
-                        If destRange = XLMaxRowNumber Then
-                            newCellOffset = PixelsToEmu(CInt(System.Math.Truncate((256 * GetColumnsWidth(wsPart, fromColumn + sourceColumnCount * count, bakToColumn - 1 + sourceColumnCount * count) + System.Math.Truncate(128 / digitWith)) / 256 * digitWith)), verPixPerInc) + toColumnOffset - fromColumnOffset
+                        If destEndRowIndex = XLMaxRowNumber Then
+                            newWidthInEmu = PixelsToEmu(CInt(System.Math.Truncate((256 * GetColumnsWidth(wsPart, fromColumn + sourceColumnCount * count, rawToColumn - 1 + sourceColumnCount * count) + System.Math.Truncate(128 / maxDigitWidth)) / 256 * maxDigitWidth)), verticalResolution) + toColumnOffset - fromColumnOffset
                             '设置开始位置
-                            SetImageColumnPosition(wsPart, cellAnchor, newCellOffset, fromColumn + sourceColumnCount * count, fromColumnOffset, verPixPerInc, digitWith, 0UI, 0UI)
+                            SetImageColumnPosition(wsPart, cellAnchor, newWidthInEmu, fromColumn + sourceColumnCount * count, fromColumnOffset, verticalResolution, maxDigitWidth, 0UI, 0UI)
 
                         Else
-                            newCellOffset = PixelsToEmu(CInt(System.Math.Truncate((256 * GetColumnsWidth(wsPart, fromColumn, bakToColumn - 1) + System.Math.Truncate(128 / digitWith)) / 256 * digitWith)), verPixPerInc) + toColumnOffset - fromColumnOffset
+                            newWidthInEmu = PixelsToEmu(CInt(System.Math.Truncate((256 * GetColumnsWidth(wsPart, fromColumn, rawToColumn - 1) + System.Math.Truncate(128 / maxDigitWidth)) / 256 * maxDigitWidth)), verticalResolution) + toColumnOffset - fromColumnOffset
                             '设置开始位置
-                            SetImageColumnPosition(wsPart, cellAnchor, newCellOffset, fromColumn + sourceColumnCount * count, fromColumnOffset, verPixPerInc, digitWith, 0UI, 0UI)
+                            SetImageColumnPosition(wsPart, cellAnchor, newWidthInEmu, fromColumn + sourceColumnCount * count, fromColumnOffset, verticalResolution, maxDigitWidth, 0UI, 0UI)
 
                         End If
                     ElseIf fromColumn < destBeginColumnIndex And destBeginColumnIndex <= toColumn Then  '图片起始列在目标第一列左侧，截止列大于等于目标第一列, 让其在此目标列向右移动一个目标列宽度
-                        If destRange = XLMaxRowNumber Then
-                            Dim destWidth As Double = GetColumnsWidth(wsPart, fromColumn, destBeginColumnIndex - 1) + GetColumnsWidth(wsPart, destBeginColumnIndex + sourceColumnCount * count, destBeginColumnIndex + sourceColumnCount * count + bakToColumn - destBeginColumnIndex - 1)
-                            newCellOffset = PixelsToEmu(CInt(System.Math.Truncate((256 * destWidth + System.Math.Truncate(128 / digitWith)) / 256 * digitWith)), verPixPerInc) + toColumnOffset - fromColumnOffset
+                        If destEndRowIndex = XLMaxRowNumber Then
+                            Dim destWidth As Double = GetColumnsWidth(wsPart, fromColumn, destBeginColumnIndex - 1) + GetColumnsWidth(wsPart, destBeginColumnIndex + sourceColumnCount * count, destBeginColumnIndex + sourceColumnCount * count + rawToColumn - destBeginColumnIndex - 1)
+                            newWidthInEmu = PixelsToEmu(CInt(System.Math.Truncate((256 * destWidth + System.Math.Truncate(128 / maxDigitWidth)) / 256 * maxDigitWidth)), verticalResolution) + toColumnOffset - fromColumnOffset
                             '设置开始位置
-                            SetImageColumnPosition(wsPart, cellAnchor, newCellOffset, fromColumn, fromColumnOffset, verPixPerInc, digitWith, 0UI, 0UI)
+                            SetImageColumnPosition(wsPart, cellAnchor, newWidthInEmu, fromColumn, fromColumnOffset, verticalResolution, maxDigitWidth, 0UI, 0UI)
 
                         End If
                     End If
@@ -320,7 +306,7 @@ Partial Module XMLExcel
                     ' TwoCell anchors keep their offsets: a picture lying wholly to the right
                     ' shifts both markers, and one that straddles widens by moving only its end
                     ' marker.
-                    If destRange = XLMaxRowNumber Then '目标为整列
+                    If destEndRowIndex = XLMaxRowNumber Then '目标为整列
                         If destBeginColumnIndex <= fromColumn Then     '图片完全在目标列的右侧, 让其右移 
                             '设置开始位置
                             cellAnchor.FromMarker.ColumnId.Text = (CInt(cellAnchor.FromMarker.ColumnId.Text) + sourceColumnCount * count).ToString()
@@ -336,31 +322,30 @@ Partial Module XMLExcel
             ' Copies are made only of pictures wholly inside the source columns.
             If sourceBeginColumnIndex <= fromColumn And toColumn <= sourceEndColumnIndex Then
                 If copy Then
-                    For ci As Integer = 0 To count - 1
+                    For copyIndex As Integer = 0 To count - 1
                         Dim newCellAnchor As Xdr.TwoCellAnchor = CType(cellAnchor.Clone(), Xdr.TwoCellAnchor)
                         '设置结束位置
-                        Dim newtoRow As UInteger = fromColumn + destBeginColumnIndex - sourceBeginColumnIndex + sourceColumnCount * ci
-                        ' In this method newtoRow and newtoCol hold start and end column numbers.
-                        Dim newtoCol As UInteger = bakToColumn + destBeginColumnIndex - sourceBeginColumnIndex + sourceColumnCount * ci
+                        Dim newFromColumn As UInteger = fromColumn + destBeginColumnIndex - sourceBeginColumnIndex + sourceColumnCount * copyIndex
+                        Dim newToColumn As UInteger = rawToColumn + destBeginColumnIndex - sourceBeginColumnIndex + sourceColumnCount * copyIndex
 
                         ' On partial-height copies, an offset at or beyond the target column's
                         ' pixel width moves to the next column with the offset reset to 0.
-                        If destRange < XLMaxRowNumber Then
+                        If destEndRowIndex < XLMaxRowNumber Then
                             '判断如果开始偏移大于起始列尺寸，开始列+1，转移距离到下一列
-                            If fromColumnOffset >= PixelsToEmu(CInt(System.Math.Truncate((256 * GetColumnsWidth(wsPart, newtoRow, newtoRow) + System.Math.Truncate(128 / digitWith)) / 256 * digitWith)), verPixPerInc) Then
-                                newtoRow += 1
-                                CType(newCellAnchor.FromMarker.ColumnOffset, DocumentFormat.OpenXml.OpenXmlLeafTextElement).Text = "0"
+                            If fromColumnOffset >= PixelsToEmu(CInt(System.Math.Truncate((256 * GetColumnsWidth(wsPart, newFromColumn, newFromColumn) + System.Math.Truncate(128 / maxDigitWidth)) / 256 * maxDigitWidth)), verticalResolution) Then
+                                newFromColumn += 1
+                                newCellAnchor.FromMarker.ColumnOffset.Text = "0"
                             End If
                             '判断如果结束偏移大于起始列尺寸，结束列+1，转移距离到下一列
-                            If toColumnOffset >= PixelsToEmu(CInt(System.Math.Truncate((256 * GetColumnsWidth(wsPart, newtoCol, newtoCol) + System.Math.Truncate(128 / digitWith)) / 256 * digitWith)), verPixPerInc) Then
-                                newtoCol += 1
-                                CType(newCellAnchor.ToMarker.ColumnOffset, DocumentFormat.OpenXml.OpenXmlLeafTextElement).Text = "0"
+                            If toColumnOffset >= PixelsToEmu(CInt(System.Math.Truncate((256 * GetColumnsWidth(wsPart, newToColumn, newToColumn) + System.Math.Truncate(128 / maxDigitWidth)) / 256 * maxDigitWidth)), verticalResolution) Then
+                                newToColumn += 1
+                                newCellAnchor.ToMarker.ColumnOffset.Text = "0"
                             End If
                         End If
-                        If newtoRow <= newtoCol Then
-                            CType(newCellAnchor.FromMarker.ColumnId, DocumentFormat.OpenXml.OpenXmlLeafTextElement).Text = (newtoRow - 1).ToString()
-                            CType(newCellAnchor.ToMarker.ColumnId, DocumentFormat.OpenXml.OpenXmlLeafTextElement).Text = (newtoCol - 1).ToString()
-                            wd.Append(newCellAnchor)
+                        If newFromColumn <= newToColumn Then
+                            newCellAnchor.FromMarker.ColumnId.Text = (newFromColumn - 1).ToString()
+                            newCellAnchor.ToMarker.ColumnId.Text = (newToColumn - 1).ToString()
+                            wsDrawing.Append(newCellAnchor)
                         End If
                     Next
                 End If
@@ -375,24 +360,24 @@ Partial Module XMLExcel
     Private Sub UpdateRowBreaksWhenDeleteRows(ByRef wsPart As WorksheetPart,
                                                   ByVal beginRowIndex As UInteger,
                                                   ByVal endRowIndex As UInteger)
-        Dim rb = wsPart.Worksheet.GetFirstChild(Of RowBreaks)()
-        If rb Is Nothing Then Exit Sub
+        Dim rowBreaks = wsPart.Worksheet.GetFirstChild(Of RowBreaks)()
+        If rowBreaks Is Nothing Then Exit Sub
 
         ' ToArray is needed because breaks are removed while looping. Both counters drop by one
         ' for each break inside the deleted rows.
-        For Each break In rb.Descendants(Of [Break])().Where(Function(a) a.Id.Value >= beginRowIndex And a.Id.Value <= endRowIndex).ToArray
+        For Each break In rowBreaks.Descendants(Of [Break])().Where(Function(a) a.Id.Value >= beginRowIndex And a.Id.Value <= endRowIndex).ToArray
             break.Remove()
-            rb.ManualBreakCount.Value -= 1
-            rb.Count.Value -= 1
+            rowBreaks.ManualBreakCount.Value -= 1
+            rowBreaks.Count.Value -= 1
         Next
-        For Each break In rb.Descendants(Of [Break])().Where(Function(a) a.Id.Value > endRowIndex).ToArray
+        For Each break In rowBreaks.Descendants(Of [Break])().Where(Function(a) a.Id.Value > endRowIndex).ToArray
             ' Later breaks move up by the number of deleted rows; deleting rows 5..7 moves a break
             ' at 10 to 7.
             break.Id.Value -= endRowIndex - beginRowIndex + 1
         Next
         ' The element is dropped once no breaks remain.
-        If rb.Count.Value <= 0 Then
-            rb.Remove()
+        If rowBreaks.Count.Value <= 0 Then
+            rowBreaks.Remove()
         End If
 
     End Sub
