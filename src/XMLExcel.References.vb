@@ -270,34 +270,34 @@ Partial Module XMLExcel
     ''' Any other action returns the text unchanged. A reference in the quoted form 'My Sheet'!A1
     ''' is matched with the quoted sheet name.
     ''' </summary>
-    Private Function ReplaceRangeStringWhenChangeRange(formuaText As String, action As Int16, sheetName As String, beginRowIndex As Integer, beginColumnIndex As Integer, endRowIndex As Integer, endColumnIndex As Integer, shiftDirection As Int16) As String
-        If formuaText.StartsWith("'" & sheetName & "'!") Then sheetName = "'" & sheetName & "'"
+    Private Function ReplaceRangeStringWhenChangeRange(rangeString As String, action As Int16, sheetName As String, beginRowIndex As Integer, beginColumnIndex As Integer, endRowIndex As Integer, endColumnIndex As Integer, shiftDirection As Int16) As String
+        If rangeString.StartsWith("'" & sheetName & "'!") Then sheetName = "'" & sheetName & "'"
         Select Case action
             Case RangeActionValues.DeleteSheet
-                formuaText = ReplaceRangeStringWhenDeleteSheet(formuaText, sheetName)
+                rangeString = ReplaceRangeStringWhenDeleteSheet(rangeString, sheetName)
             Case RangeActionValues.DeleteRange
                 If shiftDirection = ShiftDirectionValues.ByRow Then
-                    formuaText = ReplaceRangeStringWhenDeleteRangeByRow(formuaText, sheetName, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex)
+                    rangeString = ReplaceRangeStringWhenDeleteRangeByRow(rangeString, sheetName, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex)
                 Else
-                    formuaText = ReplaceRangeStringWhenDeleteRangeByColumn(formuaText, sheetName, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex)
+                    rangeString = ReplaceRangeStringWhenDeleteRangeByColumn(rangeString, sheetName, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex)
                 End If
             Case RangeActionValues.InsertRange
                 If shiftDirection = ShiftDirectionValues.ByRow Then
-                    formuaText = ReplaceRangeStringWhenInsertRangeByRow(formuaText, sheetName, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex)
+                    rangeString = ReplaceRangeStringWhenInsertRangeByRow(rangeString, sheetName, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex)
                 Else
-                    formuaText = ReplaceRangeStringWhenInsertRangeByColumn(formuaText, sheetName, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex)
+                    rangeString = ReplaceRangeStringWhenInsertRangeByColumn(rangeString, sheetName, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex)
                 End If
             Case RangeActionValues.CopyRange
                 If shiftDirection = ShiftDirectionValues.ByRow Then
                     ' For copies the begin indexes carry the source position and the end indexes
                     ' the destination.
-                    formuaText = ReplaceRangeStringWhenCopyRangeByRow(formuaText, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex)
+                    rangeString = ReplaceRangeStringWhenCopyRangeByRow(rangeString, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex)
                 Else
-                    formuaText = ReplaceRangeStringWhenCopyRangeByColumn(formuaText, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex)
+                    rangeString = ReplaceRangeStringWhenCopyRangeByColumn(rangeString, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex)
                 End If
         End Select
 
-        Return formuaText
+        Return rangeString
     End Function
 
     ''' <summary>
@@ -344,14 +344,14 @@ Partial Module XMLExcel
     ''' plain or in single quotes, is always handled. An unqualified one is handled only when
     ''' isCurrentSheet is true. References qualified with any other sheet are copied unchanged.
     ''' </summary>
-    Private Function ReplaceFormulaTextWithoutQuotation(formuaText As String, action As Int16, sheetName As String, isCurrentSheet As Boolean, beginRowIndex As Integer, beginColumnIndex As Integer, endRowIndex As Integer, endColumnIndex As Integer, shiftDirection As Int16) As String
+    Private Function ReplaceFormulaTextWithoutQuotation(formulaText As String, action As Int16, sheetName As String, isCurrentSheet As Boolean, beginRowIndex As Integer, beginColumnIndex As Integer, endRowIndex As Integer, endColumnIndex As Integer, shiftDirection As Int16) As String
         ' Matches A1-style cell or area references with columns up to XFD and rows up to 1048576.
         ' It also matches whole-column areas such as A:C and whole-row areas such as 3:5.
         ' IgnoreCase lets lowercase references match too.
         Dim pattern As String = "\$?\b(?:XF[A-D]|X[A-E][A-Z]|[A-W][A-Z]{2}|[A-Z]{2}|[A-Z])\$?(?:104857[0-5]|10485[0-6]\d|1048[0-4]\d{2}|104[0-7]\d{3}|10[0-3]\d{4}|[1-9]\d{1,5}|[1-9])\b(\s*:\s*\$?(?:\bXF[A-D]|X[A-E][A-Z]|[A-W][A-Z]{2}|[A-Z]{2}|[A-Z])\$?(?:104857[0-5]|10485[0-6]\d|1048[0-4]\d{2}|104[0-7]\d{3}|10[0-3]\d{4}|[1-9]\d{1,5}|[1-9])\b)?|(\$?(XF[A-D]|X[A-E][A-Z]|[A-W][A-Z]{2}|[A-Z]{2}|[A-Z])\s*:\s*\$?(XF[A-D]|X[A-E][A-Z]|[A-W][A-Z]{2}|[A-Z]{2}|[A-Z])\b)|((\$?\d+\s*:\s*\$?\d+)\b)"
         Dim strPosition As Integer = 0
         Dim resultText = ""
-        Dim mth As Match = Regex.Match(formuaText, pattern, RegexOptions.IgnoreCase)
+        Dim mth As Match = Regex.Match(formulaText, pattern, RegexOptions.IgnoreCase)
         Do While mth.Success
             Dim toHandle As Boolean
             Dim parsedString As String = mth.Value
@@ -361,10 +361,10 @@ Partial Module XMLExcel
             ' For "Data!B2" with sheetName "Data", the sheet prefix is folded into parsedString
             ' and parsedIndex moves back to the "D". The range is then parsed with its sheet name,
             ' and the prefix is replaced together with the cells.
-            If mth.Index > 1 AndAlso formuaText.Substring(mth.Index - 1, 1) = "!" Then
+            If mth.Index > 1 AndAlso formulaText.Substring(mth.Index - 1, 1) = "!" Then
                 Dim index As Integer = mth.Index - sheetName.Length - 1
                 ' CompareMethod.Text makes the sheet name comparison case-insensitive.
-                If index >= 0 AndAlso StrComp(formuaText.Substring(index, sheetName.Length), sheetName, CompareMethod.Text) = 0 Then
+                If index >= 0 AndAlso StrComp(formulaText.Substring(index, sheetName.Length), sheetName, CompareMethod.Text) = 0 Then
                     toHandle = True
                     parsedIndex = index
                     parsedString = sheetName & "!" & mth.Value
@@ -372,7 +372,7 @@ Partial Module XMLExcel
                     index = mth.Index - sheetName.Length - 3
                     ' In the quoted form the name and two apostrophes sit before the "!", hence
                     ' the offset of three.
-                    If index >= 0 AndAlso StrComp(formuaText.Substring(index, sheetName.Length + 2), "'" & sheetName & "'", CompareMethod.Text) = 0 Then
+                    If index >= 0 AndAlso StrComp(formulaText.Substring(index, sheetName.Length + 2), "'" & sheetName & "'", CompareMethod.Text) = 0 Then
                         toHandle = True
                         parsedIndex = index
                         parsedString = "'" & sheetName & "'" & "!" & mth.Value
@@ -387,7 +387,7 @@ Partial Module XMLExcel
             If toHandle = True Then
                 ' Text between the previous handled match and this one is copied verbatim.
                 ' strPosition always points just past the last rewritten reference.
-                Dim noHandleString = formuaText.Substring(strPosition, parsedIndex - strPosition)
+                Dim noHandleString = formulaText.Substring(strPosition, parsedIndex - strPosition)
                 strPosition = parsedIndex + parsedString.Length
                 resultText &= noHandleString & ReplaceRangeStringWhenChangeRange(parsedString, action, matchSheetName, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex, shiftDirection)
             End If
@@ -395,7 +395,7 @@ Partial Module XMLExcel
         Loop
         ' Anything after the last handled reference is kept as is, or the whole text when nothing
         ' was handled.
-        resultText &= formuaText.Substring(strPosition)
+        resultText &= formulaText.Substring(strPosition)
         Return resultText
     End Function
     ''' <summary>
@@ -403,7 +403,7 @@ Partial Module XMLExcel
     ''' literal is never treated as a reference. Only the parts outside quotes go through
     ''' ReplaceFormulaTextWithoutQuotation.
     ''' </summary>
-    Private Function ReplaceFormulaTextWhenChangeRange(formuaText As String, action As Int16, sheetName As String, isCurrentSheet As Boolean, beginRowIndex As Integer, beginColumnIndex As Integer, endRowIndex As Integer, endColumnIndex As Integer, shiftDirection As Int16) As String
+    Private Function ReplaceFormulaTextWhenChangeRange(formulaText As String, action As Int16, sheetName As String, isCurrentSheet As Boolean, beginRowIndex As Integer, beginColumnIndex As Integer, endRowIndex As Integer, endColumnIndex As Integer, shiftDirection As Int16) As String
         Dim index = 0
         Dim firstQuotationIndex As Integer
         Dim secondQuotationIndex As Integer
@@ -413,23 +413,23 @@ Partial Module XMLExcel
         index = 0
         ' index is changed only by FindQuotation, so this loop ends only when that call moves it
         ' to the end of the text.
-        Do While index < formuaText.Length
+        Do While index < formulaText.Length
             Dim quotationText As String
-            quotationText = StringPro.FindQuotation(formuaText, index, firstQuotationIndex, secondQuotationIndex, """"c)
+            quotationText = StringPro.FindQuotation(formulaText, index, firstQuotationIndex, secondQuotationIndex, """"c)
             ' A closing quote was found, so the segment before the opening quote is rewritten and
             ' the literal is appended unchanged.
             If secondQuotationIndex >= 0 Then
                 ' Deal first string before quotation
-                Dim noQuotasionText As String = formuaText.Substring(startIndex, firstQuotationIndex - startIndex)
+                Dim noQuotationText As String = formulaText.Substring(startIndex, firstQuotationIndex - startIndex)
                 ' The next unquoted segment starts just after the closing quote.
                 startIndex = secondQuotationIndex + 1
-                Dim noQuotationStr As String = ReplaceFormulaTextWithoutQuotation(noQuotasionText, action, sheetName, isCurrentSheet, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex, shiftDirection)
+                Dim noQuotationStr As String = ReplaceFormulaTextWithoutQuotation(noQuotationText, action, sheetName, isCurrentSheet, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex, shiftDirection)
                 ' Add quotaton text
                 resultText &= noQuotationStr & quotationText
             Else
                 ' End of text, no quotation
-                Dim noQuotasionText As String = formuaText.Substring(startIndex)
-                Dim noQuotationStr As String = ReplaceFormulaTextWithoutQuotation(noQuotasionText, action, sheetName, isCurrentSheet, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex, shiftDirection)
+                Dim noQuotationText As String = formulaText.Substring(startIndex)
+                Dim noQuotationStr As String = ReplaceFormulaTextWithoutQuotation(noQuotationText, action, sheetName, isCurrentSheet, beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex, shiftDirection)
                 resultText &= noQuotationStr
             End If
         Loop

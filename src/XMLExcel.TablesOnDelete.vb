@@ -56,7 +56,7 @@ Partial Module XMLExcel
     Private Sub UpdateFormulasWhenChangeRange(ByVal wsPart As WorksheetPart, ByVal action As Short, ByVal beginRowIndex As UInt32, ByVal beginColumnIndex As UInt32, ByVal endRowIndex As UInt32, ByVal endColumnIndex As UInt32, ByVal shiftDirection As Short)
         Dim wbPart = CType(wsPart.GetParentParts.First, WorkbookPart)
         Dim sheetName = GetSheetName(wbPart, wsPart).Replace("''", "'")
-        Dim quotedSheetName = "'{0}'!"
+        Dim quotedSheetNameFormat = "'{0}'!"
 
         For Each otherWsPart In wbPart.WorksheetParts
             ' Relationship ids are compared to tell whether this is the changed sheet. On that
@@ -68,7 +68,7 @@ Partial Module XMLExcel
             Else
                 ' On other sheets, only formulas whose text mentions the sheet name are rewritten.
                 ' The array lets the text change during the loop.
-                For Each element In otherWsPart.Worksheet.Descendants(Of CellFormula)().Where(Function(b) b.Text.Contains(String.Format(quotedSheetName, Regex.Replace(sheetName, "[ ]", "[ ]"))) OrElse b.Text.Contains(sheetName)).ToArray
+                For Each element In otherWsPart.Worksheet.Descendants(Of CellFormula)().Where(Function(b) b.Text.Contains(String.Format(quotedSheetNameFormat, Regex.Replace(sheetName, "[ ]", "[ ]"))) OrElse b.Text.Contains(sheetName)).ToArray
                     element.Text = ReplaceFormulaTextWhenChangeRange(element.Text, action, sheetName, False, CInt(beginRowIndex), CInt(beginColumnIndex), CInt(endRowIndex), CInt(endColumnIndex), shiftDirection)
                 Next
             End If
@@ -235,8 +235,8 @@ Partial Module XMLExcel
         Next
     End Sub
 
-    Private Function IsUinqueCellValue(ByVal wsPart As WorksheetPart, ByVal cell As Cell, ByVal cells As Cell()) As Boolean
-        IsUinqueCellValue = True
+    Private Function IsUniqueCellValue(ByVal wsPart As WorksheetPart, ByVal cell As Cell, ByVal cells As Cell()) As Boolean
+        IsUniqueCellValue = True
         For Each otherCell In cells
             ' Only cells before this one are compared. The first occurrence of a name keeps it and
             ' later duplicates are reported.
@@ -245,7 +245,7 @@ Partial Module XMLExcel
             If GetCellValue(wsPart, otherCell).ToUpper = GetCellValue(wsPart, cell).ToUpper _
                 And (otherCell.DataType IsNot Nothing AndAlso otherCell.DataType.Value = CellValues.SharedString) _
                 And (cell.DataType IsNot Nothing AndAlso cell.DataType.Value = CellValues.SharedString) Then
-                IsUinqueCellValue = False
+                IsUniqueCellValue = False
             End If
         Next
     End Function
@@ -256,19 +256,19 @@ Partial Module XMLExcel
     ''' "Name3" if "Name2" is taken. At most cells.Count candidates are tried. If all of them clash,
     ''' the last one is returned. With no cells, baseName is returned unchanged.
     ''' </summary>
-    Private Function GetUinqueTableColumnName(ByVal wsPart As WorksheetPart, ByVal cells As Cell(), ByVal baseName As String, ByVal startNumber As Short) As String
-        GetUinqueTableColumnName = baseName
+    Private Function GetUniqueTableColumnName(ByVal wsPart As WorksheetPart, ByVal cells As Cell(), ByVal baseName As String, ByVal startNumber As Short) As String
+        GetUniqueTableColumnName = baseName
         For i As Integer = 0 To cells.Count - 1
-            GetUinqueTableColumnName = baseName & (startNumber + i)
+            GetUniqueTableColumnName = baseName & (startNumber + i)
             Dim isConflict = False
             For Each otherCell In cells
-                If GetCellValue(wsPart, otherCell).ToUpper = GetUinqueTableColumnName.ToUpper Then isConflict = True
+                If GetCellValue(wsPart, otherCell).ToUpper = GetUniqueTableColumnName.ToUpper Then isConflict = True
             Next
             If Not isConflict Then Exit For
         Next
     End Function
 
-    Private Sub ValidateCellforTableColumnName(ByVal wsPart As WorksheetPart, ByVal table As Table)
+    Private Sub ValidateCellForTableColumnName(ByVal wsPart As WorksheetPart, ByVal table As Table)
         Dim range = XLGetRange(table.Reference.Value)
 
         Dim wbPart = CType(wsPart.GetParentParts.First, WorkbookPart)
@@ -298,36 +298,36 @@ Partial Module XMLExcel
             End If
         Next
 
-        Dim cells = (From cell2 In headerRow.Elements(Of Cell)() Where GetColumnIndex(cell2.CellReference.Value) >= range.BeginCell.ColumnIndex AndAlso GetColumnIndex(cell2.CellReference.Value) <= range.EndCell.ColumnIndex).ToArray
+        Dim cells = (From cell In headerRow.Elements(Of Cell)() Where GetColumnIndex(cell.CellReference.Value) >= range.BeginCell.ColumnIndex AndAlso GetColumnIndex(cell.CellReference.Value) <= range.EndCell.ColumnIndex).ToArray
         ' Cells are renamed in order, so a name given to an earlier cell counts as a conflict for
         ' later ones.
-        For Each cell2 In cells
-            Dim value = GetCellValue(wsPart, cell2)
+        For Each cell In cells
+            Dim value = GetCellValue(wsPart, cell)
             If value = "" Then
                 ' Empty headers become "Column1", "Column2" and so on.
-                Dim newValue = GetUinqueTableColumnName(wsPart, cells, "Column", 1)
+                Dim newValue = GetUniqueTableColumnName(wsPart, cells, "Column", 1)
                 Dim id = InsertSharedStringItem(wbPart, newValue)
-                cell2.CellValue = New CellValue(id.ToString)
-                cell2.DataType = New EnumValue(Of CellValues)(CellValues.SharedString)
-            ElseIf Not IsUinqueCellValue(wsPart, cell2, cells) Then
+                cell.CellValue = New CellValue(id.ToString)
+                cell.DataType = New EnumValue(Of CellValues)(CellValues.SharedString)
+            ElseIf Not IsUniqueCellValue(wsPart, cell, cells) Then
                 ' A later duplicate of "Name" becomes "Name2", then "Name3".
-                Dim newValue = GetUinqueTableColumnName(wsPart, cells, value, 2)
+                Dim newValue = GetUniqueTableColumnName(wsPart, cells, value, 2)
                 Dim id = InsertSharedStringItem(wbPart, newValue)
-                cell2.CellValue = New CellValue(id.ToString)
-                cell2.DataType = New EnumValue(Of CellValues)(CellValues.SharedString)
+                cell.CellValue = New CellValue(id.ToString)
+                cell.DataType = New EnumValue(Of CellValues)(CellValues.SharedString)
             End If
         Next
     End Sub
 
     Private Sub RefreshTableColumnName(ByVal wsPart As WorksheetPart, ByVal table As Table)
         Dim range = XLGetRange(table.Reference.Value)
-        Dim id As Integer = 0
+        Dim columnOffset As Integer = 0
         For Each col In table.Descendants(Of TableColumn)()
             Dim headerRow = (From sheetRow In wsPart.Worksheet.Descendants(Of Row)() Where (sheetRow.RowIndex.Value = range.BeginCell.RowIndex)).FirstOrDefault
             ' The i-th table column takes its name from the header cell i columns right of the
             ' table start. Column order is assumed to follow sheet order.
-            col.Name.Value = GetCellValueInRow(wsPart, headerRow, range.BeginCell.ColumnIndex + id)
-            id += 1
+            col.Name.Value = GetCellValueInRow(wsPart, headerRow, range.BeginCell.ColumnIndex + columnOffset)
+            columnOffset += 1
         Next
     End Sub
 

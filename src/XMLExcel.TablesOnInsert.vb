@@ -5,22 +5,18 @@ Imports DocumentFormat.OpenXml.Spreadsheet
 Imports XL = DocumentFormat.OpenXml.Spreadsheet
 
 Partial Module XMLExcel
-#Region "Excel limits"
-    ' http://office.microsoft.com/en-us/excel-help/excel-specifications-and-limits-HP010342495.aspx
-#End Region
-
-#Region "Update table defintions after copy and cell inesrtion"
+#Region "Update table definitions after copy and cell insertion"
     ''' <summary>
     ''' Adds a deep copy of an existing table over the given range. The sheet must already have a
     ''' TableParts element with a Count.
     ''' </summary>
     Private Sub AddClonedTableDefinitionPart(wsPart As WorksheetPart, tableDefPart As TableDefinitionPart, tableId As Integer, beginRowIndex As UInteger, beginColumnIndex As UInteger, endRowIndex As UInteger, endColumnIndex As UInteger)
         Dim newTable As Table
-        Dim newTabldDefinitionPart As TableDefinitionPart = wsPart.AddNewPart(Of TableDefinitionPart)()
+        Dim newTableDefinitionPart As TableDefinitionPart = wsPart.AddNewPart(Of TableDefinitionPart)()
         ' The part is added first because its relationship id is only known after AddNewPart.
-        Dim tableType As TablePart = New TablePart() With {.Id = wsPart.GetIdOfPart(newTabldDefinitionPart)}
+        Dim newTablePart As TablePart = New TablePart() With {.Id = wsPart.GetIdOfPart(newTableDefinitionPart)}
         Dim tableParts As TableParts = wsPart.Worksheet.GetFirstChild(Of TableParts)()
-        tableParts.Append(tableType)
+        tableParts.Append(newTablePart)
         ' Count must track the number of TablePart children.
         tableParts.Count.Value += 1
         newTable = tableDefPart.Table.CloneNode(True)
@@ -33,19 +29,17 @@ Partial Module XMLExcel
             ' The cloned filter still points at the source block until it is reset here.
             newTable.AutoFilter.Reference = newTable.Reference
         End If
-        newTabldDefinitionPart.Table = newTable
+        newTableDefinitionPart.Table = newTable
     End Sub
 
     Private Sub UpdateTablesWhenCopyRowRange(wsPart As WorksheetPart, sourceBeginRowIndex As UInteger, sourceBeginColumnIndex As UInteger, sourceEndRowIndex As UInteger, sourceEndColumnIndex As UInteger, destBeginRowIndex As UInteger, destBeginColumnIndex As UInteger, Optional count As Integer = 1)
         Dim copyRowCount As UInteger
-        Dim newEndRowIndex As UInteger
         Dim newEndColumnIndex As UInteger
         Dim destEndRowIndex As UInteger
         ' ToArray takes a snapshot because cloning adds table parts to this worksheet while the
         ' loop is running.
         For Each tableDefPart As TableDefinitionPart In wsPart.TableDefinitionParts.ToArray
             copyRowCount = sourceEndRowIndex - sourceBeginRowIndex + 1
-            newEndRowIndex = destBeginRowIndex + sourceEndRowIndex - sourceBeginRowIndex
             newEndColumnIndex = destBeginColumnIndex + sourceEndColumnIndex - sourceBeginColumnIndex
             ' Example: source rows 3..5 copied twice to row 10 gives copyRowCount 3 and
             ' destEndRowIndex 15. The unsigned subtraction overflows if the source end is before
@@ -76,7 +70,7 @@ Partial Module XMLExcel
             ' names.
             If IsRectangleIntersecting(destBeginRowIndex, destBeginColumnIndex, destEndRowIndex, newEndColumnIndex, _
                                     tableRange.BeginCell.RowIndex, tableRange.BeginCell.ColumnIndex, tableRange.BeginCell.RowIndex, tableRange.EndCell.ColumnIndex) Then
-                ValidateCellforTableColumnName(wsPart, tableDefPart.Table)
+                ValidateCellForTableColumnName(wsPart, tableDefPart.Table)
                 RefreshTableColumnName(wsPart, tableDefPart.Table)
             End If
         Next tableDefPart
@@ -88,12 +82,10 @@ Partial Module XMLExcel
     Private Sub UpdateTablesWhenCopyColumnRange(wsPart As WorksheetPart, sourceBeginRowIndex As UInteger, sourceBeginColumnIndex As UInteger, sourceEndRowIndex As UInteger, sourceEndColumnIndex As UInteger, destBeginRowIndex As UInteger, destBeginColumnIndex As UInteger, Optional count As Integer = 1)
         Dim copyColumnCount As UInteger
         Dim newEndRowIndex As UInteger
-        Dim newEndColumnIndex As UInteger
         Dim destEndColumnIndex As UInteger
         For Each tableDefPart As TableDefinitionPart In wsPart.TableDefinitionParts.ToArray
             copyColumnCount = sourceEndColumnIndex - sourceBeginColumnIndex + 1
             newEndRowIndex = destBeginRowIndex + sourceEndRowIndex - sourceBeginRowIndex
-            newEndColumnIndex = destBeginColumnIndex + sourceEndColumnIndex - sourceBeginColumnIndex
             destEndColumnIndex = destBeginColumnIndex + copyColumnCount * count - 1
             Dim tableRange As RangeStruct = XLGetRange(tableDefPart.Table.Reference.Value)
             If sourceBeginRowIndex <= tableRange.BeginCell.RowIndex And tableRange.EndCell.RowIndex <= sourceEndRowIndex And _
@@ -111,7 +103,7 @@ Partial Module XMLExcel
 
             If IsRectangleIntersecting(destBeginRowIndex, destBeginColumnIndex, newEndRowIndex, destEndColumnIndex, _
                                     tableRange.BeginCell.RowIndex, tableRange.BeginCell.ColumnIndex, tableRange.BeginCell.RowIndex, tableRange.EndCell.ColumnIndex) Then
-                ValidateCellforTableColumnName(wsPart, tableDefPart.Table)
+                ValidateCellForTableColumnName(wsPart, tableDefPart.Table)
                 RefreshTableColumnName(wsPart, tableDefPart.Table)
             End If
 
@@ -129,7 +121,7 @@ Partial Module XMLExcel
             Dim tableRange As RangeStruct = XLGetRange(tableDefPart.Table.Reference.Value)
             If IsRectangleIntersecting(beginRowIndex, beginColumnIndex, endRowIndex, endColumnIndex, _
                     tableRange.BeginCell.RowIndex, tableRange.BeginCell.ColumnIndex, tableRange.BeginCell.RowIndex, tableRange.EndCell.ColumnIndex) Then
-                ValidateCellforTableColumnName(wsPart, tableDefPart.Table)
+                ValidateCellForTableColumnName(wsPart, tableDefPart.Table)
                 RefreshTableColumnName(wsPart, tableDefPart.Table)
             End If
 
@@ -145,15 +137,11 @@ Partial Module XMLExcel
 
     Private Sub UpdateTablesWhenInsertRangeByRow(wsPart As WorksheetPart, sourceBeginRowIndex As UInteger, sourceBeginColumnIndex As UInteger, sourceEndRowIndex As UInteger, sourceEndColumnIndex As UInteger, destBeginRowIndex As UInteger, destBeginColumnIndex As UInteger, Optional count As Integer = 1, Optional copy As Boolean = False)
         Dim copyRowCount As UInteger
-        Dim newEndRowIndex As UInteger
         Dim newEndColumnIndex As UInteger
-        Dim destEndRowIndex As UInteger
 
         For Each tableDefPart As TableDefinitionPart In wsPart.TableDefinitionParts.ToArray
             copyRowCount = sourceEndRowIndex - sourceBeginRowIndex + 1
-            newEndRowIndex = destBeginRowIndex + sourceEndRowIndex - sourceBeginRowIndex
             newEndColumnIndex = destBeginColumnIndex + sourceEndColumnIndex - sourceBeginColumnIndex
-            destEndRowIndex = destBeginRowIndex + copyRowCount * count - 1
             Dim table As Table = tableDefPart.Table
             Dim tableRange As RangeStruct = XLGetRange(tableDefPart.Table.Reference.Value)
             Dim newtableRange As RangeStruct = tableRange.Clone
@@ -205,13 +193,11 @@ Partial Module XMLExcel
     Private Sub UpdateTablesWhenInsertRangeByColumn(wsPart As WorksheetPart, sourceBeginRowIndex As UInteger, sourceBeginColumnIndex As UInteger, sourceEndRowIndex As UInteger, sourceEndColumnIndex As UInteger, destBeginRowIndex As UInteger, destBeginColumnIndex As UInteger, Optional count As Integer = 1, Optional copy As Boolean = False)
         Dim copyColumnCount As UInteger
         Dim newEndRowIndex As UInteger
-        Dim newEndColumnIndex As UInteger
         Dim destEndColumnIndex As UInteger
 
         For Each tableDefPart As TableDefinitionPart In wsPart.TableDefinitionParts.ToArray
             copyColumnCount = sourceEndColumnIndex - sourceBeginColumnIndex + 1
             newEndRowIndex = destBeginRowIndex + sourceEndRowIndex - sourceBeginRowIndex
-            newEndColumnIndex = destBeginColumnIndex + sourceEndColumnIndex - sourceBeginColumnIndex
             destEndColumnIndex = destBeginColumnIndex + copyColumnCount * count - 1
             Dim table As Table = tableDefPart.Table
             Dim tableRange As RangeStruct = XLGetRange(tableDefPart.Table.Reference.Value)
@@ -238,23 +224,23 @@ Partial Module XMLExcel
                     table.Reference.Value = XLRangeToString(newtableRange)
 
                 ElseIf tableRange.BeginCell.ColumnIndex < destBeginColumnIndex And destBeginColumnIndex <= tableRange.EndCell.ColumnIndex Then
-                    Dim i, beginIndex As Integer
-                    beginIndex = 1
+                    Dim i, nextColumnId As Integer
+                    nextColumnId = 1
                     ' Positions here are 1-based within the table. Example: table in C:F with 2
-                    ' columns inserted at E gives columnNewIndex 3 and newEndColumnIndex2 4, so
+                    ' columns inserted at E gives firstNewColumnPosition 3 and lastNewColumnPosition 4, so
                     ' the new columns take ids 3 and 4, and the old third and fourth columns
                     ' become 5 and 6.
-                    Dim columnNewIndex As Integer = destBeginColumnIndex - tableRange.BeginCell.ColumnIndex + 1
-                    Dim newEndColumnIndex2 As Integer = destEndColumnIndex - tableRange.BeginCell.ColumnIndex + 1
+                    Dim firstNewColumnPosition As Integer = destBeginColumnIndex - tableRange.BeginCell.ColumnIndex + 1
+                    Dim lastNewColumnPosition As Integer = destEndColumnIndex - tableRange.BeginCell.ColumnIndex + 1
                     ' ToArray takes a snapshot because new columns are inserted while the loop
                     ' runs.
                     For Each tableColumn As TableColumn In table.TableColumns.ToArray
-                        If beginIndex = columnNewIndex Then
-                            For i = columnNewIndex To newEndColumnIndex2
+                        If nextColumnId = firstNewColumnPosition Then
+                            For i = firstNewColumnPosition To lastNewColumnPosition
                                 Dim newTableColumn = New TableColumn()
                                 ' Every column, old and new, is renumbered in order from 1, so ids
                                 ' keep matching column position after the insertion.
-                                newTableColumn.Id = New UInt32Value(CUInt(beginIndex))
+                                newTableColumn.Id = New UInt32Value(CUInt(nextColumnId))
                                 ' The name is left blank here and is filled from the header cells
                                 ' by the refresh below.
                                 newTableColumn.Name = New StringValue("")
@@ -262,11 +248,11 @@ Partial Module XMLExcel
                                 ' inserted before.
                                 newTableColumn.DataFormatId = tableColumn.DataFormatId
                                 table.TableColumns.InsertBefore(newTableColumn, tableColumn)
-                                beginIndex = beginIndex + 1
+                                nextColumnId = nextColumnId + 1
                             Next
                         End If
-                        tableColumn.Id.Value = CUInt(beginIndex)
-                        beginIndex = beginIndex + 1
+                        tableColumn.Id.Value = CUInt(nextColumnId)
+                        nextColumnId = nextColumnId + 1
                     Next
                     ' Count must match the number of TableColumn children.
                     table.TableColumns.Count.Value = table.TableColumns.Count.Value + copyColumnCount * count
@@ -274,7 +260,7 @@ Partial Module XMLExcel
                     table.Reference.Value = XLRangeToString(newtableRange)
                     ' This runs after Reference is widened, so the header cells of the inserted
                     ' columns fall inside the table's range.
-                    ValidateCellforTableColumnName(wsPart, table)
+                    ValidateCellForTableColumnName(wsPart, table)
                     RefreshTableColumnName(wsPart, table)
                 End If
 
