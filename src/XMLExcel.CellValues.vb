@@ -165,12 +165,12 @@ Partial Module XMLExcel
     End Function
 
     ''' <summary>
-    ''' Deletes the item only when no cell in any worksheet still points at shareStringId.
+    ''' Deletes the item only when no cell in any worksheet still points at sharedStringIndex.
     ''' </summary>
-    Private Sub RemoveSharedStringItem(ByVal shareStringId As Integer, ByVal wbPart As WorkbookPart)
-        ' found stays True while the index is unused. It becomes False as soon as one referencing
+    Private Sub RemoveSharedStringItem(ByVal sharedStringIndex As Integer, ByVal wbPart As WorkbookPart)
+        ' isUnused stays True while the index is unused. It becomes False as soon as one referencing
         ' cell is seen.
-        Dim found As Boolean = True
+        Dim isUnused As Boolean = True
         If wbPart Is Nothing Then
             Return
         End If
@@ -178,25 +178,25 @@ Partial Module XMLExcel
             For Each cell In wsPart.Worksheet.GetFirstChild(Of SheetData).Descendants(Of Cell)()
                 If Not cell.DataType Is Nothing And Not cell.CellValue Is Nothing Then
                     If cell.DataType.Value = CellValues.SharedString Then
-                        If cell.CellValue.Text = shareStringId.ToString Then
-                            found = False
+                        If cell.CellValue.Text = sharedStringIndex.ToString Then
+                            isUnused = False
                             Exit For
                         End If
                     End If
                 End If
             Next
-            If Not found Then
+            If Not isUnused Then
                 Exit For
             End If
         Next
 
-        If found = True Then
+        If isUnused = True Then
             Dim stPart = wbPart.SharedStringTablePart
             If stPart Is Nothing Then
                 Return
             End If
 
-            Dim item As SharedStringItem = stPart.SharedStringTable.Elements(Of SharedStringItem)().ElementAtOrDefault(shareStringId)
+            Dim item As SharedStringItem = stPart.SharedStringTable.Elements(Of SharedStringItem)().ElementAtOrDefault(sharedStringIndex)
             If Not item Is Nothing Then
                 item.Remove()
                 ' Removing an item shifts every later item down by one, so higher references are
@@ -207,7 +207,7 @@ Partial Module XMLExcel
                         If Not cell.DataType Is Nothing And Not cell.CellValue Is Nothing Then
                             If cell.DataType.Value = CellValues.SharedString Then
                                 Dim val As Integer = Integer.Parse(cell.CellValue.Text)
-                                If val > shareStringId Then
+                                If val > sharedStringIndex Then
                                     cell.CellValue.Text = (val - 1).ToString
                                 End If
                             End If

@@ -168,20 +168,20 @@ Partial Module XMLExcel
         twoCellAnchor.ToMarker = toMarker
 
         If isStretch Then
-            Dim re As RangeStruct
-            re = GetMergeCellRange(wsPart, rowIndex, columnIndex)
+            Dim mergeRange As RangeStruct
+            mergeRange = GetMergeCellRange(wsPart, rowIndex, columnIndex)
             ' Markers are zero-based, so begin cells are reduced by one. The to-marker keeps the
             ' one-based end index with offset 0. That is the start of the next row and column, so
             ' the picture fills the last cell completely. Merged B2:C3 gives from (col 1, row 1)
             ' to (col 3, row 3).
-            fromMarker.ColumnId.Text = (re.BeginCell.ColumnIndex - 1).ToString
+            fromMarker.ColumnId.Text = (mergeRange.BeginCell.ColumnIndex - 1).ToString
             fromMarker.ColumnOffset.Text = "0"
-            fromMarker.RowId.Text = (re.BeginCell.RowIndex - 1).ToString
+            fromMarker.RowId.Text = (mergeRange.BeginCell.RowIndex - 1).ToString
             fromMarker.RowOffset.Text = "0"
 
-            toMarker.ColumnId.Text = re.EndCell.ColumnIndex.ToString
+            toMarker.ColumnId.Text = mergeRange.EndCell.ColumnIndex.ToString
             toMarker.ColumnOffset.Text = "0"
-            toMarker.RowId.Text = re.EndCell.RowIndex.ToString
+            toMarker.RowId.Text = mergeRange.EndCell.RowIndex.ToString
             toMarker.RowOffset.Text = "0"
 
         Else
@@ -238,7 +238,7 @@ Partial Module XMLExcel
 
         Return hash.ToString("X")
     End Function
-    Friend Sub XLProtectAllWorkheets(document As SpreadsheetDocument, passWord As String)
+    Friend Sub XLProtectAllWorksheets(document As SpreadsheetDocument, passWord As String)
         Dim sheetProtection As SheetProtection
 
         ' Every worksheet is locked, and any password already set is overwritten.
@@ -247,16 +247,16 @@ Partial Module XMLExcel
             If sheetProtection Is Nothing Then
                 sheetProtection = New SheetProtection()
 
-                Dim obj2 As OpenXmlElement
+                Dim precedingElement As OpenXmlElement
                 ' A new SheetProtection goes after SheetCalculationProperties if that exists,
                 ' otherwise after SheetData. Schema order requires this, and a sheet with no
                 ' SheetData would make First throw.
                 If wsPart.Worksheet.Elements(Of SheetCalculationProperties).Count > 0 Then
-                    obj2 = wsPart.Worksheet.Elements(Of SheetCalculationProperties).First
+                    precedingElement = wsPart.Worksheet.Elements(Of SheetCalculationProperties).First
                 Else
-                    obj2 = wsPart.Worksheet.Elements(Of SheetData).First
+                    precedingElement = wsPart.Worksheet.Elements(Of SheetData).First
                 End If
-                wsPart.Worksheet.InsertAfter(Of SheetProtection)(sheetProtection, obj2)
+                wsPart.Worksheet.InsertAfter(Of SheetProtection)(sheetProtection, precedingElement)
             End If
 
             sheetProtection.Sheet = True
@@ -308,7 +308,7 @@ Partial Module XMLExcel
                                     Optional removalBeginRowIndex As Integer = 0,
                                     Optional removalEndRowIndex As Integer = 0)
 
-        Dim realRowIndex As UInt32
+        Dim curRowIndex As UInt32
 
         Dim sheetFormatProperties As SheetFormatProperties
 
@@ -322,24 +322,24 @@ Partial Module XMLExcel
             defaultRowHeight = sheetFormatProperties.DefaultRowHeight.Value
         End If
 
-        realRowIndex = rowIndex - 1
+        curRowIndex = rowIndex - 1
         Dim allRowsHeightInEMU As Long
         allRowsHeightInEMU = 0
         Dim rowHeightInEMU As Long
         rowHeightInEMU = 0
-        Dim anchorRowCount As UInt32 = 0
+        Dim startRowIndex As UInt32 = 0
         Dim newRowOffset As Long = rowOffset
 
         ' Walks down from rowIndex, adding each row's height, until the total reaches heightInEMU
         ' + rowOffset. It always runs at least once, so a zero height still ends on the start row.
         Do
-            realRowIndex = realRowIndex + 1
+            curRowIndex = curRowIndex + 1
             ' The default window of 0 to 0 matches only row 0, so no real row is skipped unless a
             ' window is given.
-            If realRowIndex >= removalBeginRowIndex And
-                realRowIndex <= removalEndRowIndex Then Continue Do
+            If curRowIndex >= removalBeginRowIndex And
+                curRowIndex <= removalEndRowIndex Then Continue Do
 
-            Dim row As Row = wsPart.Worksheet.Descendants(Of Row)().Where(Function(r) r.RowIndex.Value = realRowIndex).FirstOrDefault
+            Dim row As Row = wsPart.Worksheet.Descendants(Of Row)().Where(Function(r) r.RowIndex.Value = curRowIndex).FirstOrDefault
             If row IsNot Nothing AndAlso row.Height IsNot Nothing Then
                 rowHeightInEMU = PointsToEmu(row.Height.Value)
             Else
@@ -348,12 +348,12 @@ Partial Module XMLExcel
 
             allRowsHeightInEMU += rowHeightInEMU
 
-            ' anchorRowCount holds the first row whose running total reaches rowOffset. Rows
+            ' startRowIndex holds the first row whose running total reaches rowOffset. Rows
             ' passed before it are subtracted from newRowOffset, so the offset stays inside that
             ' row.
-            If anchorRowCount <= 0 Then
+            If startRowIndex <= 0 Then
                 If allRowsHeightInEMU >= rowOffset Then
-                    anchorRowCount = realRowIndex
+                    startRowIndex = curRowIndex
                 Else
                     newRowOffset -= rowHeightInEMU
                 End If
@@ -361,10 +361,10 @@ Partial Module XMLExcel
 
         Loop While allRowsHeightInEMU < (heightInEMU + rowOffset)
 
-        twoCellAnchor.FromMarker.RowId.Text = (anchorRowCount - 1).ToString
+        twoCellAnchor.FromMarker.RowId.Text = (startRowIndex - 1).ToString
         twoCellAnchor.FromMarker.RowOffset.Text = newRowOffset.ToString
 
-        twoCellAnchor.ToMarker.RowId.Text = (realRowIndex - 1).ToString
+        twoCellAnchor.ToMarker.RowId.Text = (curRowIndex - 1).ToString
         ' The end offset is how far the picture reaches into the last row. With 20 pt rows,
         ' rowOffset 0, a 50 pt picture and start row 3, rows 3 to 5 are summed, and the result is
         ' to-row id 4 with an offset of 50 - 40 = 10 pt in EMU.
@@ -378,14 +378,14 @@ Partial Module XMLExcel
     ''' past the end of the font list.
     ''' </summary>
     Private Function GetNormalFont(stylesPart As WorkbookStylesPart) As Font
-        Dim cellFormatStyle As CellStyle
+        Dim normalStyle As CellStyle
 
-        cellFormatStyle = stylesPart.Stylesheet.CellStyles.Elements(Of CellStyle)() _
+        normalStyle = stylesPart.Stylesheet.CellStyles.Elements(Of CellStyle)() _
           .Where(Function(cs) (cs.BuiltinId IsNot Nothing AndAlso cs.BuiltinId.Value = 0UI) OrElse cs.Name = StringValue.FromString("Normal")).FirstOrDefault
 
-        If cellFormatStyle IsNot Nothing Then
+        If normalStyle IsNot Nothing Then
             Dim normalFormatId As UInt32
-            normalFormatId = cellFormatStyle.FormatId.Value
+            normalFormatId = normalStyle.FormatId.Value
 
             Dim cellFormat As CellFormat
             cellFormat = stylesPart.Stylesheet.CellFormats.Elements(Of CellFormat)() _
@@ -408,27 +408,27 @@ Partial Module XMLExcel
 
     Private Function GetMaxDigitWidth(ByVal wsPart As WorksheetPart, graph As Graphics) As Single
         Dim font As System.Drawing.Font
-        Dim fontFamiName As String
+        Dim fontFamilyName As String
         Dim fontSize As Single
         Dim normalFont As Font = GetNormalFont(CType(wsPart.GetParentParts.First, WorkbookPart).WorkbookStylesPart)
         If normalFont IsNot Nothing Then
-            fontFamiName = normalFont.FontName.Val.Value
+            fontFamilyName = normalFont.FontName.Val.Value
             fontSize = normalFont.FontSize.Val.Value
         Else
-            fontFamiName = "Calibri"
+            fontFamilyName = "Calibri"
             fontSize = 11
         End If
 
-        font = New System.Drawing.Font(fontFamiName, fontSize, GraphicsUnit.Point)
+        font = New System.Drawing.Font(fontFamilyName, fontSize, GraphicsUnit.Point)
 
-        Dim rect As SizeF
+        Dim digitSize As SizeF
         ' The width of "0" in the Normal font is the unit that column widths are expressed in.
         ' Calibri 11 is used when no Normal font is found.
-        rect = graph.MeasureString("0", font, Integer.MaxValue, StringFormat.GenericTypographic)
+        digitSize = graph.MeasureString("0", font, Integer.MaxValue, StringFormat.GenericTypographic)
         font.Dispose()
 
         ' CInt rounds half to even, so the width is a whole number.
-        Return CInt(rect.Width)
+        Return CInt(digitSize.Width)
     End Function
 
 End Module

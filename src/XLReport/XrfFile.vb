@@ -580,7 +580,7 @@ Friend Class XrfFile
       End If
       If Not StartUp.isExpired Then
         If ProtectedReport Then
-          Call XMLExcel.XLProtectAllWorkheets(Document, ReportPassword)
+          Call XMLExcel.XLProtectAllWorksheets(Document, ReportPassword)
           Call WriteLog(LogWriter, "Protect the report file " & IIf(ReportPassword = "", "without a password.", "with a password."), True)
         End If
         Try
