@@ -140,7 +140,6 @@ Partial Module XMLExcel
     ''' <param name="endRowIndex"></param>
     ''' <remarks></remarks>
     Private Sub RemoveRows(ByRef wsPart As WorksheetPart, ByVal beginRowIndex As UInteger, ByVal endRowIndex As UInteger)
-        Dim wbPart As WorkbookPart = wsPart.GetParentParts().First()
         ' Rows after the range keep their RowIndex and nothing is shifted up. ToArray fixes the
         ' list before any row is detached.
         Dim removedRows As Row() = wsPart.Worksheet.Descendants(Of Row)() _
@@ -213,7 +212,6 @@ Partial Module XMLExcel
     ''' <remarks></remarks>
     Private Sub RemoveRange(ByRef wsPart As WorksheetPart, ByVal beginRowIndex As UInteger, _
                             ByVal beginColumnIndex As UInteger, ByVal endRowIndex As UInteger, ByVal endColumnIndex As UInteger)
-        Dim wbPart As WorkbookPart = wsPart.GetParentParts().First()
         ' Enumerating this lazy query while editing works because only cells, never rows, are
         ' detached inside the loop.
         Dim rows = From row In wsPart.Worksheet.Descendants(Of Row)() _
@@ -273,7 +271,7 @@ Partial Module XMLExcel
                                   ByVal destBeginRowIndex As Integer, ByVal height As Integer, ByVal count As Integer)
         Dim wbPart As WorkbookPart = wsPart.GetParentParts().First()
         ' Every clone is inserted before this row, so copies keep the order of sourceRows and of
-        ' the loop; with no later row they are appended. A row whose index equals
+        ' the loop; with no later row they are appended. A row whose copyIndex equals
         ' destBeginRowIndex stays in front of them.
         Dim firstRowInDestination As Row = wsPart.Worksheet.Descendants(Of Row)().FirstOrDefault(Function(r) r.RowIndex.Value > destBeginRowIndex)
 
@@ -282,18 +280,18 @@ Partial Module XMLExcel
 
         Dim sheetData As SheetData = wsPart.Worksheet.GetFirstChild(Of SheetData)()
 
-        For index As Integer = 0 To count - 1
+        For copyIndex As Integer = 0 To count - 1
             For Each sourceRow As Row In sourceRows
                 ' Each copy is cloned from the unchanged source row, so every repetition starts
                 ' from the same template.
-                Dim newSourceRow As Row = CType(sourceRow.Clone(), Row)
-                Dim sourceRowIndex As UInteger = newSourceRow.RowIndex.Value
+                Dim newRow As Row = CType(sourceRow.Clone(), Row)
+                Dim sourceRowIndex As UInteger = newRow.RowIndex.Value
                 ' Example: source rows 5..6 with sourceBegin 5, destBegin 10, height 2 and count 3
                 ' go to rows 10..11, 12..13 and 14..15.
-                Dim destRowIndex As UInteger = sourceRowIndex + destBeginRowIndex - sourceBeginRowIndex + height * index
+                Dim destRowIndex As UInteger = sourceRowIndex + destBeginRowIndex - sourceBeginRowIndex + height * copyIndex
 
                 'Change the cell references on the new row 
-                For Each cell As Cell In newSourceRow.Elements(Of Cell)()
+                For Each cell As Cell In newRow.Elements(Of Cell)()
                     'Change the cell reference on the new cell
                     cell.CellReference = New StringValue(CellIndexToAddress(destRowIndex, GetColumnIndex(cell.CellReference.Value)))
                     'Change the formula inside the new cell since it is referring the wrong cell (all formulae were relative)
@@ -304,10 +302,10 @@ Partial Module XMLExcel
                     End If
                 Next
 
-                'Update the new row' index and insert it at the correct location in the Sheet
-                newSourceRow.RowIndex = New UInt32Value(destRowIndex)
-                ' No check is made for an existing row with the same index.
-                sheetData.InsertBefore(newSourceRow, firstRowInDestination)
+                'Update the new row' copyIndex and insert it at the correct location in the Sheet
+                newRow.RowIndex = New UInt32Value(destRowIndex)
+                ' No check is made for an existing row with the same copyIndex.
+                sheetData.InsertBefore(newRow, firstRowInDestination)
             Next
         Next
     End Sub

@@ -5,10 +5,6 @@ Imports d = DocumentFormat.OpenXml.Drawing
 
 Partial Module XMLExcel
 
-    ''' <summary>
-    ''' Upper bound that MoveEndRowsDown checks before shifting rows.
-    ''' </summary>
-
 #Region "XL Subroutine"
 
     ''' <summary>
@@ -31,8 +27,8 @@ Partial Module XMLExcel
 
         Dim curColumnIndex As UInteger
         Dim columnWidth As Long
-        Dim newWidthInEMU As Long
-        Dim newImagePosition As Long
+        Dim allColumnsWidthInEMU As Long
+        Dim newColumnOffset As Long
 
         Dim sheetFormatProps As SheetFormatProperties
         sheetFormatProps = wsPart.Worksheet.Elements(Of SheetFormatProperties)().FirstOrDefault()
@@ -51,11 +47,11 @@ Partial Module XMLExcel
         '以上をもとに計算頑張る
         '１列分の幅を取得
         curColumnIndex = columnIndex - 1UI              '初期列
-        newWidthInEMU = 0              '一つ前までの列の幅の合計(EMU)
+        allColumnsWidthInEMU = 0              '一つ前までの列の幅の合計(EMU)
         columnWidth = 0
-        newImagePosition = columnOffset              '一つ前までの列の位置の合計(EMU)
+        newColumnOffset = columnOffset              '一つ前までの列の位置の合計(EMU)
 
-        Dim scopeColumnIndex As UInteger = 0UI   ' 2015-07-14
+        Dim startColumnIndex As UInteger = 0UI   ' 2015-07-14
         ' Example with every column 60 EMU wide, columnIndex 1, columnOffset 100 and widthInEMU
         ' 150. Column 1 brings the total to 60, which is under 100, so the start offset drops to
         ' 40. Column 2 brings it to 120, so the image starts in column 2 at offset 40. The loop
@@ -74,55 +70,55 @@ Partial Module XMLExcel
                          AndAlso listCol.Max.Value >= curColumnIndex).FirstOrDefault
 
                 If (targetColumn Is Nothing = False AndAlso targetColumn.Width Is Nothing = False) Then
-                    columnWidth = PixelsToEmu(DigitToPixels(CType(targetColumn.Width.Value, Double), CType(digitWidth, Single)), resolution)
+                    columnWidth = PixelsToEmu(DigitToPixels(targetColumn.Width.Value, digitWidth), resolution)
                 Else
-                    columnWidth = PixelsToEmu(DigitToPixels(CType(defaultColumnWidth, Double), CType(digitWidth, Single)), resolution)
+                    columnWidth = PixelsToEmu(DigitToPixels(defaultColumnWidth, digitWidth), resolution)
                 End If
 
-                newWidthInEMU = newWidthInEMU + columnWidth
-                ' scopeColumnIndex stays 0 until the total first reaches columnOffset. With
+                allColumnsWidthInEMU = allColumnsWidthInEMU + columnWidth
+                ' startColumnIndex stays 0 until the total first reaches columnOffset. With
                 ' columnOffset 0 this happens at the first counted column.
-                If scopeColumnIndex <= 0UI Then
-                    If newWidthInEMU >= columnOffset Then
-                        scopeColumnIndex = curColumnIndex
+                If startColumnIndex <= 0UI Then
+                    If allColumnsWidthInEMU >= columnOffset Then
+                        startColumnIndex = curColumnIndex
                     Else
-                        newImagePosition = newImagePosition - columnWidth
+                        newColumnOffset = newColumnOffset - columnWidth
                     End If
                 End If
             End If
 
-        Loop While newWidthInEMU < widthInEMU + columnOffset
+        Loop While allColumnsWidthInEMU < widthInEMU + columnOffset
 
         ' Anchor markers are zero-based, while column indexes here are one-based.
-        twoCellAnchor.FromMarker.ColumnId.Text = (scopeColumnIndex - 1).ToString()
-        twoCellAnchor.FromMarker.ColumnOffset.Text = newImagePosition.ToString()
+        twoCellAnchor.FromMarker.ColumnId.Text = (startColumnIndex - 1).ToString()
+        twoCellAnchor.FromMarker.ColumnOffset.Text = newColumnOffset.ToString()
 
         twoCellAnchor.ToMarker.ColumnId.Text = (curColumnIndex - 1).ToString()
         ' The end offset is the part of the requested span that falls inside the last column. In
         ' the example this is 250 - (300 - 60) = 10.
-        twoCellAnchor.ToMarker.ColumnOffset.Text = (widthInEMU + columnOffset - (newWidthInEMU - columnWidth)).ToString()
+        twoCellAnchor.ToMarker.ColumnOffset.Text = (widthInEMU + columnOffset - (allColumnsWidthInEMU - columnWidth)).ToString()
 
     End Sub
 
-    Private Function GetNextRelationShipID( _
+    Private Function GetNextRelationshipId( _
         ByVal wsPart As WorksheetPart _
         ) As Integer
 
-        Dim _nextRelationShipID As Integer = 0
-        Dim _relationShipIDList As New List(Of Integer)
+        Dim nextRelationshipId As Integer = 0
+        Dim relationshipIds As New List(Of Integer)
         ' Collects the number GetRowIndex parses from each relationship id of the worksheet's
         ' parts.
         For Each idPair As IdPartPair In wsPart.Parts
-            _relationShipIDList.Add(Integer.Parse(CStr(GetRowIndex(idPair.RelationshipId))))
+            relationshipIds.Add(Integer.Parse(CStr(GetRowIndex(idPair.RelationshipId))))
         Next
 
         ' For example, ids parsed as 1 and 3 give 4. A worksheet with no parts gives 1.
-        If _relationShipIDList.Count > 0 Then
-            _nextRelationShipID = CType(_relationShipIDList.Max(), Integer) + 1
+        If relationshipIds.Count > 0 Then
+            nextRelationshipId = relationshipIds.Max() + 1
         Else
-            _nextRelationShipID = 1
+            nextRelationshipId = 1
         End If
-        Return _nextRelationShipID
+        Return nextRelationshipId
     End Function
 
 #End Region
@@ -142,8 +138,7 @@ Partial Module XMLExcel
                             Into Rows = Group
                             Order By RowIndex).ToArray()
 
-        Dim wsPrts As IEnumerable(Of OpenXmlPart) = wsPart.GetParentParts()
-        Dim wbPart As WorkbookPart = CType(wsPrts.First(), WorkbookPart)
+        Dim wbPart As WorkbookPart = CType(wsPart.GetParentParts().First(), WorkbookPart)
         Dim sheetDataElement As SheetData = wsPart.Worksheet.GetFirstChild(Of SheetData)()
         Dim curRow As Row = wsPart.Worksheet.Descendants(Of Row)().FirstOrDefault()
         Dim refRow As Row
@@ -151,7 +146,7 @@ Partial Module XMLExcel
         Dim refCell As Cell
         Dim destRow As Row
         Dim destCell As Cell
-        Dim srchIndex As Integer
+        Dim sharedStringIndex As Integer
         Dim destColumn As Column
 
         For Each sortedRow In sortedFields
@@ -179,10 +174,10 @@ Partial Module XMLExcel
             destCell = Nothing
             refCell = Nothing
 
-            For Each c In sortedRow.Rows
+            For Each sortedField In sortedRow.Rows
 
                 FindDestinationCellAndReferenceCell( _
-                    fields(c.Index).Cell.ColumnIndex, _
+                    fields(sortedField.Index).Cell.ColumnIndex, _
                     curCell, _
                     destCell, _
                     refCell)
@@ -193,14 +188,14 @@ Partial Module XMLExcel
                     destCell.CellReference = New StringValue( _
                         CellIndexToAddress( _
                             CType(sortedRow.RowIndex, UInteger), _
-                            fields(c.Index).Cell.ColumnIndex))
+                            fields(sortedField.Index).Cell.ColumnIndex))
 
                     ' A new cell takes the row style first and falls back to the column style.
                     If destCell.StyleIndex Is Nothing Then
                         If Not destRow.StyleIndex Is Nothing Then
                             destCell.StyleIndex = destRow.StyleIndex
                         Else
-                            destColumn = XLGetColumn(wsPart, fields(c.Index).Cell.ColumnIndex)
+                            destColumn = XLGetColumn(wsPart, fields(sortedField.Index).Cell.ColumnIndex)
                             If Not destColumn Is Nothing Then
                                 destCell.StyleIndex = destColumn.Style    ' copy CELL style by COLumn 2015-07-12
                             End If
@@ -214,11 +209,11 @@ Partial Module XMLExcel
                 ' Within the row the same resume rule applies: the next field's column is searched
                 ' from the cell after this one.
                 curCell = refCell
-                If fields(c.Index).Type = DataTypeValues.StringType Then
+                If fields(sortedField.Index).Type = DataTypeValues.StringType Then
                     ' String fields point at an empty shared string item rather than holding an
                     ' inline value.
-                    srchIndex = InsertSharedStringItem(wbPart, String.Empty)
-                    destCell.CellValue = New CellValue(srchIndex.ToString())
+                    sharedStringIndex = InsertSharedStringItem(wbPart, String.Empty)
+                    destCell.CellValue = New CellValue(sharedStringIndex.ToString())
                     destCell.DataType = New EnumValue(Of CellValues)(CellValues.SharedString)
                 Else
                     '数値や日付型の場合はセル内に空STRING(String.Empty)
@@ -397,10 +392,9 @@ Partial Module XMLExcel
             If Not range.IsEntireRow Or Not copyData Then
 
                 '範囲が行全体の場合、セル分の処理は不要
-                Dim curRowIndex As UInteger = srcRow.RowIndex.Value
                 For Each curCell As Cell In clonedRow.Elements(Of Cell)().ToArray()
-                    Dim index As UInteger = GetColumnIndex(curCell.CellReference.Value)
-                    If Not range.IsEntireRow AndAlso (index < range.BeginCell.ColumnIndex Or index > range.EndCell.ColumnIndex) Then
+                    Dim columnIndex As UInteger = GetColumnIndex(curCell.CellReference.Value)
+                    If Not range.IsEntireRow AndAlso (columnIndex < range.BeginCell.ColumnIndex Or columnIndex > range.EndCell.ColumnIndex) Then
                         curCell.Remove()
                     Else
                         ' 2015-07-12
@@ -421,15 +415,15 @@ Partial Module XMLExcel
     Friend Sub XLCloneColumns( _
         ByRef wsPart As WorksheetPart, _
         ByVal range As RangeStruct, _
-        ByRef cloneColumns As List(Of Column) _
+        ByRef clonedColumns As List(Of Column) _
         )
         ' Takes the column definitions whose Min..Max range overlaps the column range.
-        For Each clmn As Column In _
+        For Each column As Column In _
             From c As Column _
             In wsPart.Worksheet.Descendants(Of Column)()
             Where c.Min.Value <= range.EndCell.ColumnIndex _
                 AndAlso c.Max.Value >= range.BeginCell.ColumnIndex
-            cloneColumns.Add(CType(clmn.Clone(), Column))
+            clonedColumns.Add(CType(column.Clone(), Column))
         Next
     End Sub
 
@@ -439,16 +433,13 @@ Partial Module XMLExcel
         ByVal copyData As Boolean, _
         ByRef cellList As List(Of Cell) _
         )
-        Dim curRowIndex As UInteger = srcRow.RowIndex.Value
         Dim clonedCell As Cell
-        Dim columnIndex As UInteger
 
         ' Takes cells whose column lies between the begin and end columns of range, inclusive.
         For Each srcCell As Cell In srcRow.Elements(Of Cell)().Where( _
                 Function(c) GetColumnIndex(c.CellReference) >= range.BeginCell.ColumnIndex _
                     AndAlso GetColumnIndex(c.CellReference) <= range.EndCell.ColumnIndex)
 
-            columnIndex = GetColumnIndex(srcCell.CellReference.Value)
             clonedCell = CType(srcCell.Clone(), Cell)
 
             ' 2015-07-12
@@ -536,10 +527,9 @@ Partial Module XMLExcel
 
         ' 2015-07-14
         ' Check the target row into worksheet
-        Dim firstRow As Row = CType((From r In targetRows _
-            Select r).FirstOrDefault(), Row)
+        Dim lastRow As Row = targetRows.FirstOrDefault()
         ' Example: with height 3, a last row of 1048573 would move to 1048576 and is rejected.
-        If (firstRow Is Nothing = False) AndAlso (firstRow.RowIndex.Value + height > XLMaxRowNumber) Then
+        If (lastRow Is Nothing = False) AndAlso (lastRow.RowIndex.Value + height > XLMaxRowNumber) Then
             Throw New ArgumentException(String.Concat("The row index can not be greater than ", CStr(XLMaxRowNumber), "."))
         End If
 
