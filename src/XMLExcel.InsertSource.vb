@@ -28,56 +28,55 @@ Partial Module XMLExcel
                                     ByVal sourceBeginColumnIndex As UInt32, ByVal destBeginColumnIndex As UInt32, _
                                     ByVal width As Integer, ByVal count As Integer)
 
-        Dim cellref As UInt32 = destBeginColumnIndex
 
         Dim srcEndColumnIndex As UInt32 = sourceBeginColumnIndex + width - 1
-        Dim destEndColumnIndex As UInt32 = cellref + width - 1
+        Dim destEndColumnIndex As UInt32 = destBeginColumnIndex + width - 1
 
         Dim cols As Columns = wsPart.Worksheet.Descendants(Of Columns)().FirstOrDefault
 
         ' Found once, before any clone is added, so every copy lands in order ahead of the same
         ' element. When no definition follows, the clones are appended at the end.
-        Dim before As Column = wsPart.Worksheet.Descendants(Of Column)().Where(Function(col) col.Min.Value > cellref).FirstOrDefault
-        For ii As Int32 = 0 To count - 1
+        Dim insertBeforeColumn As Column = wsPart.Worksheet.Descendants(Of Column)().Where(Function(col) col.Min.Value > destBeginColumnIndex).FirstOrDefault
+        For copyIndex As Int32 = 0 To count - 1
             For Each col As Column In sourceColumns
                 ' The definition lies wholly inside the source span and is shifted as a block.
                 ' Example: source 3..5, dest 10, copy 1: Min 4 becomes 4 + 10 - 3 + 3 = 14.
                 If col.Min.Value >= sourceBeginColumnIndex And col.Max.Value <= srcEndColumnIndex Then
-                    Dim insertcol As Column = col.Clone()
+                    Dim newColumn As Column = col.Clone()
                     ' Bounds are clamped to XLMaxColumnNumber so a copy never points past the last
                     ' sheet column.
-                    insertcol.Min = CType(IIf(col.Min.Value + cellref - sourceBeginColumnIndex + width * ii < XLMaxColumnNumber, _
-                                              col.Min.Value + cellref - sourceBeginColumnIndex + width * ii, _
+                    newColumn.Min = CType(IIf(col.Min.Value + destBeginColumnIndex - sourceBeginColumnIndex + width * copyIndex < XLMaxColumnNumber, _
+                                              col.Min.Value + destBeginColumnIndex - sourceBeginColumnIndex + width * copyIndex, _
                                               XLMaxColumnNumber), UInteger)
-                    insertcol.Max = CType(IIf(col.Max.Value + cellref - sourceBeginColumnIndex + width * ii < XLMaxColumnNumber, _
-                                              col.Max.Value + cellref - sourceBeginColumnIndex + width * ii, _
+                    newColumn.Max = CType(IIf(col.Max.Value + destBeginColumnIndex - sourceBeginColumnIndex + width * copyIndex < XLMaxColumnNumber, _
+                                              col.Max.Value + destBeginColumnIndex - sourceBeginColumnIndex + width * copyIndex, _
                                               XLMaxColumnNumber), UInteger)
-                    cols.InsertBefore(insertcol, before)
+                    cols.InsertBefore(newColumn, insertBeforeColumn)
                 ElseIf col.Min.Value < sourceBeginColumnIndex And sourceBeginColumnIndex <= col.Max.Value And col.Max.Value <= srcEndColumnIndex Then
                     ' The definition starts left of the source, so the copy is cut to begin at the
                     ' copy's first destination column.
-                    Dim insertcol As Column = col.Clone()
-                    insertcol.Min = CType(cellref + width * ii, UInteger)
-                    insertcol.Max = CType(IIf(col.Max.Value + cellref - sourceBeginColumnIndex + width * ii < XLMaxColumnNumber, _
-                                              col.Max.Value + cellref - sourceBeginColumnIndex + width * ii, _
+                    Dim newColumn As Column = col.Clone()
+                    newColumn.Min = CType(destBeginColumnIndex + width * copyIndex, UInteger)
+                    newColumn.Max = CType(IIf(col.Max.Value + destBeginColumnIndex - sourceBeginColumnIndex + width * copyIndex < XLMaxColumnNumber, _
+                                              col.Max.Value + destBeginColumnIndex - sourceBeginColumnIndex + width * copyIndex, _
                                               XLMaxColumnNumber), UInteger)
-                    cols.InsertBefore(insertcol, before)
+                    cols.InsertBefore(newColumn, insertBeforeColumn)
                 ElseIf col.Min.Value >= sourceBeginColumnIndex And col.Min.Value <= srcEndColumnIndex And col.Max.Value > srcEndColumnIndex Then
                     ' The definition runs past the source end, so the copy is cut to stop at the
                     ' copy's last destination column.
-                    Dim insertcol As Column = col.Clone()
-                    insertcol.Min = CType(IIf(col.Min.Value + cellref - sourceBeginColumnIndex + width * ii < XLMaxColumnNumber, _
-                                              col.Min.Value + cellref - sourceBeginColumnIndex + width * ii, _
+                    Dim newColumn As Column = col.Clone()
+                    newColumn.Min = CType(IIf(col.Min.Value + destBeginColumnIndex - sourceBeginColumnIndex + width * copyIndex < XLMaxColumnNumber, _
+                                              col.Min.Value + destBeginColumnIndex - sourceBeginColumnIndex + width * copyIndex, _
                                               XLMaxColumnNumber), UInteger)
-                    insertcol.Max = CType(destEndColumnIndex + width * ii, UInteger)
-                    cols.InsertBefore(insertcol, before)
+                    newColumn.Max = CType(destEndColumnIndex + width * copyIndex, UInteger)
+                    cols.InsertBefore(newColumn, insertBeforeColumn)
                 ElseIf col.Min.Value < sourceBeginColumnIndex And col.Max.Value > srcEndColumnIndex Then
                     ' The definition covers the whole source span, so the copy covers the whole
                     ' destination span.
-                    Dim insertcol As Column = col.Clone()
-                    insertcol.Min = CType(cellref + width * ii, UInteger)
-                    insertcol.Max = CType(destEndColumnIndex + width * ii, UInteger)
-                    cols.InsertBefore(insertcol, before)
+                    Dim newColumn As Column = col.Clone()
+                    newColumn.Min = CType(destBeginColumnIndex + width * copyIndex, UInteger)
+                    newColumn.Max = CType(destEndColumnIndex + width * copyIndex, UInteger)
+                    cols.InsertBefore(newColumn, insertBeforeColumn)
                 End If
             Next
         Next
@@ -96,50 +95,50 @@ Partial Module XMLExcel
         Dim sheetName As String = GetSheetName(wbPart, wsPart)
         ' Each doubled apostrophe in the sheet name becomes a single one before the name goes to
         ' the formula rewriter.
-        Dim sheetName2 As String = sheetName.Replace("''", "'")
+        Dim excelSheetName As String = sheetName.Replace("''", "'")
 
-        Dim cellref As UInteger
-        Dim rowref As UInteger
+        Dim sourceRowIndex As UInteger
+        Dim destRowIndex As UInteger
 
         Dim sheetData As SheetData = wsPart.Worksheet.GetFirstChild(Of SheetData)()
 
-        Dim before As Row = wsPart.Worksheet.Descendants(Of Row)().FirstOrDefault
-        For ii As Integer = 0 To count - 1
-            For Each srow As Row In sourceRows
-                cellref = CType(srow.RowIndex, UInteger)
+        Dim curRow As Row = wsPart.Worksheet.Descendants(Of Row)().FirstOrDefault
+        For copyIndex As Integer = 0 To count - 1
+            For Each sourceRow As Row In sourceRows
+                sourceRowIndex = CType(sourceRow.RowIndex, UInteger)
                 ' Example: source rows 5..6 (height 2), beginRowIndex 20, copy 1, source row 6: 6
                 ' + 20 - 5 + 2 = 23.
-                rowref = CType(cellref + beginRowIndex - sourceRange.BeginCell.RowIndex + sourceRange.Height * ii, UInteger)
+                destRowIndex = CType(sourceRowIndex + beginRowIndex - sourceRange.BeginCell.RowIndex + sourceRange.Height * copyIndex, UInteger)
 
-                Dim prow As Row = Nothing
-                Dim beforerow As Row = Nothing
-                FindDestinationRowAndReferenceRow(rowref, before, prow, beforerow)
+                Dim destRow As Row = Nothing
+                Dim refRow As Row = Nothing
+                FindDestinationRowAndReferenceRow(destRowIndex, curRow, destRow, refRow)
                 ' A missing destination row is created with the target index and inserted before
                 ' the returned reference row.
-                If prow Is Nothing Then
-                    prow = New Row()
-                    prow.RowIndex = rowref
-                    sheetData.InsertBefore(prow, beforerow)
+                If destRow Is Nothing Then
+                    destRow = New Row()
+                    destRow.RowIndex = destRowIndex
+                    sheetData.InsertBefore(destRow, refRow)
                 End If
                 ' The reference row found here is passed into the next lookup.
-                before = beforerow
+                curRow = refRow
 
-                Dim bcell As Cell = Nothing
+                Dim insertBeforeCell As Cell = Nothing
                 ' Cloned cells go before the first existing cell at or after the range's first
                 ' column, so cells to its left stay in front.
-                bcell = prow.Elements(Of Cell)().Where(Function(c) GetColumnIndex(c.CellReference.Value) >= sourceRange.BeginCell.ColumnIndex).FirstOrDefault
+                insertBeforeCell = destRow.Elements(Of Cell)().Where(Function(c) GetColumnIndex(c.CellReference.Value) >= sourceRange.BeginCell.ColumnIndex).FirstOrDefault
                 ' A snapshot is taken so that inserting into the destination row cannot disturb
                 ' this enumeration when both are the same row.
-                For Each sourceCell As Cell In srow.Elements(Of Cell)().ToArray
-                    Dim pcell As Cell = sourceCell.Clone
-                    Dim cellrf As Integer = GetColumnIndex(pcell.CellReference.Value)
-                    pcell.CellReference = CellIndexToAddress(rowref, cellrf)
-                    If Not pcell.CellFormula Is Nothing Then
+                For Each sourceCell As Cell In sourceRow.Elements(Of Cell)().ToArray
+                    Dim newCell As Cell = sourceCell.Clone
+                    Dim columnIndex As Integer = GetColumnIndex(newCell.CellReference.Value)
+                    newCell.CellReference = CellIndexToAddress(destRowIndex, columnIndex)
+                    If Not newCell.CellFormula Is Nothing Then
                         ' The formula is rewritten for the move from the source row to the
                         ' destination row.
-                        pcell.CellFormula.Text = ReplaceFormulaTextWhenChangeRange(pcell.CellFormula.Text, RangeActionValues.CopyRange, sheetName2, True, cellref, 1, rowref, 1, ShiftDirectionValues.ByRow)
+                        newCell.CellFormula.Text = ReplaceFormulaTextWhenChangeRange(newCell.CellFormula.Text, RangeActionValues.CopyRange, excelSheetName, True, sourceRowIndex, 1, destRowIndex, 1, ShiftDirectionValues.ByRow)
                     End If
-                    prow.InsertBefore(pcell, bcell)
+                    destRow.InsertBefore(newCell, insertBeforeCell)
                 Next
             Next
 
@@ -154,46 +153,45 @@ Partial Module XMLExcel
                                        ByVal sourceBeginColumnIndex As UInt32, ByVal destBeginColumnIndex As UInt32, _
                                        ByVal width As Integer, ByVal count As Integer)
 
-        Dim cellref As UInt32 = destBeginColumnIndex
 
         Dim rowIndex As UInteger = row.RowIndex.Value
         ' Found once, so all copies go in order ahead of the same cell.
-        Dim before As Cell = row.Elements(Of Cell)().Where(Function(c) GetColumnIndex(c.CellReference.Value) > cellref).FirstOrDefault
-        For ii As Int32 = 0 To count - 1
+        Dim insertBeforeCell As Cell = row.Elements(Of Cell)().Where(Function(c) GetColumnIndex(c.CellReference.Value) > destBeginColumnIndex).FirstOrDefault
+        For copyIndex As Int32 = 0 To count - 1
             For Each sourceCell As Cell In sourceCells
                 Dim insertCell As Cell = sourceCell.Clone
-                Dim cellrf As Integer = GetColumnIndex(sourceCell.CellReference.Value)
+                Dim sourceColumnIndex As Integer = GetColumnIndex(sourceCell.CellReference.Value)
                 ' Example: source columns 2..3 (width 2), dest 6, copy 1, source column 2: 2 + 6 -
                 ' 2 + 2 = 8.
-                Dim ref As UInteger = cellrf + cellref - sourceBeginColumnIndex + width * ii
-                insertCell.CellReference = CellIndexToAddress(rowIndex, ref)
+                Dim destColumnIndex As UInteger = sourceColumnIndex + destBeginColumnIndex - sourceBeginColumnIndex + width * copyIndex
+                insertCell.CellReference = CellIndexToAddress(rowIndex, destColumnIndex)
                 If Not insertCell.CellFormula Is Nothing Then
                     insertCell.CellFormula.Text = ReplaceFormulaTextWhenChangeRange(insertCell.CellFormula.Text, RangeActionValues.CopyRange, sheetName, _
-                                                                                    True, 1, cellrf, 1, ref, ShiftDirectionValues.ByColumn)
+                                                                                    True, 1, sourceColumnIndex, 1, destColumnIndex, ShiftDirectionValues.ByColumn)
                 End If
-                row.InsertBefore(insertCell, before)
+                row.InsertBefore(insertCell, insertBeforeCell)
             Next
         Next
     End Sub
 
     ''' <summary>
-    ''' Adds to cloneRows one clone per sheet row inside the range's row span. Only the clones
+    ''' Adds to clonedRows one clone per sheet row inside the range's row span. Only the clones
     ''' change; the sheet rows stay as they are.
     ''' </summary>
     Friend Sub XLCloneRowsWithFields(ByRef wsPart As WorksheetPart, ByRef fields() As FieldStruct, _
-                        ByVal range As RangeStruct, ByVal copyData As Boolean, ByRef cloneRows As List(Of Row))
+                        ByVal range As RangeStruct, ByVal copyData As Boolean, ByRef clonedRows As List(Of Row))
 
         For Each row As Row In wsPart.Worksheet.Descendants(Of Row).Where(Function(x) x.RowIndex.Value <= range.EndCell.RowIndex And x.RowIndex.Value >= range.BeginCell.RowIndex)
-            Dim renderRow As Row
+            Dim clonedRow As Row
             Dim rowIndex As UInteger
             Dim columnIndex As UInteger
             Dim fieldIndex As Short
-            renderRow = row.Clone()
+            clonedRow = row.Clone()
             ' An entire-row range copied with data keeps the clone exactly as it is.
             If Not range.IsEntireRow Or copyData <> True Then
-                rowIndex = renderRow.RowIndex.Value
+                rowIndex = clonedRow.RowIndex.Value
                 ' A snapshot is taken because cells are removed from the clone inside the loop.
-                For Each cell As Cell In renderRow.Elements(Of Cell).ToArray
+                For Each cell As Cell In clonedRow.Elements(Of Cell).ToArray
                     columnIndex = GetColumnIndex(cell.CellReference.Value)
                     ' For a partial range, cells outside the column span are dropped from the
                     ' clone.
@@ -216,7 +214,7 @@ Partial Module XMLExcel
 
                 Next
             End If
-            cloneRows.Add(renderRow)
+            clonedRows.Add(clonedRow)
         Next
     End Sub
 
@@ -225,7 +223,7 @@ Partial Module XMLExcel
     ''' cells of the row passed in, and those same cell objects are added to the list.
     ''' </summary>
     Private Sub CloneCellsWithFields(ByRef row As Row, ByRef fields() As FieldStruct, _
-                        ByVal range As RangeStruct, ByVal copyData As Boolean, ByRef CloneCellsWithFields As List(Of Cell))
+                        ByVal range As RangeStruct, ByVal copyData As Boolean, ByRef cellList As List(Of Cell))
 
         Dim rowIndex As UInteger = row.RowIndex.Value
         Dim columnIndex As UInteger
@@ -247,7 +245,7 @@ Partial Module XMLExcel
                     cell.CellFormula.Remove()
                 End If
             End If
-            CloneCellsWithFields.Add(cell)
+            cellList.Add(cell)
         Next
 
     End Sub
@@ -355,8 +353,6 @@ Partial Module XMLExcel
         ' Last destination row. Here only the range's columns are moved and updated, not whole
         ' rows.
         Dim endRowIndex As UInt32 = beginRowIndex + sourceRange.Height - 1
-
-        Dim shareStringPart As SharedStringTablePart = CType(wsPart.GetParentParts.FirstOrDefault, WorkbookPart).GetPartsOfType(Of SharedStringTablePart)().FirstOrDefault
 
         ' Step 1. Move cell to down side that the first rows are empty.
         MoveEndRangeDown(wsPart, beginRowIndex, sourceRange.Height, CType(sourceRange.BeginCell.ColumnIndex, UInteger), CType(sourceRange.EndCell.ColumnIndex, UInteger))

@@ -34,11 +34,11 @@ Partial Module XMLExcel
                 BeginCell.RowIndex = 1
                 EndCell.RowIndex = CInt(XLMaxRowNumber)
             End If
-            ' A row with no column means the whole row, so columns run from 1 to 16384.
+            ' A row with no column means the whole row, so columns run from 1 to XLMaxColumnNumber.
             If BeginCell.RowIndex > 0 And BeginCell.ColumnIndex <= 0 Then
                 IsEntireRow = True
                 BeginCell.ColumnIndex = 1
-                EndCell.ColumnIndex = 16384
+                EndCell.ColumnIndex = CInt(XLMaxColumnNumber)
             End If
             HasEndCell = True
             ' With no end cell the range is the single begin cell, e.g. New("S", 3, 2, 0, 0) gives
@@ -78,10 +78,6 @@ Partial Module XMLExcel
     End Structure
 
     ''' <summary>
-    ''' Last row used when a range spans whole columns.
-    ''' </summary>
-
-    ''' <summary>
     ''' Inserts whole columns for one record. Column definitions, then formulas, then the cells of
     ''' each row, then tables, merges, references, images and column breaks are shifted by
     ''' sourceRange.Width.
@@ -101,12 +97,12 @@ Partial Module XMLExcel
         Dim sharedStringPart As SharedStringTablePart = CType(wsPart.GetParentParts().FirstOrDefault(), WorkbookPart).GetPartsOfType(Of SharedStringTablePart).FirstOrDefault()
 
         For Each targetRow As Row In wsPart.Worksheet.Descendants(Of Row)()
-            Dim targetTopRowIndex As UInt32 = targetRow.RowIndex.Value
+            Dim rowIndex As UInt32 = targetRow.RowIndex.Value
             Dim newCellsInRow As New List(Of Cell)()
 
             ' A row with no matching source row is skipped, so its cells are not shifted either.
             Dim sourceRow As Row = (From r As Row In sourceRows
-                              Where r.RowIndex.Value = targetTopRowIndex).FirstOrDefault()
+                              Where r.RowIndex.Value = rowIndex).FirstOrDefault()
             If sourceRow Is Nothing Then
                 Continue For
             End If

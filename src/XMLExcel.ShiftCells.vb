@@ -271,7 +271,7 @@ Partial Module XMLExcel
                                   ByVal destBeginRowIndex As Integer, ByVal height As Integer, ByVal count As Integer)
         Dim wbPart As WorkbookPart = wsPart.GetParentParts().First()
         ' Every clone is inserted before this row, so copies keep the order of sourceRows and of
-        ' the loop; with no later row they are appended. A row whose copyIndex equals
+        ' the loop; with no later row they are appended. A row whose index equals
         ' destBeginRowIndex stays in front of them.
         Dim firstRowInDestination As Row = wsPart.Worksheet.Descendants(Of Row)().FirstOrDefault(Function(r) r.RowIndex.Value > destBeginRowIndex)
 
@@ -302,9 +302,9 @@ Partial Module XMLExcel
                     End If
                 Next
 
-                'Update the new row' copyIndex and insert it at the correct location in the Sheet
+                'Update the new row' index and insert it at the correct location in the Sheet
                 newRow.RowIndex = New UInt32Value(destRowIndex)
-                ' No check is made for an existing row with the same copyIndex.
+                ' No check is made for an existing row with the same index.
                 sheetData.InsertBefore(newRow, firstRowInDestination)
             Next
         Next
