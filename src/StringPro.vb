@@ -7,25 +7,25 @@ Module StringPro
 	Public Const gstrSEP_DIR As String = "\"
 	
 	' Get a Line from a Document String, beginning at
-	' lngPostion in strSentence.
-	Public Function strGetLine(ByRef strSentence As String, ByRef lngPostion As Integer) As String
+	' lngPosition in strSentence.
+	Public Function strGetLine(ByRef strSentence As String, ByRef lngPosition As Integer) As String
 		Dim lngStartPoint As Integer
 		Dim lngEndPoint As Integer
 		Dim strChar As String
 		Dim lngStrLen As Integer
 		Dim rtnValue As String = ""
 
-		lngStartPoint = lngPostion
+		lngStartPoint = lngPosition
 		lngStrLen = Len(strSentence)
 		lngEndPoint = lngStrLen
-		While lngPostion <= lngStrLen
-			strChar = Mid(strSentence, lngPostion, 1)
+		While lngPosition <= lngStrLen
+			strChar = Mid(strSentence, lngPosition, 1)
 			If Asc(strChar) = 10 Then
-				lngEndPoint = lngPostion - 1
-				lngPostion = lngPostion + 1
+				lngEndPoint = lngPosition - 1
+				lngPosition = lngPosition + 1
 				Exit While
 			End If
-			lngPostion = lngPostion + 1
+			lngPosition = lngPosition + 1
 		End While
 		If lngEndPoint - 1 >= 0 Then
 			If Asc(Mid(strSentence, lngEndPoint, 1)) = 13 Then lngEndPoint = lngEndPoint - 1
@@ -35,14 +35,14 @@ Module StringPro
 	End Function
 	
 	'************************************************************
-	' Purpose: To skip the space in a string lngPostion position.
-	Public Sub SkipSpace(ByVal strSentence As String, ByRef lngPostion As Integer)
+	' Purpose: To skip the space in a string lngPosition position.
+	Public Sub SkipSpace(ByVal strSentence As String, ByRef lngPosition As Integer)
 		Dim strChar As String
 
-		While lngPostion <= Len(strSentence)
-			strChar = Mid(strSentence, lngPostion, 1)
-			If (strChar = " " Or strChar = vbTab Or strChar = vbLf Or strChar = vbCr) And lngPostion <= Len(strSentence) Then
-				lngPostion = lngPostion + 1
+		While lngPosition <= Len(strSentence)
+			strChar = Mid(strSentence, lngPosition, 1)
+			If (strChar = " " Or strChar = vbTab Or strChar = vbLf Or strChar = vbCr) And lngPosition <= Len(strSentence) Then
+				lngPosition = lngPosition + 1
 			Else
 				Exit While
 			End If
@@ -73,18 +73,18 @@ Module StringPro
 	
 	'************************************************************
 	' Purpose: To Skip the Comment and Construct a new Sentence
-	Public Sub SkipComment(ByRef strSentence As String, ByRef lngPostion As Integer, ByRef blnCommentFlag As Boolean)
+	Public Sub SkipComment(ByRef strSentence As String, ByRef lngPosition As Integer, ByRef blnCommentFlag As Boolean)
 		blnCommentFlag = True
 		Dim strChar As String
 
-		While lngPostion <= Len(strSentence)
-			strChar = Mid(strSentence, lngPostion, 1)
-			If strChar = "*" AndAlso Mid(strSentence, lngPostion + 1, 1) = "/" Then
-				lngPostion = lngPostion + 2
+		While lngPosition <= Len(strSentence)
+			strChar = Mid(strSentence, lngPosition, 1)
+			If strChar = "*" AndAlso Mid(strSentence, lngPosition + 1, 1) = "/" Then
+				lngPosition = lngPosition + 2
 				blnCommentFlag = False
 				Exit Sub
 			End If
-			lngPostion = lngPostion + 1
+			lngPosition = lngPosition + 1
 		End While
 	End Sub
 
@@ -120,16 +120,16 @@ Module StringPro
 		Return str
 	End Function
 
-	Public Function strGetWordBySymbol(ByRef strSentence As String, ByRef lngPostion As Integer, ByRef blnQuotation As Boolean) As String
+	Public Function strGetWordBySymbol(ByRef strSentence As String, ByRef lngPosition As Integer, ByRef blnQuotation As Boolean) As String
 		Dim blnInQuote As Boolean
 		Dim strChar As String
 		Dim rtnValue As String = ""
 
-		SkipSpace(strSentence, lngPostion)
+		SkipSpace(strSentence, lngPosition)
 		Dim strWord As String = ""
 		blnInQuote = False
-		While lngPostion <= Len(strSentence)
-			strChar = Mid(strSentence, lngPostion, 1)
+		While lngPosition <= Len(strSentence)
+			strChar = Mid(strSentence, lngPosition, 1)
 			Select Case strChar
 				Case " ", vbTab, vbLf, vbCr
 					Exit While
@@ -139,11 +139,11 @@ Module StringPro
 				Case "=", "<", ">"
 					If strWord <> "" Then Exit While
 					strWord = strChar
-					lngPostion = lngPostion + 1
-					strChar = Mid(strSentence, lngPostion, 1)
+					lngPosition = lngPosition + 1
+					strChar = Mid(strSentence, lngPosition, 1)
 					If strChar = "=" Or strChar = "<" Or strChar = ">" Then
 						strWord = strWord & strChar
-						lngPostion = lngPostion + 1
+						lngPosition = lngPosition + 1
 					End If
 					Exit While
 				Case "(", ")", ","
@@ -151,7 +151,7 @@ Module StringPro
 					' call returns it.
 					If strWord <> "" Then Exit While
 					strWord = strChar
-					lngPostion = lngPostion + 1
+					lngPosition = lngPosition + 1
 					Exit While
 				' Doubled quotes inside the text stay doubled, and the outer quotes are kept only
 				' when blnQuotation is set. The position ends on the closing quote, and the step
@@ -159,17 +159,17 @@ Module StringPro
 				Case """"
 					blnInQuote = True
 					If blnQuotation Then strWord = strWord & strChar
-					lngPostion = lngPostion + 1
+					lngPosition = lngPosition + 1
 					Do
-						If lngPostion > Len(strSentence) Then Exit Do
-						strChar = Mid(strSentence, lngPostion, 1)
+						If lngPosition > Len(strSentence) Then Exit Do
+						strChar = Mid(strSentence, lngPosition, 1)
 						If Asc(strChar) <> 34 Then
 							strWord = strWord & strChar
-							lngPostion = lngPostion + 1
-						ElseIf lngPostion + 1 <= Len(strSentence) Then
-							If Asc(Mid(strSentence, lngPostion + 1, 1)) = 34 Then
+							lngPosition = lngPosition + 1
+						ElseIf lngPosition + 1 <= Len(strSentence) Then
+							If Asc(Mid(strSentence, lngPosition + 1, 1)) = 34 Then
 								strWord = strWord & strChar & strChar
-								lngPostion = lngPostion + 2
+								lngPosition = lngPosition + 2
 							Else
 								blnInQuote = False
 								If blnQuotation Then strWord = strWord & strChar
@@ -178,21 +178,21 @@ Module StringPro
 							blnInQuote = False
 							If blnQuotation Then strWord = strWord & strChar
 						End If
-					Loop While blnInQuote And lngPostion <= Len(strSentence)
+					Loop While blnInQuote And lngPosition <= Len(strSentence)
 				Case "'"
 					blnInQuote = True
 					If blnQuotation Then strWord = strWord & strChar
-					lngPostion = lngPostion + 1
+					lngPosition = lngPosition + 1
 					Do
-						If lngPostion > Len(strSentence) Then Exit Do
-						strChar = Mid(strSentence, lngPostion, 1)
+						If lngPosition > Len(strSentence) Then Exit Do
+						strChar = Mid(strSentence, lngPosition, 1)
 						If Asc(strChar) <> 39 Then
 							strWord = strWord & strChar
-							lngPostion = lngPostion + 1
-						ElseIf lngPostion + 1 <= Len(strSentence) Then
-							If Asc(Mid(strSentence, lngPostion + 1, 1)) = 39 Then
+							lngPosition = lngPosition + 1
+						ElseIf lngPosition + 1 <= Len(strSentence) Then
+							If Asc(Mid(strSentence, lngPosition + 1, 1)) = 39 Then
 								strWord = strWord & strChar & strChar
-								lngPostion = lngPostion + 2
+								lngPosition = lngPosition + 2
 							Else
 								blnInQuote = False
 								If blnQuotation Then strWord = strWord & strChar
@@ -201,19 +201,19 @@ Module StringPro
 							blnInQuote = False
 							If blnQuotation Then strWord = strWord & strChar
 						End If
-					Loop While blnInQuote And lngPostion <= Len(strSentence)
+					Loop While blnInQuote And lngPosition <= Len(strSentence)
 				Case "/"
-					If Mid(strSentence, lngPostion + 1, 1) = "*" Then
+					If Mid(strSentence, lngPosition + 1, 1) = "*" Then
 						If strWord <> "" Then Exit While
 						strWord = "/*"
-						lngPostion = lngPostion + 2
+						lngPosition = lngPosition + 2
 						Exit While
 					End If
 					strWord = strWord & "/"
 				Case Else
 					strWord = strWord & strChar
 			End Select
-			lngPostion = lngPostion + 1
+			lngPosition = lngPosition + 1
 		End While
 		rtnValue = strWord
 		Return rtnValue
@@ -321,7 +321,7 @@ Module StringPro
 		IsURL = (InStr(strPathName, "://") > 0)
 	End Function
 
-	Friend Function RemoveExtesionName(ByVal strFilename As String) As String
+	Friend Function RemoveExtensionName(ByVal strFilename As String) As String
 		Dim strExt As String = ""
 
 		strExt = My.Computer.FileSystem.GetFileInfo(strFilename).Extension

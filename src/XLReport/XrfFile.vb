@@ -79,7 +79,7 @@ Friend Class XrfFile
     ErrorsCount = 0
     IsCanceled = False
   End Sub
-  Friend Sub EncryptRC4(ByRef bytArray() As Byte, ByRef btyKey() As Byte)
+  Friend Sub EncryptRC4(ByRef bytArray() As Byte, ByRef bytKey() As Byte)
     Dim byteSBox(255) As Byte
     Dim byteTempSBox(255) As Byte
     Dim temp As Byte
@@ -87,13 +87,13 @@ Friend Class XrfFile
     Dim intIdx As Integer = 0
     Dim intSwap As Integer = 0
     Dim intSw As Integer = 0
-    Dim intNbr As Long
+    Dim lngKeyLength As Long
 
-    intNbr = UBound(btyKey) + 1
-    If intNbr > 0 Then
+    lngKeyLength = UBound(bytKey) + 1
+    If lngKeyLength > 0 Then
       For iTempCount = 0 To 255
-        If intIdx >= intNbr Then intIdx = 0
-        byteTempSBox(iTempCount) = btyKey(intIdx)
+        If intIdx >= lngKeyLength Then intIdx = 0
+        byteTempSBox(iTempCount) = bytKey(intIdx)
         intIdx = intIdx + 1
       Next
     End If
@@ -121,8 +121,8 @@ Friend Class XrfFile
       bytArray(intSw) = bytArray(intSw) Xor byteSBox((byteSBox(intIdx) + byteSBox(intSwap) Mod 256) Mod 256)
     Next intSw
   End Sub
-  Friend Sub DecryptRC4(ByRef bytArray() As Byte, ByRef btyKey() As Byte)
-    Call EncryptRC4(bytArray, btyKey)
+  Friend Sub DecryptRC4(ByRef bytArray() As Byte, ByRef bytKey() As Byte)
+    Call EncryptRC4(bytArray, bytKey)
   End Sub
   Private Function EncryptRC4(ByVal strInput As String, ByVal strKey As String) As String
     Dim bytKey() As Byte
@@ -144,64 +144,64 @@ Friend Class XrfFile
   End Function
   Private Function EncryptPasswordInConnection(ByVal strConnectionString As String) As String
     Dim strPasswordKey As String
-    Dim strPasswordName As String
+    Dim strPasswordValue As String
     Dim strUIDKey As String
-    Dim strUIDName As String
+    Dim strUIDValue As String
     Dim strConnStrResult As String
 
     strUIDKey = ""
-    strUIDName = ""
+    strUIDValue = ""
     strPasswordKey = ""
-    strPasswordName = ""
+    strPasswordValue = ""
     strConnStrResult = strConnectionString
     Try
-      Dim connStr As New System.Data.Common.DbConnectionStringBuilder()
-      connStr.ConnectionString = strConnectionString
-      For Each akey As String In connStr.Keys
+      Dim connStrBuilder As New System.Data.Common.DbConnectionStringBuilder()
+      connStrBuilder.ConnectionString = strConnectionString
+      For Each akey As String In connStrBuilder.Keys
         Select Case akey.ToLower
           Case "password", "pwd"
             strPasswordKey = akey
-            strPasswordName = connStr.Item(akey)
+            strPasswordValue = connStrBuilder.Item(akey)
           Case "user id", "uid"
             strUIDKey = akey
-            strUIDName = connStr.Item(akey)
+            strUIDValue = connStrBuilder.Item(akey)
           Case Else
         End Select
       Next
-      If strPasswordName <> "" And strPasswordKey <> "" Then connStr.Item(strPasswordKey) = EncryptRC4(strPasswordName, strUIDName)
-      strConnStrResult = connStr.ConnectionString
+      If strPasswordValue <> "" And strPasswordKey <> "" Then connStrBuilder.Item(strPasswordKey) = EncryptRC4(strPasswordValue, strUIDValue)
+      strConnStrResult = connStrBuilder.ConnectionString
     Catch ex As Exception
     End Try
     Return strConnStrResult
   End Function
   Private Function DecryptPasswordInConnection(ByVal strConnectionString As String) As String
     Dim strPasswordKey As String
-    Dim strPasswordName As String
+    Dim strPasswordValue As String
     Dim strUIDKey As String
-    Dim strUIDName As String
+    Dim strUIDValue As String
     Dim strConnStrResult As String
 
     strUIDKey = ""
-    strUIDName = ""
+    strUIDValue = ""
     strPasswordKey = ""
-    strPasswordName = ""
+    strPasswordValue = ""
     strConnStrResult = strConnectionString
     Try
-      Dim connStr As New System.Data.Common.DbConnectionStringBuilder()
-      connStr.ConnectionString = strConnectionString
-      For Each akey As String In connStr.Keys
+      Dim connStrBuilder As New System.Data.Common.DbConnectionStringBuilder()
+      connStrBuilder.ConnectionString = strConnectionString
+      For Each akey As String In connStrBuilder.Keys
         Select Case akey.ToLower
           Case "password", "pwd"
             strPasswordKey = akey
-            strPasswordName = connStr.Item(akey)
+            strPasswordValue = connStrBuilder.Item(akey)
           Case "user id", "uid"
             strUIDKey = akey
-            strUIDName = connStr.Item(akey)
+            strUIDValue = connStrBuilder.Item(akey)
           Case Else
         End Select
       Next
-      If strPasswordName <> "" And strPasswordKey <> "" Then connStr.Item(strPasswordKey) = DecryptRC4(strPasswordName, strUIDName)
-      strConnStrResult = connStr.ConnectionString
+      If strPasswordValue <> "" And strPasswordKey <> "" Then connStrBuilder.Item(strPasswordKey) = DecryptRC4(strPasswordValue, strUIDValue)
+      strConnStrResult = connStrBuilder.ConnectionString
     Catch ex As Exception
     End Try
     Return strConnStrResult
@@ -430,11 +430,8 @@ Friend Class XrfFile
     End Try
   End Function
   Friend Function ReadText(ByRef sr As StreamReader, ByRef txtText As System.Windows.Forms.RichTextBox) As Boolean
-    Dim strLine As String
-
     Try
       ReadText = False
-      strLine = ""
       txtText.Text = ""
       If Not (sr.EndOfStream) Then txtText.Text = sr.ReadToEnd.Replace(vbCrLf, vbLf)
       txtText.ClearUndo()
@@ -445,7 +442,7 @@ Friend Class XrfFile
   End Function
   Friend Function WriteAll(ByRef swriter As StreamWriter, ByRef txtText As System.Windows.Forms.RichTextBox) As Boolean
     Dim intIdx As Short
-    Dim strKey As String
+    Dim strPassword As String
 
     WriteAll = False
     Try
@@ -457,11 +454,11 @@ Friend Class XrfFile
         If DataSources(intIdx - 1).ConString = "" Then
           swriter.WriteLine("User" & intIdx.ToString & "=" & DataSources(intIdx - 1).User)
           If EncryptedPassword Then
-            strKey = EncryptRC4(DataSources(intIdx - 1).Password, DataSources(intIdx - 1).User)
+            strPassword = EncryptRC4(DataSources(intIdx - 1).Password, DataSources(intIdx - 1).User)
           Else
-            strKey = DataSources(intIdx - 1).Password
+            strPassword = DataSources(intIdx - 1).Password
           End If
-          swriter.WriteLine("Password" & intIdx.ToString & "=" & strKey)
+          swriter.WriteLine("Password" & intIdx.ToString & "=" & strPassword)
         Else
           If EncryptedPassword Then
             swriter.WriteLine("ConnectionString" & intIdx.ToString & "=" & EncryptPasswordInConnection(DataSources(intIdx - 1).ConString))
@@ -625,7 +622,7 @@ Friend Class XrfFile
   End Sub
   Friend Sub Run(ByRef srText As StreamReader, ByRef txtText As System.Windows.Forms.RichTextBox)
     Dim strDir As String
-    Dim strLogDir As String
+    Dim strParentDir As String
     Dim shtIdx As Short
     Dim shtConnectionCount As Short
 
@@ -644,11 +641,11 @@ Friend Class XrfFile
     Try
       If LogFileName <> "" Then ActualLogFileName = My.Computer.FileSystem.CombinePath(strDir, ReplaceParameters(LogFileName, Parameters))
       If LogFileName = "" Or ActualLogFileName = "" Then
-        LogFileName = StringPro.RemoveExtesionName(XrfFileName) & ".log"
+        LogFileName = StringPro.RemoveExtensionName(XrfFileName) & ".log"
         ActualLogFileName = LogFileName
       Else
-        strLogDir = My.Computer.FileSystem.GetParentPath(ActualLogFileName)
-        If strLogDir <> "" Then StringPro.MakePathAux(strLogDir)
+        strParentDir = My.Computer.FileSystem.GetParentPath(ActualLogFileName)
+        If strParentDir <> "" Then StringPro.MakePathAux(strParentDir)
       End If
       LogWriter = New StreamWriter(ActualLogFileName)
     Catch ex As Exception
@@ -671,10 +668,10 @@ Friend Class XrfFile
       If My.Computer.FileSystem.FileExists(ActualTemplateName) = False Then Throw New ApplicationException("The report template file """ & ActualTemplateName & """ does not exist.")
       If ReportFileName = "" Then Throw New ApplicationException("The report file is not named correctly.")
       ActualReportFileName = My.Computer.FileSystem.CombinePath(strDir, ReplaceParameters(ReportFileName, Parameters))
-      strLogDir = My.Computer.FileSystem.GetParentPath(ActualReportFileName)
-      If strLogDir <> "" Then
+      strParentDir = My.Computer.FileSystem.GetParentPath(ActualReportFileName)
+      If strParentDir <> "" Then
         Try
-          StringPro.MakePathAux(strLogDir)
+          StringPro.MakePathAux(strParentDir)
         Catch ex As Exception
           Throw New Exception("Failed to create the report file """ & ActualReportFileName & """. " & ex.Message)
         End Try
