@@ -24,7 +24,7 @@ Public Class Report
         DateType = 3
     End Enum
 
-    Friend ReportType As Short = 0
+    Friend ReportType As Short = ReportTypeValues.VarTable
     ''' <summary>
     ''' 0 writes records downward, one range height each; 1 writes them to the right, one range
     ''' width each.
@@ -87,7 +87,7 @@ Public Class Report
     ''' <summary>
     ''' One of NoDataActionValues; acts only for a VarTable report that returns no records.
     ''' </summary>
-    Friend NoDataAction As Short = 0
+    Friend NoDataAction As Short = NoDataActionValues.DoNothing
     Friend IsCopyRange As Boolean = False
 
     Friend WorksheetPart As WorksheetPart
@@ -123,7 +123,7 @@ Public Class Report
         WorksheetPart = Nothing
         DataReader = Nothing
 
-        ReportType = 0
+        ReportType = ReportTypeValues.VarTable
         FillOrder = 0
         ReDim Fields(-1)
         CellListString = ""
@@ -131,7 +131,7 @@ Public Class Report
         ImageListString = ""
         ReDim ImageFormats(-1)
         RangeCount = 1
-        NoDataAction = 0
+        NoDataAction = NoDataActionValues.DoNothing
         IsCopyRange = False
         PageBreakString = ""
         RecordCount = 0
@@ -172,7 +172,7 @@ Public Class Report
 
     Private Function GetDataType(ByRef objType As Type) As DataTypeValues
 
-        Dim DataType As DataTypeValues = 0
+        Dim DataType As DataTypeValues = DataTypeValues.OtherType
 
         Select Case System.Type.GetTypeCode(objType)
             ' Boolean, Guid, byte arrays and other types fall into OtherType.
@@ -259,7 +259,7 @@ Public Class Report
         ' If the range isn't entire row or column, then it is a absolute invariable position.
         Dim TempRange As RangeStruct
         Dim i As Integer
-        Dim CopyRangeString As String
+        Dim SuggestedRangeString As String
 
         With TempRange
             .BeginCell.RowIndex = 0
@@ -317,10 +317,10 @@ Public Class Report
 
                 If FillOrder = 0 Then
                     If Range(Range.Count - 1).IsEntireRow Then
-                        CopyRangeString = TempRange.BeginCell.RowIndex.ToString & ":" & _
+                        SuggestedRangeString = TempRange.BeginCell.RowIndex.ToString & ":" & _
                                               TempRange.EndCell.RowIndex.ToString
                     Else
-                        CopyRangeString = _
+                        SuggestedRangeString = _
                                           XMLExcel.ColumnNumberToName(TempRange.BeginCell.ColumnIndex) & _
                                           TempRange.BeginCell.RowIndex.ToString & ":" & _
                                           XMLExcel.ColumnNumberToName(TempRange.EndCell.ColumnIndex) & _
@@ -329,17 +329,17 @@ Public Class Report
 
                 Else
                     If Range(Range.Count - 1).IsEntireColumn Then
-                        CopyRangeString = XMLExcel.ColumnNumberToName(TempRange.BeginCell.ColumnIndex) & ":" & _
+                        SuggestedRangeString = XMLExcel.ColumnNumberToName(TempRange.BeginCell.ColumnIndex) & ":" & _
                                         XMLExcel.ColumnNumberToName(TempRange.EndCell.ColumnIndex)
                     Else
-                        CopyRangeString = _
+                        SuggestedRangeString = _
                                          XMLExcel.ColumnNumberToName(TempRange.BeginCell.ColumnIndex) & _
                                          TempRange.BeginCell.RowIndex.ToString & ":" & _
                                          XMLExcel.ColumnNumberToName(TempRange.EndCell.ColumnIndex) & _
                                          TempRange.EndCell.RowIndex.ToString
                     End If
                 End If
-                Throw New ApplicationException("The range or copyrange should be " & CopyRangeString & ".")
+                Throw New ApplicationException("The range or copyrange should be " & SuggestedRangeString & ".")
             End If
 
 
@@ -366,9 +366,9 @@ Public Class Report
     Friend GroupRangeString() As String
 
     Private Sub ParseGroup()
-        Dim FieldsLessThanGroupFields As Short
+        Dim DetailFieldsCount As Short
         Dim ItemCount As Short
-        Dim StrArrItems(1023) As String
+        Dim StrArrItems(MaxItemsOfListCount - 1) As String
         Dim IsNumericType As Boolean
         Dim i, j As Integer
 
@@ -386,7 +386,7 @@ Public Class Report
         ReDim Groups(GroupString.Count)
         ReDim FieldValueForGroup(Fields.Count - 1)
 
-        FieldsLessThanGroupFields = Fields.Count
+        DetailFieldsCount = Fields.Count
         For i = 0 To GroupString.Count - 1
             StringPro.SplitList(GroupString(i), ItemCount, StrArrItems)
             If ItemCount <= 0 Then
@@ -414,11 +414,11 @@ Public Class Report
                 Fields(Groups(i).Fields(j).Index).InGroup = True
                 Fields(Groups(i).Fields(j).Index).GroupLevel = i
             Next
-            FieldsLessThanGroupFields = FieldsLessThanGroupFields - Groups(i).Fields.Count
+            DetailFieldsCount = DetailFieldsCount - Groups(i).Fields.Count
         Next
         ' Example: 5 fields with groups "1" and "2,3" give Groups(0) = {0}, Groups(1) = {1, 2} and
         ' the detail entry Groups(2) = {3, 4}; fields 3 and 4 get GroupLevel 2.
-        ReDim Groups(GroupString.Count).Fields(FieldsLessThanGroupFields - 1)
+        ReDim Groups(GroupString.Count).Fields(DetailFieldsCount - 1)
         j = 0
         For i = 0 To Fields.Count - 1
             If Not Fields(i).InGroup Then
@@ -433,7 +433,7 @@ Public Class Report
     Private Sub ParseGroupRange()
         Dim i, j As Integer
         Dim TempRange As RangeStruct
-        Dim CopyRangeString As String
+        Dim SuggestedRangeString As String
 
         IsSameRowRange = True
         IsSameColumnRange = True
@@ -498,20 +498,20 @@ Public Class Report
                     ' the given range was given that way.
                     If FillOrder = 0 Then
                         If TempRange.IsEntireRow Then
-                            CopyRangeString = Range(i).BeginCell.RowIndex.ToString & ":" & _
+                            SuggestedRangeString = Range(i).BeginCell.RowIndex.ToString & ":" & _
                                               Range(i).EndCell.RowIndex.ToString
                         Else
-                            CopyRangeString = XMLExcel.ColumnNumberToName(Range(i).BeginCell.ColumnIndex) & _
+                            SuggestedRangeString = XMLExcel.ColumnNumberToName(Range(i).BeginCell.ColumnIndex) & _
                                               Range(i).BeginCell.RowIndex.ToString & ":" & _
                                               XMLExcel.ColumnNumberToName(Range(i).EndCell.ColumnIndex) & _
                                               Range(i).EndCell.RowIndex.ToString
                         End If
                     Else
                         If TempRange.IsEntireColumn Then
-                            CopyRangeString = XMLExcel.ColumnNumberToName(Range(i).BeginCell.ColumnIndex) & ":" & _
+                            SuggestedRangeString = XMLExcel.ColumnNumberToName(Range(i).BeginCell.ColumnIndex) & ":" & _
                                               XMLExcel.ColumnNumberToName(Range(i).EndCell.ColumnIndex)
                         Else
-                            CopyRangeString = XMLExcel.ColumnNumberToName(Range(i).BeginCell.ColumnIndex) & _
+                            SuggestedRangeString = XMLExcel.ColumnNumberToName(Range(i).BeginCell.ColumnIndex) & _
                                               Range(i).BeginCell.RowIndex.ToString & ":" & _
                                               XMLExcel.ColumnNumberToName(Range(i).EndCell.ColumnIndex) & _
                                               Range(i).EndCell.RowIndex.ToString
@@ -519,7 +519,7 @@ Public Class Report
                     End If
                     Throw New ApplicationException("The grouprange of group" & _
                                                     i + 1 & " should be " & _
-                                                    CopyRangeString & ".")
+                                                    SuggestedRangeString & ".")
                 End If
 
                 Range(i) = TempRange
@@ -666,8 +666,8 @@ Public Class Report
         Dim iPos As Integer
         Dim strTemp As String
         Dim Symbol As String = ""
-        Dim PageBreakValueInt As String
-        Dim iUpperCharPos As Integer
+        Dim PageBreakNumberText As String
+        Dim iGroupCharPos As Integer
 
         ParsePageBreak = False
 
@@ -686,19 +686,19 @@ Public Class Report
                     Symbol = StringPro.strTrimQuotation(strTemp)
                     If Symbol <> "," Then
                         PageBreakValue = Microsoft.VisualBasic.UCase(Symbol)
-                        iUpperCharPos = Microsoft.VisualBasic.InStr(PageBreakValue, "G")
+                        iGroupCharPos = Microsoft.VisualBasic.InStr(PageBreakValue, "G")
                         ' An item containing G sets a group break "nGm": a break every n groups of
                         ' level m, counted from 1, with "nG" meaning level 1. Any other item is
                         ' "n" or "nR": a break every n records. Only the first valid item of each
                         ' kind is used. Example: "2G1,10R".
-                        If iUpperCharPos > 0 And PageBreakByGroup <= 0 Then
-                            strTemp = Microsoft.VisualBasic.Mid(PageBreakValue, iUpperCharPos + 1)
+                        If iGroupCharPos > 0 And PageBreakByGroup <= 0 Then
+                            strTemp = Microsoft.VisualBasic.Mid(PageBreakValue, iGroupCharPos + 1)
                             If strTemp = "" Then
                                 PageBreakGroupLevel = 1
                             ElseIf IsNumeric(strTemp) Then
                                 PageBreakGroupLevel = CType(strTemp, Int16)
                             End If
-                            strTemp = Microsoft.VisualBasic.Left(PageBreakValue, iUpperCharPos - 1)
+                            strTemp = Microsoft.VisualBasic.Left(PageBreakValue, iGroupCharPos - 1)
                             If IsNumeric(strTemp) Then
                                 PageBreakByGroup = CType(strTemp, Int16)
                             End If
@@ -712,12 +712,12 @@ Public Class Report
                             End If
                         ElseIf PageBreakByRecord <= 0 Then
                             If Microsoft.VisualBasic.Right(PageBreakValue, 1) = "R" Then
-                                PageBreakValueInt = Microsoft.VisualBasic.Left(PageBreakValue, Microsoft.VisualBasic.Len(PageBreakValue) - 1)
+                                PageBreakNumberText = Microsoft.VisualBasic.Left(PageBreakValue, Microsoft.VisualBasic.Len(PageBreakValue) - 1)
                             Else
-                                PageBreakValueInt = PageBreakValue
+                                PageBreakNumberText = PageBreakValue
                             End If
-                            If IsNumeric(PageBreakValueInt) Then
-                                PageBreakByRecord = CType(PageBreakValueInt, Int16)
+                            If IsNumeric(PageBreakNumberText) Then
+                                PageBreakByRecord = CType(PageBreakNumberText, Int16)
                             End If
                             If PageBreakByRecord > 0 Then
                                 ParsePageBreak = True
@@ -990,7 +990,7 @@ Public Class Report
         ' Only a VarTable report with no records at all. AdjustRange left exactly one slot at
         ' Range(0), which DeleteRange removes; DeleteSheet removes the whole worksheet.
         If RecordCount = 0 AndAlso ReportType = ReportTypeValues.VarTable Then
-            If NoDataAction = 1 Then
+            If NoDataAction = NoDataActionValues.DeleteRange Then
                 If FillOrder = 0 Then
                     If Range(0).IsEntireRow Then
                         XLDeleteRows(WorksheetPart, Range(0).BeginCell.RowIndex, Range(0).EndCell.RowIndex)
@@ -1004,7 +1004,7 @@ Public Class Report
                         XLDeleteRangeByColumn(WorksheetPart, Range(0).BeginCell.RowIndex, Range(0).BeginCell.ColumnIndex, Range(0).EndCell.RowIndex, Range(0).EndCell.ColumnIndex)
                     End If
                 End If
-            ElseIf NoDataAction = 2 Then
+            ElseIf NoDataAction = NoDataActionValues.DeleteSheet Then
                 XLDeleteSheet(StartUp.xrf.Document, WorksheetPart)
                 Exit Sub
             End If
@@ -1184,13 +1184,13 @@ Public Class Report
     End Sub
 
     Private Sub AddImages()
-        Dim FildexOfImages(Fields.Count - 1) As Short
+        Dim FieldIndexOfImages(Fields.Count - 1) As Short
         Dim j As Short = 0
         Dim i, k As Integer
 
         For i = 0 To Fields.Count - 1
             If Fields(i).IsImage Then
-                FildexOfImages(j) = i
+                FieldIndexOfImages(j) = i
                 j = j + 1
             End If
         Next
@@ -1198,9 +1198,9 @@ Public Class Report
 
         For k = 0 To j - 1
             For i = 0 To RecordCountInBuffer - 1
-                Dim strTemp As String = Trim(DataBuffer(i, FildexOfImages(k)))
-                Dim l As Integer
-                Dim m As Integer
+                Dim strTemp As String = Trim(DataBuffer(i, FieldIndexOfImages(k)))
+                Dim iColumnIndex As Integer
+                Dim iRowIndex As Integer
                 If strTemp = "" Then Continue For
                 Try
                     If StringPro.IsURL(strTemp) = 0 Then
@@ -1211,20 +1211,20 @@ Public Class Report
                     If FillOrder = 0 Then
                         ' Fields still hold this chunk's positions, so record i sits i slots from
                         ' the field's cell.
-                        m = Fields(FildexOfImages(k)).Cell.RowIndex + Range(0).Height * i
-                        l = Fields(FildexOfImages(k)).Cell.ColumnIndex
+                        iRowIndex = Fields(FieldIndexOfImages(k)).Cell.RowIndex + Range(0).Height * i
+                        iColumnIndex = Fields(FieldIndexOfImages(k)).Cell.ColumnIndex
                     Else
-                        m = Fields(FildexOfImages(k)).Cell.RowIndex
-                        l = Fields(FildexOfImages(k)).Cell.ColumnIndex + Range(0).Width * i
+                        iRowIndex = Fields(FieldIndexOfImages(k)).Cell.RowIndex
+                        iColumnIndex = Fields(FieldIndexOfImages(k)).Cell.ColumnIndex + Range(0).Width * i
                     End If
                     XLInsertImage(WorksheetPart, _
-                                        m, _
-                                        l, _
+                                        iRowIndex, _
+                                        iColumnIndex, _
                                         strTemp, _
-                                        ImageFormats(FildexOfImages(k)).Type, _
-                                        ImageFormats(FildexOfImages(k)).Stretch, _
-                                        ImageFormats(FildexOfImages(k)).Width, _
-                                        ImageFormats(FildexOfImages(k)).Height)
+                                        ImageFormats(FieldIndexOfImages(k)).Type, _
+                                        ImageFormats(FieldIndexOfImages(k)).Stretch, _
+                                        ImageFormats(FieldIndexOfImages(k)).Width, _
+                                        ImageFormats(FieldIndexOfImages(k)).Height)
 
 
                 Catch ex As Exception

@@ -57,10 +57,6 @@ Namespace XLReport
         ''' </summary>
         Friend IsReady As Boolean
 
-        ''' <summary>
-        ''' The numeric values matter. CheckParameterName tests 1 to 4 for EXECSQL, NAME, REPORT and
-        ''' CHART, so reordering or inserting members here breaks parameter checking.
-        ''' </summary>
         Friend Enum Functions
             None
             ExecSQL
@@ -147,15 +143,15 @@ Namespace XLReport
             ' checking, a GROUP name advances GroupLevelCounter, so calling this twice for one
             ' name counts that GROUP twice.
             Select Case intFunctionIdx
-                Case 1  'EXECSQL
+                Case Functions.ExecSQL
                     If strParameterName = "CONNECT" Then
                         blnRtn = True
                     End If
-                Case 2  'NAME
+                Case Functions.Name
                     If strParameterName = "NAME" Or strParameterName = "CONNECT" Then
                         blnRtn = True
                     End If
-                Case 3, 4   'REPORT, CHART
+                Case Functions.Report, Functions.Chart
                     Select Case strParameterName
                         Case "SHEET", "TYPE", "FILLORDER", "CELL", "RANGE", "COPYRANGE", _
                                 "RESERVE", "RANGECOUNT", "GROUPRANGE", "IMAGE", "PAGEBREAK", "NODATA", "CONNECT"
@@ -183,11 +179,10 @@ Namespace XLReport
         Public Function GetLineOfSQL(ByRef strSentence As String, _
                                      ByRef blnCommentFlag As Boolean) As String
 
-            Dim strTmp As String = ""
             Dim strChar As String
             Dim strLine As String = ""
             Dim i As Integer
-            Dim blnFlag As Boolean
+            Dim blnInQuote As Boolean
 
             ' This is reset on every call, so the flag reports only whether this line ends inside
             ' an unclosed comment.
@@ -200,7 +195,7 @@ Namespace XLReport
                     ' string runs to the end of the line. The closing quote is not stepped over
                     ' here; the i += 1 at the end of the outer loop does that.
                     Case Chr(34) '"
-                        blnFlag = True
+                        blnInQuote = True
                         strLine += strChar
                         i += 1
                         Do
@@ -214,17 +209,17 @@ Namespace XLReport
                                     strLine += strChar + strChar
                                     i += 2
                                 Else
-                                    blnFlag = False
+                                    blnInQuote = False
                                     strLine += strChar
                                 End If
                             Else
-                                blnFlag = False
+                                blnInQuote = False
                                 strLine += strChar
                             End If
-                        Loop While (blnFlag And i <= Len(strSentence))
+                        Loop While (blnInQuote And i <= Len(strSentence))
                     ' Single quotes follow the same rule as double quotes.
                     Case "'"
-                        blnFlag = True
+                        blnInQuote = True
                         strLine += strChar
                         i = i + 1
                         Do
@@ -236,18 +231,18 @@ Namespace XLReport
                                         strLine += strChar + strChar
                                         i += 2
                                     Else
-                                        blnFlag = False
+                                        blnInQuote = False
                                         strLine += strChar
                                     End If
                                 Else
-                                    blnFlag = False
+                                    blnInQuote = False
                                     strLine += strChar
                                 End If
                             Else
                                 strLine += strChar
                                 i = i + 1
                             End If
-                        Loop While (blnFlag And i <= Len(strSentence))
+                        Loop While (blnInQuote And i <= Len(strSentence))
                     Case "/"
                         If Mid(strSentence, i + 1, 1) = "*" And Not Mid(strSentence, i + 2, 1) = "+" Then    'Comment start
                             i += 2
@@ -272,8 +267,7 @@ Namespace XLReport
                 i = i + 1
             End While
 
-            strTmp = StartUp.xrf.ReplaceParameters(strLine.TrimEnd(Chr(32), Chr(9), Chr(10), Chr(13)), StartUp.xrf.Parameters)
-            GetLineOfSQL = strTmp
+            GetLineOfSQL = StartUp.xrf.ReplaceParameters(strLine.TrimEnd(Chr(32), Chr(9), Chr(10), Chr(13)), StartUp.xrf.Parameters)
 
         End Function
 
@@ -546,7 +540,7 @@ Namespace XLReport
         '================================================================================
         'Function:      GetFunction
         'Description:   Read an excel function from the content of xrf file.
-        'Parameter:     srText -- a StreamRead object of xrf file
+        'Parameter:     srText -- a StreamReader object of xrf file
         '               txtText -- a text control in "Start window" mode
         '================================================================================
         Friend Sub GetFunction(ByRef srText As System.IO.StreamReader, ByRef txtText As System.Windows.Forms.RichTextBox)
@@ -632,16 +626,16 @@ Namespace XLReport
                     End If
                 Next
 
-                Dim iTmp As Short
+                Dim iIndex As Short
                 If i >= StartUp.xrf.DataSources.Count Then
                     ' It is not a name of data source. Try it as an index of data source.
                     If IsNumeric(strTarget) Then
                         ' Numbers are 1-based, so "2" gives index 1. A numeric text outside the
                         ' Short range makes CShort throw, and the calling Execute function logs it
                         ' as a failure.
-                        iTmp = CShort(strTarget) - 1
-                        If iTmp >= 0 And iTmp <= StartUp.xrf.DataSources.Count - 1 Then
-                            GetDataSourceIndex = iTmp
+                        iIndex = CShort(strTarget) - 1
+                        If iIndex >= 0 And iIndex <= StartUp.xrf.DataSources.Count - 1 Then
+                            GetDataSourceIndex = iIndex
                             Exit Function
                         End If
                     End If
@@ -716,11 +710,11 @@ Namespace XLReport
                     Exit Function
                 End If
 
-                Dim i As Integer, arrName() As String
+                Dim intNameCount As Integer, arrName() As String
                 ReDim arrName(MaxItemsOfListCount - 1)
-                ' i receives the number of names found.
-                StringPro.SplitList(NameListString, i, arrName)
-                If i = 0 Then
+                ' intNameCount receives the number of names found.
+                StringPro.SplitList(NameListString, intNameCount, arrName)
+                If intNameCount = 0 Then
                     StartUp.xrf.WriteErrLog(StartUp.xrf.LogWriter, "Syntax error. There is a lack of the parameter " & _
                                             """" & "NAME" & """" & ".", "")
                     Exit Function
@@ -745,7 +739,7 @@ Namespace XLReport
                             ' Columns map to names by position. Columns past the last name are
                             ' ignored, and names past the last column are left unchanged.
                             For j = 0 To reader.FieldCount - 1
-                                If j >= i Then Exit For
+                                If j >= intNameCount Then Exit For
                                 ' Columns of any other type, such as Boolean, are not written.
                                 Select Case System.Type.GetTypeCode(reader.GetFieldType(j))
                                     Case TypeCode.String, TypeCode.Char
