@@ -17,30 +17,30 @@ Friend Class FindForm
 		If txtFindWhat.Text = "" Then Exit Sub
 		
 		' The owner must be an EditForm or the cast throws; with no owner, the click does nothing.
-		Dim EForm As EditForm = CType(Me.Owner, EditForm)
-		If EForm IsNot Nothing Then
+		Dim editor As EditForm = CType(Me.Owner, EditForm)
+		If editor IsNot Nothing Then
 			' SelectedIndex follows the item order set in the designer, so 0 means Down and 1
 			' means Up; reordering the items reverses the direction passed.
-			If Not EForm.FindString(txtFindWhat.Text, CShort(cboDirection.SelectedIndex), chkMatchCase.Checked, chkWholeWord.Checked, chkWrap.Checked) Then MsgBox("Search text is not found.", MsgBoxStyle.Information, My.Application.Info.ProductName)
+			If Not editor.FindString(txtFindWhat.Text, CShort(cboDirection.SelectedIndex), chkMatchCase.Checked, chkWholeWord.Checked, chkWrap.Checked) Then MsgBox("Search text is not found.", MsgBoxStyle.Information, My.Application.Info.ProductName)
 		End If
 	End Sub
 	
 	Private Sub cmdReplace_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdReplace.Click
 		If txtFindWhat.Text = "" Then Exit Sub
 		
-		Dim EForm As EditForm = CType(Me.Owner, EditForm)
-		If EForm IsNot Nothing Then
-			If Not EForm.ReplaceString(txtFindWhat.Text, txtReplaceWith.Text, CShort(cboDirection.SelectedIndex), chkMatchCase.Checked, chkWholeWord.Checked, chkWrap.Checked) Then MsgBox("Search text is not found.", MsgBoxStyle.Information, My.Application.Info.ProductName)
+		Dim editor As EditForm = CType(Me.Owner, EditForm)
+		If editor IsNot Nothing Then
+			If Not editor.ReplaceString(txtFindWhat.Text, txtReplaceWith.Text, CShort(cboDirection.SelectedIndex), chkMatchCase.Checked, chkWholeWord.Checked, chkWrap.Checked) Then MsgBox("Search text is not found.", MsgBoxStyle.Information, My.Application.Info.ProductName)
 		End If
 	End Sub
 	
 	Private Sub cmdReplaceAll_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdReplaceAll.Click
 		If txtFindWhat.Text = "" Then Exit Sub
 		
-		Dim EForm As EditForm = CType(Me.Owner, EditForm)
-		If EForm IsNot Nothing Then
+		Dim editor As EditForm = CType(Me.Owner, EditForm)
+		If editor IsNot Nothing Then
 			' Replace All takes no direction or wrap setting.
-			EForm.ReplaceAll(txtFindWhat.Text, txtReplaceWith.Text, chkMatchCase.Checked, chkWholeWord.Checked)
+			editor.ReplaceAll(txtFindWhat.Text, txtReplaceWith.Text, chkMatchCase.Checked, chkWholeWord.Checked)
 		End If
 	End Sub
 	

@@ -17,16 +17,16 @@ Friend Class RunForm
 	End Sub
 	
 	Private Sub cmdStart_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdStart.Click
-        Dim ret As Boolean = False	'used to check return value from input parameters form
+        Dim isCanceled As Boolean = False	'used to check return value from input parameters form
         If StartUp.xrf.Parameters.Count() > 0 Then
             Dim inputForm As InputParametersForm = New InputParametersForm()
             ' Cancelling the parameter dialog skips the run and leaves the buttons unchanged.
             If inputForm.ShowDialog() = System.Windows.Forms.DialogResult.Cancel Then
-                ret = True
+                isCanceled = True
             End If
         End If
 
-        If Not ret Then
+        If Not isCanceled Then
 
             cmdStart.Enabled = False
             cmdEnd.Enabled = True
@@ -35,12 +35,12 @@ Friend Class RunForm
             'Runs the selected report.
             StartUp.isVisibleReport = chkDispReport.Checked
             Dim expiration As Boolean = StartUp.isExpired
-            Dim Edit As EditForm = Me.Owner
-            If Not Edit Is Nothing Then
+            Dim editor As EditForm = Me.Owner
+            If Not editor Is Nothing Then
                 ' Owner must be an EditForm or Nothing, since any other owner type fails this
                 ' conversion. With no owner the report is not run, yet the status still shows
                 ' Done.
-                StartUp.xrf.Run(Nothing, Edit.txtEdit)
+                StartUp.xrf.Run(Nothing, editor.txtEdit)
             End If
             '*****************************
 
