@@ -145,11 +145,9 @@ Friend Class XrfFile
   Private Function EncryptPasswordInConnection(ByVal strConnectionString As String) As String
     Dim strPasswordKey As String
     Dim strPasswordValue As String
-    Dim strUIDKey As String
     Dim strUIDValue As String
     Dim strConnStrResult As String
 
-    strUIDKey = ""
     strUIDValue = ""
     strPasswordKey = ""
     strPasswordValue = ""
@@ -163,7 +161,6 @@ Friend Class XrfFile
             strPasswordKey = akey
             strPasswordValue = connStrBuilder.Item(akey)
           Case "user id", "uid"
-            strUIDKey = akey
             strUIDValue = connStrBuilder.Item(akey)
           Case Else
         End Select
@@ -177,11 +174,9 @@ Friend Class XrfFile
   Private Function DecryptPasswordInConnection(ByVal strConnectionString As String) As String
     Dim strPasswordKey As String
     Dim strPasswordValue As String
-    Dim strUIDKey As String
     Dim strUIDValue As String
     Dim strConnStrResult As String
 
-    strUIDKey = ""
     strUIDValue = ""
     strPasswordKey = ""
     strPasswordValue = ""
@@ -195,7 +190,6 @@ Friend Class XrfFile
             strPasswordKey = akey
             strPasswordValue = connStrBuilder.Item(akey)
           Case "user id", "uid"
-            strUIDKey = akey
             strUIDValue = connStrBuilder.Item(akey)
           Case Else
         End Select
