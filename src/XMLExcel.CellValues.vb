@@ -168,8 +168,7 @@ Partial Module XMLExcel
     ''' Deletes the item only when no cell in any worksheet still points at sharedStringIndex.
     ''' </summary>
     Private Sub RemoveSharedStringItem(ByVal sharedStringIndex As Integer, ByVal wbPart As WorkbookPart)
-        ' isUnused stays True while the index is unused. It becomes False as soon as one referencing
-        ' cell is seen.
+        ' It becomes False as soon as one referencing cell is seen.
         Dim isUnused As Boolean = True
         If wbPart Is Nothing Then
             Return

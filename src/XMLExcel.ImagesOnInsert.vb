@@ -44,8 +44,8 @@ Partial Module XMLExcel
         toColumnOffset = 0L
         newHeightInEmu = 0L
         Dim editAs As Xdr.EditAsValues
-        ' ToArray takes a snapshot because clones are appended to wsDrawing inside the loop, and they
-        ' must not be moved or cloned again in the same pass.
+        ' ToArray takes a snapshot because clones are appended to wsDrawing inside the loop, and
+        ' they must not be moved or cloned again in the same pass.
         For Each cellAnchor In wsDrawing.Descendants(Of Xdr.TwoCellAnchor)().ToArray
             'get the rowIndex and columnIndex by the image cell
             fromRow = CUInt(Integer.Parse(cellAnchor.FromMarker.RowId.Text) + 1)
@@ -268,9 +268,9 @@ Partial Module XMLExcel
                     '只处理目标列在图片起始列的左侧或相等的图片, 只处理横向方向的移动
                     If destBeginColumnIndex <= fromColumn Then    '图片完全在目标列的右侧, 让其右移
                         ' Column widths are in character units, so they become pixels by
-                        ' Truncate((256 * width + Truncate(128 / maxDigitWidth)) / 256 * maxDigitWidth)
-                        ' before PixelsToEmu. With width 10 and maxDigitWidth 7: (2560 + 18) / 256 * 7
-                        ' = 70.49, giving 70 px.
+                        ' Truncate((256 * width + Truncate(128 / maxDigitWidth)) / 256 *
+                        ' maxDigitWidth) before PixelsToEmu. With width 10 and maxDigitWidth 7:
+                        ' (2560 + 18) / 256 * 7 = 70.49, giving 70 px.
                         newWidthInEmu = PixelsToEmu(CInt(System.Math.Truncate((256 * GetColumnsWidth(wsPart, fromColumn + sourceColumnCount * count, rawToColumn - 1 + sourceColumnCount * count) + System.Math.Truncate(128 / maxDigitWidth)) / 256 * maxDigitWidth)), verticalResolution) + toColumnOffset - fromColumnOffset
                         Dim startOffset As Long = PixelsToEmu(CInt(System.Math.Truncate((256 * GetColumnsWidth(wsPart, destBeginColumnIndex, fromColumn - 1) + System.Math.Truncate(128 / maxDigitWidth)) / 256 * maxDigitWidth)), verticalResolution)
                         SetImageColumnPosition(wsPart, cellAnchor, newWidthInEmu, destBeginColumnIndex, startOffset + fromColumnOffset, verticalResolution, maxDigitWidth, 0UI, 0UI)

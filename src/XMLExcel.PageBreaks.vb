@@ -61,8 +61,8 @@ Partial Module XMLExcel
       wsPart.Worksheet.InsertAfter(RowBreaks, precedingElement)
     Else
       ' Finds the first existing break at or past rowIndex, so the new break goes in front of it
-      ' and the breaks stay in ascending order. If there is none, nextBreak stays Nothing and the break
-      ' is appended at the end.
+      ' and the breaks stay in ascending order. If there is none, nextBreak stays Nothing and the
+      ' break is appended at the end.
       nextBreak = (From existingBreak In RowBreaks.Descendants(Of Break)() Where existingBreak.Id.Value >= rowIndex).FirstOrDefault
     End If
     Dim newBreak As New Break()

@@ -227,9 +227,9 @@ Partial Module XMLExcel
                     Dim i, nextColumnId As Integer
                     nextColumnId = 1
                     ' Positions here are 1-based within the table. Example: table in C:F with 2
-                    ' columns inserted at E gives firstNewColumnPosition 3 and lastNewColumnPosition 4, so
-                    ' the new columns take ids 3 and 4, and the old third and fourth columns
-                    ' become 5 and 6.
+                    ' columns inserted at E gives firstNewColumnPosition 3 and
+                    ' lastNewColumnPosition 4, so the new columns take ids 3 and 4, and the old
+                    ' third and fourth columns become 5 and 6.
                     Dim firstNewColumnPosition As Integer = destBeginColumnIndex - tableRange.BeginCell.ColumnIndex + 1
                     Dim lastNewColumnPosition As Integer = destEndColumnIndex - tableRange.BeginCell.ColumnIndex + 1
                     ' ToArray takes a snapshot because new columns are inserted while the loop

@@ -81,8 +81,8 @@ Partial Friend Module XMLExcel
         Dim remainingNumber As Integer = columnNumber
         Do While remainingNumber > 0
             ' Column names use bijective base 26: 1 to 26 is A to Z, and there is no zero digit.
-            ' For example, 28 gives remainder 1 ("B"), then 1 gives remainder 0 ("A"), so the result is
-            ' "AB". Zero or a negative number gives an empty string.
+            ' For example, 28 gives remainder 1 ("B"), then 1 gives remainder 0 ("A"), so the
+            ' result is "AB". Zero or a negative number gives an empty string.
             remainder = (remainingNumber - 1) Mod 26
             columnName = Chr(65 + remainder) & columnName
             remainingNumber = CInt(Int((remainingNumber - remainder) / 26))
